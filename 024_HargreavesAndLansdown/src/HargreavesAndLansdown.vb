@@ -306,9 +306,9 @@ Public Class HargreavesAndLansdown
                                                                 Else
                                                                     CurrentRow(tItem.Key) = "Mutual Fund - Sell"
                                                                     ' Sells take the ticker from the description before
-                                                                    ' "@". A description without "@" throws and is
-                                                                    ' logged.
-                                                                    CurrentRow("Ticker") = Fields(3).Substring(0, Fields(3).IndexOf("@"c)).Trim
+                                                                    ' "@" with the units removed, as buys do. A
+                                                                    ' description without "@" throws and is logged.
+                                                                    CurrentRow("Ticker") = Fields(3).Substring(0, Fields(3).IndexOf("@"c)).Trim.Replace(CStr(CDbl(Fields(ColumnIndexes("Units")))), String.Empty).Trim
                                                                     'Trim off extra fees like (buy)(sell) fee
                                                                     tmpT = ((CDec(Fields(ColumnIndexes("Units"))) * CDec(Fields(ColumnIndexes("Price")))) - (Math.Abs(CDec(Fields(ColumnIndexes("Total")))) * 100)) / 100
                                                                     CurrentRow("Fees") = If(CDbl(Math.Abs(tmpT)) > 0.05, FormatNumber(Math.Abs(tmpT), 2), CurrentRow("Fees"))
@@ -656,7 +656,8 @@ Public Class HargreavesAndLansdown
                 secStr = If(request.Contains("(Class"), String.Concat(request.Split("("c)(0), request.Split("("c, ")"c)(1).Split(" "c).Last), request)
                 jsonStr = "{" & String.Format("""{0}"": ""{1}""", "query", secStr) & "}"
 
-                Dim figiRequest As WebRequest = WebRequest.Create("https://api.openfigi.com/v2/search")
+                ' The environment variable OPENFIGI_URL, when set, names another search address.
+                Dim figiRequest As WebRequest = WebRequest.Create(If(Environment.GetEnvironmentVariable("OPENFIGI_URL"), "https://api.openfigi.com/v2/search"))
                 figiRequest.Method = "POST"
                 figiRequest.ContentType = "text/json"
                 figiRequest.Headers.Add("X-OPENFIGI-APIKEY", "YOUR_OPENFIGI_API_KEY")

@@ -54,7 +54,9 @@ Public Class Robinhood
                     Next
                     ' maxcol is the zero-based index of the last named column, not a count.
                     maxcol = cols.Values.Select(Function(q) q).Max
-                ElseIf columns.Intersect(reqHeader).Count = reqHeader.Length Then
+                End If
+                ' An account statement's rows are read by the "date" branch's row loop below.
+                If columns.Intersect(reqHeader).Count = reqHeader.Length Then
                     Dim dateCount As New Dictionary(Of Date, Integer)
                     Dim tDate As Date = Nothing
                     Dim sDate As Date = Nothing
@@ -160,21 +162,20 @@ Public Class Robinhood
                             errCount += 1
                         End Try
                     Next
-                ElseIf columns(0).Equals("date") Then ' new App format
+                ElseIf columns(0).Equals("date") OrElse columns(0).Equals("account") Then ' new App format, or an account statement
                     Dim requiredColumns =
                             {"created_at", "settlement_date"}
                     For Each colhdr As String In columns
                         If Not String.IsNullOrEmpty(colhdr) Then
-                            cols.Add(colhdr, Array.IndexOf(columns, colhdr))
+                            cols(colhdr) = Array.IndexOf(columns, colhdr)
                         End If
                     Next
                     Dim dateCount As New Dictionary(Of Date, Integer)
 
                     While Not MyReader.EndOfData
                         columns = MyReader.ReadFields()
-                        Dim z = String.Format("{0} {1}", columns(cols("date")).Trim, columns(cols("time")).Trim).Trim
 
-                        If Date.TryParseExact(String.Format("{0} {1}", columns(cols("date")).Trim, columns(cols("time")).Trim).Trim,
+                        If cols.ContainsKey("time") AndAlso Date.TryParseExact(String.Format("{0} {1}", columns(cols("date")).Trim, columns(cols("time")).Trim).Trim,
                                               {"M/d/yyyy h:mm:ss tt"},
                                           Nothing, DateTimeStyles.None, lastDate) Then
 
@@ -199,9 +200,9 @@ Public Class Robinhood
                                 thisRow("Action") = columns(cols("action")).Trim
                                 thisRow("OAction") = columns(cols("action")).Trim
                                 thisRow("Memo") = columns(cols("details")).Trim
-                                ' Price times units plus fees. For example, 10.50 × 3 + 0.05 =
-                                ' 31.55.
-                                thisRow("Total") = (CDec(thisRow("Price")) * CDec(thisRow("Units"))) + CDec(thisRow("Fees"))
+                                ' Price times units plus fees, less fees for a sell. For example,
+                                ' a buy of 3 at 10.50 with 0.05 fees gives 31.55.
+                                thisRow("Total") = (CDec(thisRow("Price")) * CDec(thisRow("Units"))) + If(CStr(thisRow("Action")).ToLower.Contains("sell"), -CDec(thisRow("Fees")), CDec(thisRow("Fees")))
 
                                 tickerSymbol = columns(cols("symbol")).Trim
 

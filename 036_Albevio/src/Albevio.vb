@@ -121,9 +121,9 @@ Public Class Albevio
                             ' Each later row for the same fund overwrites the price and date. What
                             ' is kept is the last row in file order.
                             If prices.ContainsKey(currentRecord(Array.IndexOf(headers, "Fund Name")).Trim) Then
-                                prices(currentRecord(Array.IndexOf(headers, "Fund Name")).Trim) = Convert.ToDouble(CDec(newRecord("Price")))
+                                prices(currentRecord(Array.IndexOf(headers, "Fund Name")).Trim) = System.Convert.ToDouble(CDec(newRecord("Price")))
                             Else
-                                prices.Add(currentRecord(Array.IndexOf(headers, "Fund Name")).Trim, Convert.ToDouble(CDec(newRecord("Price"))))
+                                prices.Add(currentRecord(Array.IndexOf(headers, "Fund Name")).Trim, System.Convert.ToDouble(CDec(newRecord("Price"))))
                             End If
 
                             If pricedates.ContainsKey(currentRecord(Array.IndexOf(headers, "Fund Name")).Trim) Then
@@ -260,7 +260,8 @@ Public Class Albevio
                 ' full fund name, so it still matches the prices and pricedates keys.
                 request = "{" + String.Format("""{0}"": ""{1}""", "query", arg.Replace("Ret Opt", String.Empty).Trim) + "}"
 
-                Dim req = System.Net.WebRequest.Create("https://api.openfigi.com/v2/search")
+                ' The environment variable OPENFIGI_URL, when set, names another search address.
+                Dim req = System.Net.WebRequest.Create(If(Environment.GetEnvironmentVariable("OPENFIGI_URL"), "https://api.openfigi.com/v2/search"))
 
                 req.Method = "POST"
 

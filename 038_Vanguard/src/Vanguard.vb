@@ -559,7 +559,7 @@ othertable:
                             If symArray.Contains(CurrentFields(ColumnMap("Ticker")).Trim) OrElse
                                 stockName.Contains(CurrentFields(ColumnMap("Ticker")).Trim) Then
                                 sec = tickers.Where(Function(x) x.xTicker = CurrentFields(ColumnMap("Ticker")).Trim).Select(Function(x) x).FirstOrDefault
-                                If IsNothing(sec) Then
+                                If IsNothing(sec.xTicker) Then
                                     Dim stkRow As DataRow = stockTable.Rows.Cast(Of Object).Select(Function(x) CType(x, DataRow)).Where(Function(x) x("Ticker").Equals(CurrentFields(ColumnMap("Ticker")).Trim)).Select(Function(x) x).FirstOrDefault
                                     stkRow("Price") = Decimal.Parse(CurrentFields(ColumnMap("Price")).Trim, ci)
                                     stkRow("PriceDate") = dDate.ToShortDateString
@@ -567,6 +567,7 @@ othertable:
                                 Else
                                     sec.xPrice = Decimal.Parse(CurrentFields(ColumnMap("Price")).Trim, ci)
                                     sec.xPriceDate = CDate(dDate.ToShortDateString)
+                                    tickers(tickers.FindIndex(Function(x) x.xTicker = sec.xTicker)) = sec
                                 End If
                             Else
                                 ' The next generated CUSIP number is the highest existing
