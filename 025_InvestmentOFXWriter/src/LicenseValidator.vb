@@ -104,8 +104,8 @@ Public Class LicenseValidator
                 dirList.AddRange(Directory.GetDirectories(rmacPath, $"{My.Application.Info.AssemblyName.Replace(" ", "_")}*"))
             End If
 
-            For Each dir In dirList
-                itemList.Add(Directory.GetCreationTime(dir).ToOADate)
+            For Each dirPath In dirList
+                itemList.Add(Directory.GetCreationTime(dirPath).ToOADate)
             Next
         Catch ex As Exception
             LogMessage($"Error reading config directories: {ex.Message}", logCallback)

@@ -173,8 +173,8 @@ Class MyIP
                        "N/A", "NONE", "FFFFFFFFFF", "00000000-0000-0000-0000-000000000000",
                        "SYSTEM SERIAL NUMBER", "CHASSIS SERIAL NUMBER", "SERIAL NUMBER"}
 
-        For Each generic In generics
-            If clean.Contains(generic) Then
+        For Each genericSerial In generics
+            If clean.Contains(genericSerial) Then
                 Return True
             End If
         Next
