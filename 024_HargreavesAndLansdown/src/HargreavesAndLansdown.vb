@@ -243,7 +243,7 @@ Public Class HargreavesAndLansdown
                                                                 ' match a longer fund name.
                                                                 Dim stockDataRow As DataRow = stockTable.Rows.Cast(Of DataRow).Where(Function(x) CStr(x("Name")).Equals(FundName) OrElse CStr(x("Name")).StartsWith(FundName)).Select(Function(x) x).FirstOrDefault
                                                                 CurrentRow("Ticker") = CStr(stockDataRow("Ticker"))
-                                                                stockList.Add(New StockID With {.xCUSIP = Nothing, .xName = FundName, .xTicker = CStr(stockDataRow("Ticker")), .xPriceDate = CDate(CurrentRow("sDate")), .xPrice = If(Fields(ColumnIndexes("Price")).Trim.Equals("n/a"), 0, CDec(Fields(ColumnIndexes("Price")).Trim))})
+                                                                stockList.Add(New StockID With {.xCUSIP = Nothing, .xName = FundName, .xTicker = CStr(stockDataRow("Ticker")), .xPriceDate = CDate(CurrentRow("sDate")), .xPrice = If(Fields(ColumnIndexes("Price")).Trim.Equals("n/a"), 0, CDec(Fields(ColumnIndexes("Price")).Trim) / 100)})
                                                             Else
                                                                 CurrentRow("Ticker") = FundName
                                                                 If floating.Contains(CStr(CurrentRow("Ticker"))) Then
@@ -291,7 +291,7 @@ Public Class HargreavesAndLansdown
                                                                         stockAry.Where(Function(x) x.StartsWith(FundName)).Select(Function(x) x).ToArray.Count > 0 Then
                                                                         Dim stockDataRow As DataRow = stockTable.Rows.Cast(Of DataRow).Where(Function(x) CStr(x("Name")).Equals(FundName) OrElse CStr(x("Name")).StartsWith(FundName)).Select(Function(x) x).FirstOrDefault
                                                                         CurrentRow("Ticker") = stockDataRow("Ticker")
-                                                                        stockList.Add(New StockID With {.xCUSIP = Nothing, .xName = CStr(CurrentRow("Ticker")), .xTicker = CStr(stockDataRow("Ticker")), .xPriceDate = CDate(CurrentRow("sDate")), .xPrice = If(Fields(ColumnIndexes("Price")).Trim.Equals("n/a"), 0, CDec(Fields(ColumnIndexes("Price")).Trim))})
+                                                                        stockList.Add(New StockID With {.xCUSIP = Nothing, .xName = CStr(CurrentRow("Ticker")), .xTicker = CStr(stockDataRow("Ticker")), .xPriceDate = CDate(CurrentRow("sDate")), .xPrice = If(Fields(ColumnIndexes("Price")).Trim.Equals("n/a"), 0, CDec(Fields(ColumnIndexes("Price")).Trim) / 100)})
                                                                     Else
                                                                         CurrentRow("Ticker") = FundName
                                                                         If Not floating.Contains(CStr(CurrentRow("Ticker"))) Then
@@ -315,7 +315,7 @@ Public Class HargreavesAndLansdown
                                                                     CurrentRow("FITID") = Fields(ColumnIndexes("Action"))
                                                                     If stockAry.Contains(CStr(CurrentRow("Ticker"))) Then
                                                                         CurrentRow("Ticker") = stockTable.Rows.Cast(Of DataRow).Where(Function(x) CStr(x("Name")).Equals(CStr(CurrentRow("Ticker")))).Select(Function(x) CStr(x("Ticker"))).FirstOrDefault
-                                                                        stockList.Add(New StockID With {.xCUSIP = Nothing, .xName = CStr(CurrentRow("Ticker")), .xTicker = CStr(CurrentRow("Ticker")), .xPriceDate = CDate(CurrentRow("sDate")), .xPrice = If(Fields(ColumnIndexes("Price")).Trim.Equals("n/a"), 0, CDec(Fields(ColumnIndexes("Price")).Trim))})
+                                                                        stockList.Add(New StockID With {.xCUSIP = Nothing, .xName = CStr(CurrentRow("Ticker")), .xTicker = CStr(CurrentRow("Ticker")), .xPriceDate = CDate(CurrentRow("sDate")), .xPrice = If(Fields(ColumnIndexes("Price")).Trim.Equals("n/a"), 0, CDec(Fields(ColumnIndexes("Price")).Trim) / 100)})
                                                                     ElseIf Not floating.Contains(CStr(CurrentRow("Ticker"))) Then
                                                                         floating.Add(CStr(CurrentRow("Ticker")))
                                                                     End If

@@ -181,15 +181,16 @@ Public Class Robinhood
 
                             Try
                                 Dim tickerSymbol As String
-                                If dateCount.ContainsKey(lastDate) Then
-                                    dateCount(lastDate) += 1
+                                ' The counter is kept per day, as the ID holds only the day.
+                                If dateCount.ContainsKey(lastDate.Date) Then
+                                    dateCount(lastDate.Date) += 1
                                 Else
-                                    dateCount.Add(lastDate, 1)
+                                    dateCount.Add(lastDate.Date, 1)
                                 End If
                                 thisRow = retTable.NewRow
                                 thisRow("tDate") = lastDate
                                 thisRow("sDate") = lastDate
-                                thisRow("FITID") = $"FITID{Format(lastDate, "yyyyMMdd")}{dateCount(lastDate):000}"
+                                thisRow("FITID") = $"FITID{Format(lastDate, "yyyyMMdd")}{dateCount(lastDate.Date):000}"
 
                                 thisRow("Price") = columns(cols("price"))
                                 thisRow("Fees") = columns(cols("fees")).Trim

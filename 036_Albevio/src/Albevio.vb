@@ -11,6 +11,8 @@ Imports System.Windows.Forms
 ''' </summary>
 Public Class Albevio
     Implements IDynamic	'Implements interface for dynamically loaded utilities
+    ' Gettrans opens its own file dialog, so the program opens none before it.
+    Public ownDialog As Boolean = True
 
     ''' <summary>
     ''' Gets importer button
