@@ -99,6 +99,7 @@ Public Class Generic
                 Dim tradeDate As Date = Nothing
                 Dim settleDate As Date = Nothing
                 Dim hasHdr As Boolean = False
+                Dim dataRow As Boolean = False ' the row just read is data, not a header
                 Dim Headers() As String = {"Date", "Trade Date", "Settle Date", "Action", "Ticker", "Units", "Price", "Fees", "Total", "Memo", "ID", "Currency", "Rate"}
                 ' ISO code of the UI culture's region, e.g. "USD" for en-US.
                 Dim curCurr As String = New Globalization.RegionInfo(System.Threading.Thread.CurrentThread.CurrentUICulture.LCID).ISOCurrencySymbol
@@ -110,7 +111,7 @@ Public Class Generic
 
                         ' A row counts as the header only when at least six of its untrimmed
                         ' fields exactly match names in Headers.
-                        If curFields.Intersect(Headers).Count < 6 Then GoTo skip
+                        If curFields.Intersect(Headers).Count < 6 Then dataRow = True : GoTo skip
                         hasHdr = True
                         ' find column indexes 
                         Err.Clear()
@@ -135,8 +136,8 @@ Public Class Generic
                             Err("tDate") = Err("sDate")
                         End If
 skip:
-                        Do While Not tfp.EndOfData
-                            curFields = tfp.ReadFields
+                        Do While dataRow OrElse Not tfp.EndOfData
+                            If dataRow Then dataRow = False Else curFields = tfp.ReadFields
                             Try
                                 ' With no header found yet, a date in the second field means the
                                 ' fixed layout: trade date, settle date, then Action through Rate

@@ -1,0 +1,129 @@
+Imports System.IO
+Imports System.Threading
+
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
+''' <summary>
+''' Runs the program's main window (the default Form1, past its licence check) on one UI thread
+''' for every test, and answers the forms that open modally.
+''' </summary>
+Public Module Harness
+    Private ui As Thread
+    Private main As Form1
+    Private answer As Action(Of Form)
+    Private ReadOnly handled As New HashSet(Of Form)
+
+    ''' <summary>The repository's root folder.</summary>
+    Public ReadOnly Property Root As String
+        Get
+            Dim dir = AppDomain.CurrentDomain.BaseDirectory
+            Do Until File.Exists(Path.Combine(dir, "Directory.Build.props"))
+                dir = Path.GetDirectoryName(dir.TrimEnd(Path.DirectorySeparatorChar))
+            Loop
+            Return dir
+        End Get
+    End Property
+
+    ''' <summary>Where the build puts the scripts: the program's downloads folder.</summary>
+    Public ReadOnly Property Downloads As String
+        Get
+            Return Path.Combine(Root, "025_InvestmentOFXWriter", "src", "bin", "Debug", "net48", "downloads")
+        End Get
+    End Property
+
+    ''' <summary>The started main window; start-up's own dialog (the trial's License) is cancelled.</summary>
+    Public ReadOnly Property Program As Form1
+        Get
+            If ui Is Nothing Then
+                Dim started As New ManualResetEventSlim
+                ui = New Thread(Sub()
+                                    main = Investment_OFX_Writer.My.MyProject.Forms.Form1
+                                    Dim timer As New Windows.Forms.Timer With {.Interval = 100}
+                                    AddHandler timer.Tick, AddressOf Answer_Tick
+                                    timer.Start()
+                                    AddHandler main.Shown, Sub() started.Set()
+                                    Application.Run(main)
+                                End Sub) With {.IsBackground = True}
+                ui.SetApartmentState(ApartmentState.STA)
+                ui.Start()
+                started.Wait()
+                If Not SpinWait.SpinUntil(Function() CBool(main.Invoke(Function() main._initializationComplete AndAlso main.ToolStrip1.Enabled)), 60000) Then
+                    Throw New InvalidOperationException("The program did not open its script stack (run the tests with the console runner beside them, as the README says): " & CStr(main.Invoke(Function() main.TextBox1.Text)))
+                End If
+            End If
+            Return main
+        End Get
+    End Property
+
+    Private Sub Answer_Tick(sender As Object, e As EventArgs)
+        For Each f In Application.OpenForms.Cast(Of Form).ToList
+            If f Is main OrElse Not f.Visible OrElse Not handled.Add(f) Then Continue For
+            If answer Is Nothing Then f.Close() Else answer(f)
+        Next
+    End Sub
+
+    ''' <summary>Runs code on the UI thread; its exceptions come back to the test.</summary>
+    Public Sub OnUI(action As Action)
+        Program.Invoke(action)
+    End Sub
+
+    Public Function OnUI(Of T)(func As Func(Of T)) As T
+        Return CType(Program.Invoke(func), T)
+    End Function
+
+    ''' <summary>While action runs, each form that opens is handed to handler to answer.</summary>
+    Public Sub Answering(handler As Action(Of Form), action As Action)
+        answer = handler
+        Try
+            OnUI(action)
+        Finally
+            answer = Nothing
+        End Try
+    End Sub
+
+    ''' <summary>Clicks the form's button whose text (without its "&amp;") is text.</summary>
+    Public Sub Click(f As Form, text As String)
+        Dim all As New List(Of Control)
+        Dim pending As New Queue(Of Control)({f})
+        Do While pending.Count > 0
+            Dim c = pending.Dequeue()
+            all.Add(c)
+            For Each child As Control In c.Controls
+                pending.Enqueue(child)
+            Next
+        Loop
+        all.OfType(Of Button).First(Function(b) b.Text.Replace("&", "") = text).PerformClick()
+    End Sub
+
+    ''' <summary>Form1.LoadPlugins on the built script, and the button it put in the stack.</summary>
+    Public Function LoadScript(name As String) As ToolStripButton
+        Return OnUI(Function()
+                        Program.LoadPlugins(Path.Combine(Downloads, name & ".dll"), False)
+                        Return Program.ToolStrip1.Items.OfType(Of ToolStripButton).Last(Function(b) CStr(b.Tag).Replace(" ", "") = name)
+                    End Function)
+    End Function
+
+    ''' <summary>The import step after the file dialog, as the button's click runs it.</summary>
+    Public Function Import(button As ToolStripButton, fpath As String) As Boolean
+        Return OnUI(Function() Program.ImportFile(button, fpath))
+    End Function
+
+    ''' <summary>Empties the grid, the securities and the maps.</summary>
+    Public Sub Clear()
+        OnUI(Sub()
+                 SerializedTables.PayLoad.Clear()
+                 SerializedTables.PayLoad.DefaultView.Sort = String.Empty
+                 SerializedTables.StockTable.Clear()
+                 SerializedTables.MapsDictionary.Clear()
+             End Sub)
+    End Sub
+
+    ''' <summary>A file of the given lines in a fresh temporary folder.</summary>
+    Public Function TempFile(name As String, ParamArray lines As String()) As String
+        Dim dir = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName())
+        Directory.CreateDirectory(dir)
+        Dim fpath = Path.Combine(dir, name)
+        File.WriteAllLines(fpath, lines)
+        Return fpath
+    End Function
+End Module

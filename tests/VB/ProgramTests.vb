@@ -1,0 +1,39 @@
+''' <summary>
+''' The program's start: its licence check (a new machine is in its trial) and its script stack.
+''' </summary>
+Public Class ProgramTests
+    <Fact>
+    Public Sub StartsInTheTrialWithTheScriptStackOpen()
+        Dim log = OnUI(Function() Program.TextBox1.Text)
+        Assert.Matches("Trial: \d+ days remaining", log)
+        Assert.True(OnUI(Function() Program.ToolStrip1.Enabled))
+        Dim result = LicenseValidator.ValidateLicense()
+        Assert.Equal(LicenseValidator.ValidationResult.TrialActive, result.Result)
+        Assert.InRange(result.DaysRemaining, 1, 30)
+    End Sub
+
+    <Fact>
+    Public Sub LoadPluginsPutsTheScriptsButtonInTheStack()
+        Dim bt = LoadScript("Generic")
+        Assert.Equal("Generic", bt.Tag)
+        Assert.StartsWith("Generic, Version=", bt.Text)
+        Assert.True(bt.Available)
+        ' Loading it again replaces the button.
+        LoadScript("Generic")
+        Assert.Equal(1, OnUI(Function() Program.ToolStrip1.Items.OfType(Of ToolStripButton).Count(Function(b) CStr(b.Tag) = "Generic")))
+    End Sub
+
+    <Fact>
+    Public Sub GenericReadsAHeaderlessFileFromItsFirstRow()
+        Clear()
+        Dim csv = TempFile("generic.csv",
+                           "01/02/2024,01/04/2024,Stock - Buy,ABC,10,5.00,1.00,51.00,First row",
+                           "01/03/2024,01/05/2024,Stock - Sell,ABC,4,6.00,1.00,23.00,Second row")
+        Assert.True(Import(LoadScript("Generic"), csv))
+        Dim rows = SerializedTables.PayLoad.Rows.Cast(Of DataRow).ToList
+        Assert.Equal({"First row", "Second row"}, rows.Select(Function(r) CStr(r("Memo"))))
+        Assert.Equal({"FITID20240102001", "FITID20240103001"}, rows.Select(Function(r) CStr(r("FITID"))))
+        Assert.Equal(51D, CDec(rows(0)("Total")))
+        Assert.Equal("ABC", SerializedTables.StockTable.Rows(0)("Ticker"))
+    End Sub
+End Class
