@@ -1,0 +1,87 @@
+Imports System.Threading
+Imports System.Windows.Forms
+
+''' <summary>
+''' Importing through the script stack into the transactions' grid, and the grid's own jobs.
+''' </summary>
+Public Class GridTests
+    Private Shared Function Rows() As List(Of DataRow)
+        Return SerializedTables.PayLoad.Rows.Cast(Of DataRow).ToList
+    End Function
+
+    Private Shared Function GenericFile(ParamArray lines As String()) As String
+        Return TempFile("generic.csv", {"Trade Date,Settle Date,Action,Ticker,Units,Price,Fees,Total,Memo"}.Concat(lines).ToArray)
+    End Function
+
+    <Fact>
+    Public Sub ImportMapsActionsAndAddsSecuritiesAndCodes()
+        Clear()
+        Dim bt = LoadScript("Generic")
+        Import(bt, GenericFile("01/02/2024,01/04/2024,BOUGHT,ABC,10,5.00,1.00,51.00,Bought ABC",
+                               "01/02/2024,01/04/2024,Stock - Sell,XYZ,2,7.00,1.00,13.00,Sold XYZ"))
+        Assert.True(bt.Checked)
+        Dim map = OnUI(Function() Program.MapsTables("Generic"))
+        Assert.Equal("", map.Select("OAction = 'BOUGHT'")(0)(1))
+        Assert.Equal("Stock - Sell", map.Select("OAction = 'Stock - Sell'")(0)(1))
+        Assert.Equal({"ABC", "XYZ"}, SerializedTables.StockTable.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("Ticker"))).OrderBy(Function(t) t))
+        ' Once the code is mapped, the next file's rows of that code take the program's action.
+        map.Select("OAction = 'BOUGHT'")(0)(1) = "Stock - Buy"
+        Import(bt, GenericFile("01/03/2024,01/05/2024,BOUGHT,ABC,1,5.00,0.00,5.00,Again"))
+        Assert.Equal("Stock - Buy", Rows.Last()("Action"))
+        Assert.Equal("BOUGHT", Rows.First()("Action"))
+        ' The drop-downs: the action, its Option values (BUYTYPE) and the sub-accounts.
+        SpinWait.SpinUntil(Function() OnUI(Function() TypeOf Program.DataGridView1.Rows(2).Cells("Option") Is DataGridViewComboBoxCell), 10000)
+        OnUI(Sub()
+                 Dim row = Program.DataGridView1.Rows(2)
+                 Assert.IsType(Of DataGridViewComboBoxCell)(row.Cells("Action"))
+                 Assert.Equal({"BUY", "BUYTOCOVER"}, DirectCast(row.Cells("Option"), DataGridViewComboBoxCell).Items.Cast(Of String))
+                 Assert.Equal("BUY", row.Cells("Option").Value)
+                 Assert.Equal("CASH", row.Cells("SecAcc").Value)
+                 Assert.IsNotType(Of DataGridViewComboBoxCell)(Program.DataGridView1.Rows(0).Cells("Action"))
+             End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub TotalsAreFlaggedRedOrYellow()
+        Clear()
+        Import(LoadScript("Generic"), GenericFile("01/02/2024,01/02/2024,Stock - Buy,ABC,10,5.00,1.00,51.00,exact",
+                                                  "01/02/2024,01/02/2024,Stock - Buy,ABC,10,5.00,1.00,51.20,rounding",
+                                                  "01/02/2024,01/02/2024,Stock - Sell,ABC,10,5.00,1.00,51.00,wrong",
+                                                  "01/02/2024,01/02/2024,Cash Deposit,,0,0,0,99.00,unchecked"))
+        OnUI(Sub()
+                 Dim cells = Program.DataGridView1.Rows.Cast(Of DataGridViewRow).Select(Function(r) r.Cells("Total")).ToList
+                 Assert.Equal({Color.Empty, Color.Yellow, Color.Red, Color.Empty}, cells.Select(Function(c) c.Style.BackColor))
+                 Assert.Contains("51.00", cells(1).ErrorText)
+                 Assert.Contains("49.00", cells(2).ErrorText)
+                 Assert.Equal("", cells(3).ErrorText)
+             End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub UndoAndRedoAnImport()
+        Clear()
+        Dim bt = LoadScript("Generic")
+        Import(bt, GenericFile("01/02/2024,01/02/2024,Stock - Buy,ABC,10,5.00,1.00,51.00,first"))
+        Import(bt, GenericFile("01/03/2024,01/03/2024,Stock - Buy,ABC,1,5.00,0.00,5.00,second"))
+        Dim press = Sub(key As Keys) OnUI(Sub() Program.GetType.GetMethod("Form1_KeyDown", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(Program, {Program, New KeyEventArgs(Keys.Control Or key)}))
+        press(Keys.Z)
+        Assert.Equal({"first"}, Rows.Select(Function(r) CStr(r("Memo"))))
+        press(Keys.Y)
+        Assert.Equal({"first", "second"}, Rows.Select(Function(r) CStr(r("Memo"))))
+    End Sub
+
+    <Fact>
+    Public Sub TheGridIsSavedAndComesBackAtTheNextStart()
+        Clear()
+        Import(LoadScript("Generic"), GenericFile("01/02/2024,01/02/2024,Stock - Buy,ABC,10,5.00,1.00,51.00,kept"))
+        OnUI(Sub()
+                 Investment_OFX_Writer.My.MySettings.Default.Save()
+                 SerializedTables.ReloadFromSettings()
+                 Program.DataGridView1.DataSource = SerializedTables.PayLoad
+             End Sub)
+        Assert.Equal("kept", Rows.Single()("Memo"))
+        Assert.Equal(51D, CDec(Rows.Single()("Total")))
+        Assert.Equal("ABC", SerializedTables.StockTable.Rows(0)("Ticker"))
+        Assert.True(OnUI(Function() Program.MapsTables.ContainsKey("Generic")))
+    End Sub
+End Class
