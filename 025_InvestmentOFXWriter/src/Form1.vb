@@ -378,9 +378,10 @@ Public Class Form1
     End Sub
 
     ''' <summary>
-    ''' A chosen account brings back its Broker ID and Currency; changing them remembers them.
+    ''' A chosen account brings back its Broker ID and Currency; editing them, or writing a file,
+    ''' remembers them.
     ''' </summary>
-    Private Sub AccountIDBox_TextChanged(sender As Object, e As EventArgs) Handles AccountIDBox.TextChanged
+    Private Sub AccountIDBox_TextChanged(sender As Object, e As EventArgs) Handles AccountIDBox.TextChanged, AccountIDBox.SelectedIndexChanged
         Dim account As Dictionary(Of String, String) = Nothing
         If SerializedTables.AccountsDictionary.TryGetValue(AccountIDBox.Text, account) Then
             BrokerIDBox.Text = account("BrokerID")
@@ -388,7 +389,7 @@ Public Class Form1
         End If
     End Sub
 
-    Private Sub RememberAccount(sender As Object, e As EventArgs) Handles BrokerIDBox.TextChanged, CurrencyBox.TextChanged
+    Private Sub RememberAccount(sender As Object, e As EventArgs) Handles BrokerIDBox.Validated, CurrencyBox.Validated
         If String.IsNullOrEmpty(AccountIDBox.Text) Then Exit Sub
         If Not AccountIDBox.Items.Contains(AccountIDBox.Text) Then AccountIDBox.Items.Add(AccountIDBox.Text)
         SerializedTables.AccountsDictionary(AccountIDBox.Text) = New Dictionary(Of String, String) From {{"BrokerID", BrokerIDBox.Text}, {"Currency", CurrencyBox.Text}}

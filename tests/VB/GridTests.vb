@@ -74,11 +74,7 @@ Public Class GridTests
     Public Sub TheGridIsSavedAndComesBackAtTheNextStart()
         Clear()
         Import(LoadScript("Generic"), GenericFile("01/02/2024,01/02/2024,Stock - Buy,ABC,10,5.00,1.00,51.00,kept"))
-        OnUI(Sub()
-                 Investment_OFX_Writer.My.MySettings.Default.Save()
-                 SerializedTables.ReloadFromSettings()
-                 Program.DataGridView1.DataSource = SerializedTables.PayLoad
-             End Sub)
+        Restart()
         Assert.Equal("kept", Rows.Single()("Memo"))
         Assert.Equal(51D, CDec(Rows.Single()("Total")))
         Assert.Equal("ABC", SerializedTables.StockTable.Rows(0)("Ticker"))

@@ -118,6 +118,15 @@ Public Module Harness
              End Sub)
     End Sub
 
+    ''' <summary>What a restart does to the tables: saved with the settings, read back, bound again.</summary>
+    Public Sub Restart()
+        OnUI(Sub()
+                 Investment_OFX_Writer.My.MySettings.Default.Save()
+                 SerializedTables.ReloadFromSettings()
+                 Program.DataGridView1.DataSource = SerializedTables.PayLoad
+             End Sub)
+    End Sub
+
     ''' <summary>A file of the given lines in a fresh temporary folder.</summary>
     Public Function TempFile(name As String, ParamArray lines As String()) As String
         Dim dir = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName())
