@@ -311,7 +311,8 @@ Public Class TelvaTra : Implements IDynamic
                 ' The body has the form {"query": "<name>"}. The name is inserted without
                 ' escaping.
                 json_str = "{" & String.Format("""{0}"": ""{1}""", "query", str_query) & "}"
-                Dim url As Net.WebRequest = WebRequest.Create("https://api.openfigi.com/v2/search")
+                ' The environment variable OPENFIGI_URL, when set, names another search address.
+                Dim url As Net.WebRequest = WebRequest.Create(If(Environment.GetEnvironmentVariable("OPENFIGI_URL"), "https://api.openfigi.com/v2/search"))
                 url.Method = "POST"
                 url.ContentType = "text/json"
                 url.Headers.Add("X-OPENFIGI-APIKEY", "YOUR-OPENFIGI-API-KEY")

@@ -4,8 +4,8 @@ Imports System.Runtime.Serialization.Json
 Imports System.Text
 
 Public Class MorganStanley
-  Implements MyUtilityLib.IDynamic
-  Public Function GetButton(ByVal btName As String) As System.Windows.Forms.ToolStripButton Implements MyUtilityLib.IDynamic.GetButton
+  Implements IDynamic
+  Public Function GetButton(ByVal btName As String) As System.Windows.Forms.ToolStripButton Implements IDynamic.GetButton
     ' The fixed 140x40 size holds only because AutoSize is off. Only the image is shown, so btName
     ' is not visible.
     Return New Windows.Forms.ToolStripButton With {
@@ -83,10 +83,10 @@ Public Class MorganStanley
         Dim sDate As Date
         stRow("sDate") = If(Date.TryParseExact(rw(1), "M/d/yyyy", Nothing, Globalization.DateTimeStyles.None, sDate), sDate, stRow("tDate"))
         stRow("FITID") = $"FITID{Format(CDate(stRow("tDate").ToString), "yyyyMMdd")}{dateCounter(tDate.ToShortDateString):000}"
-        ' A five-character symbol ending in X gets "_X" appended to the activity, giving it a
-        ' separate Action value.
+        ' A five-character symbol ending in X gets "_X" appended to the source activity (OAction)
+        ' and is mapped by GetAction as a bond.
         stBond = If(Not IsDBNull(rw(6)) AndAlso rw(6).Trim.Length = 5 AndAlso rw(6).Trim.EndsWith("X", StringComparison.OrdinalIgnoreCase), "_X", String.Empty)
-        stRow("Action") = $"{rw(2)}{stBond}"
+        stRow("Action") = GetAction($"{rw(2)}", stBond <> String.Empty)
         stRow("OAction") = $"{rw(2)}{stBond}"
         If Not IsDBNull(rw(6)) Then stRow("Ticker") = rw(6).Trim
         ' Zero quantity or price leaves the column null. An empty cell makes Double.Parse throw,
@@ -285,7 +285,7 @@ Public Class MorganStanley
   ''' The fpath argument is replaced by the dialog choice. retTable is cleared only after the user
   ''' confirms, and Cancel leaves it untouched.
   ''' </summary>
-  Public Function Gettrans(fpath As String, retTable As DataTable, stockTable As DataTable, tBox As TextBox) As Boolean Implements MyUtilityLib.IDynamic.Gettrans
+  Public Function Gettrans(fpath As String, retTable As DataTable, stockTable As DataTable, tBox As TextBox) As Boolean Implements IDynamic.Gettrans
     tBox.Clear()
     Dim stockList As New List(Of StockID)
     Dim errList As New StringBuilder
@@ -361,7 +361,7 @@ Public Class MorganStanley
         stRow("sDate") = If(Date.TryParseExact(CStr(rw(1)), "M/d/yyyy", Nothing, Globalization.DateTimeStyles.None, sDate), sDate, stRow("tDate"))
         stRow("FITID") = $"FITID{Format(CDate(stRow("tDate").ToString), "yyyyMMdd")}{dateCounter(tDate.ToShortDateString):000}"
         stBond = If(Not IsDBNull(rw(6)) AndAlso CStr(rw(6)).Trim.Length = 5 AndAlso CStr(rw(6)).Trim.EndsWith("X", StringComparison.OrdinalIgnoreCase), "_X", String.Empty)
-        stRow("Action") = $"{rw(2)}{stBond}"
+        stRow("Action") = GetAction($"{rw(2)}", stBond <> String.Empty)
         stRow("OAction") = $"{rw(2)}{stBond}"
         If Not IsDBNull(rw(6)) Then stRow("Ticker") = rw(6).Trim
         If Not IsDBNull(rw(10)) AndAlso Double.Parse(CStr(rw(10))) <> 0 Then stRow("Units") = Double.Parse(CStr(rw(10)))

@@ -17,8 +17,8 @@ Public Class Pershing
     ''' </summary>
     Private ReadOnly limit_32 As New Regex(".{0,32}")
     ''' <summary>
-    ''' Maps an ISO currency code to a culture for number parsing. It is filled by GetCurrencies and
-    ''' cleared after each import.
+    ''' Maps an ISO currency code to a culture. It is filled by GetCurrencies and cleared after each
+    ''' import; numbers are parsed en-US whatever the currency.
     ''' </summary>
     Private ReadOnly currencyCulture As New Dictionary(Of String, CultureInfo)
     '¯\_(ツ)_/¯ trial and error to find out the needed format in regards to differences between Pershing platfrom formats and codes
@@ -120,10 +120,9 @@ Public Class Pershing
             End If
         Catch ex As Exception
         End Try
-        ' currencyCulture is filled only by GetCurrencies, which runs only when the currency
-        ' dialog is shown, and it is cleared at the end of every import. So for an account whose
-        ' currency is already remembered, or when symbol is empty, numbers are parsed with en-US.
-        Dim currentCulture As CultureInfo = If(currencyCulture.ContainsKey(symbol), currencyCulture(symbol), New CultureInfo("en-US"))
+        ' Pershing's numbers are en-US whatever the account's currency, on the first import of an
+        ' account as on later ones.
+        Dim currentCulture As CultureInfo = New CultureInfo("en-US")
         Dim dStockList As List(Of StockID) = New List(Of StockID)
         Dim ErrorBuilder As StringBuilder = New StringBuilder
         Dim eCountDict As Dictionary(Of String, Integer) = New Dictionary(Of String, Integer)
@@ -565,7 +564,7 @@ Public Class Pershing
         Catch ex As Exception
         End Try
         tBox.Tag = $"AC:{acid}"
-        Dim currentCulture As CultureInfo = If(currencyCulture.ContainsKey(symbol), currencyCulture(symbol), New CultureInfo("en-US"))
+        Dim currentCulture As CultureInfo = New CultureInfo("en-US")
 
         Dim hIDX As New Dictionary(Of String, Integer)
 
@@ -781,7 +780,7 @@ Public Class Pershing
                     rowNew = retTable.NewRow()
                     rowNew.Item("tDate") = tDate.ToShortDateString
                     If hIDX.ContainsKey("Settlement Date") AndAlso
-                        Not String.IsNullOrEmpty(oleRowI(hIDX("Settlement Date"))) AndAlso
+                        Not IsDBNull(oleRowI(hIDX("Settlement Date"))) AndAlso
                         Date.TryParseExact(oleRowI(hIDX("Settlement Date")), {"MMM d, yyyy", "MMM dd, yyyy"}, Nothing, DateTimeStyles.None, sDate) Then
                         rowNew.Item("sDate") = sDate.ToShortDateString()
                     Else
@@ -906,8 +905,7 @@ Public Class Pershing
             If Not isoSymbols.Contains(region.ISOCurrencySymbol) Then
                 isoSymbols.Add(region.ISOCurrencySymbol)
             End If
-            ' The first culture seen for a currency code is the one used to parse numbers in that
-            ' currency.
+            ' The first culture seen for a currency code is kept for it.
             If Not currencyCulture.ContainsKey(region.ISOCurrencySymbol) Then
                 currencyCulture.Add(region.ISOCurrencySymbol, ci)
             End If
