@@ -21,6 +21,7 @@ namespace Tests.CS
         static Thread ui;
         static Form1 main;
         static Action<Form> answer;
+        static Exception failure;
         static readonly HashSet<Form> handled = new HashSet<Form>();
 
         /// <summary>The repository's root folder.</summary>
@@ -70,7 +71,18 @@ namespace Tests.CS
             foreach (var f in Application.OpenForms.Cast<Form>().ToList())
             {
                 if (f == main || !f.Visible || !handled.Add(f)) continue;
-                if (answer == null) f.Close(); else answer(f);
+                // Answered from the message loop, so a dialog the answer opens gets its own turn.
+                var handler = answer;
+                f.BeginInvoke(new Action(() =>
+                {
+                    try { if (handler == null) f.Close(); else handler(f); }
+                    catch (Exception ex)
+                    {
+                        // A handler that fails closes the form, so the test reports it instead of waiting.
+                        failure = ex;
+                        f.Close();
+                    }
+                }));
             }
         }
 
@@ -82,9 +94,12 @@ namespace Tests.CS
         /// <summary>While action runs, each form that opens is handed to handler to answer.</summary>
         public static void Answering(Action<Form> handler, Action action)
         {
+            var started = Program;
             answer = handler;
+            failure = null;
             try { OnUI(action); }
             finally { answer = null; }
+            if (failure != null) throw new InvalidOperationException("A dialog's answer failed.", failure);
         }
 
         /// <summary>Clicks the form's button whose text (without its "&amp;") is text.</summary>

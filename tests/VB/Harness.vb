@@ -11,6 +11,7 @@ Public Module Harness
     Private ui As Thread
     Private main As Form1
     Private answer As Action(Of Form)
+    Private failure As Exception
     Private ReadOnly handled As New HashSet(Of Form)
 
     ''' <summary>The repository's root folder.</summary>
@@ -58,7 +59,17 @@ Public Module Harness
     Private Sub Answer_Tick(sender As Object, e As EventArgs)
         For Each f In Application.OpenForms.Cast(Of Form).ToList
             If f Is main OrElse Not f.Visible OrElse Not handled.Add(f) Then Continue For
-            If answer Is Nothing Then f.Close() Else answer(f)
+            ' Answered from the message loop, so a dialog the answer opens gets its own turn.
+            Dim handler = answer
+            f.BeginInvoke(Sub()
+                              Try
+                                  If handler Is Nothing Then f.Close() Else handler(f)
+                              Catch ex As Exception
+                                  ' A handler that fails closes the form, so the test reports it instead of waiting.
+                                  failure = ex
+                                  f.Close()
+                              End Try
+                          End Sub)
         Next
     End Sub
 
@@ -73,12 +84,15 @@ Public Module Harness
 
     ''' <summary>While action runs, each form that opens is handed to handler to answer.</summary>
     Public Sub Answering(handler As Action(Of Form), action As Action)
+        Dim started = Program
         answer = handler
+        failure = Nothing
         Try
             OnUI(action)
         Finally
             answer = Nothing
         End Try
+        If failure IsNot Nothing Then Throw New InvalidOperationException("A dialog's answer failed.", failure)
     End Sub
 
     ''' <summary>Clicks the form's button whose text (without its "&amp;") is text.</summary>
@@ -93,6 +107,19 @@ Public Module Harness
             Next
         Loop
         all.OfType(Of Button).First(Function(b) b.Text.Replace("&", "") = text).PerformClick()
+    End Sub
+
+    ''' <summary>Answers a file dialog's form with the file's full path.</summary>
+    Public Sub ChooseFile(f As Form, fpath As String)
+        Dim pending As New Queue(Of Control)({f})
+        Do While pending.Count > 0
+            Dim c = pending.Dequeue()
+            If TypeOf c Is ComboBox AndAlso DirectCast(c, ComboBox).DropDownStyle = ComboBoxStyle.DropDown Then c.Text = fpath
+            For Each child As Control In c.Controls
+                pending.Enqueue(child)
+            Next
+        Loop
+        Click(f, If(f.Text.StartsWith("Save") OrElse f.Text.Contains("Export"), "Save", "Open"))
     End Sub
 
     ''' <summary>Form1.LoadPlugins on the built script, and the button it put in the stack.</summary>

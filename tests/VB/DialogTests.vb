@@ -1,0 +1,84 @@
+Imports System.Threading
+Imports System.Windows.Forms
+
+''' <summary>
+''' The top menu's dialogs, run through their own handlers against the program's tables.
+''' </summary>
+Public Class DialogTests
+    Private Shared Sub ImportABC()
+        Clear()
+        Import(LoadScript("Generic"), TempFile("rows.csv", "Trade Date,Settle Date,Action,Ticker,Units,Price,Fees,Total,Memo",
+                                               "01/02/2024,01/04/2024,BOUGHT,ABC,10,5.00,1.00,51.00,one",
+                                               "01/03/2024,01/04/2024,BOUGHT,ABC,1,5.00,0.00,5.00,two"))
+    End Sub
+
+    Private Shared Sub Press(f As Form, key As Keys)
+        f.GetType.GetMethod("OnKeyDown", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(f, {New KeyEventArgs(key)})
+    End Sub
+
+    <Fact>
+    Public Sub AnActionMapChangeReachesTheGridRowsOfThatCode()
+        ImportABC()
+        Answering(Sub(f)
+                      If TypeOf f Is Actions Then
+                          Dim grid = DirectCast(f, Actions).DataGridView1
+                          grid.Rows.Cast(Of DataGridViewRow).Single(Function(r) CStr(r.Cells(0).Value) = "BOUGHT").Cells(1).Value = "Stock - Buy"
+                          Click(f, "OK")
+                      End If
+                  End Sub, Sub() Program.ActionMapToolStripMenuItem.PerformClick())
+        Assert.All(SerializedTables.PayLoad.Rows.Cast(Of DataRow), Sub(r) Assert.Equal("Stock - Buy", r("Action")))
+        Assert.Equal("Stock - Buy", OnUI(Function() Program.MapsTables("Generic").Select("OAction = 'BOUGHT'")(0)(1)))
+    End Sub
+
+    <Fact>
+    Public Sub ASecuritiesCsvAddsAndUpdatesRows()
+        ImportABC()
+        Dim csv = TempFile("stocks.csv", """Ticker"",""Name"",""CUSIP""", "ABC,ABC Corp,000000ABC,12.5", "NEW,New Co,000000NEW,3")
+        Dim result As String = Nothing
+        Answering(Sub(f)
+                      If TypeOf f Is Stocks Then
+                          Click(f, "Import Stocks")
+                          Click(f, "OK")
+                      ElseIf f.Text.Contains("Stocks' CSV") Then
+                          ChooseFile(f, csv)
+                      Else
+                          result = f.Text
+                          Click(f, "OK")
+                      End If
+                  End Sub, Sub() Program.SecurityDetailsToolStripMenuItem.PerformClick())
+        Assert.Equal("Imported Stocks result.", result)
+        Dim abc = SerializedTables.StockTable.Select("Ticker = 'ABC'").Single
+        Assert.Equal("ABC Corp", abc("Name"))
+        Assert.Equal(12.5D, CDec(abc("Price")))
+        Assert.Equal("New Co", SerializedTables.StockTable.Select("Ticker = 'NEW'").Single()("Name"))
+    End Sub
+
+    <Fact>
+    Public Sub APurgeIsRefusedWhileTheGridUsesASecurity()
+        ImportABC()
+        Dim refusal As String = Nothing
+        Answering(Sub(f)
+                      If TypeOf f Is Stocks Then
+                          Press(f, Keys.F4)
+                          Click(f, "OK")
+                      Else
+                          refusal = f.Text
+                          Click(f, "OK")
+                      End If
+                  End Sub, Sub() Program.SecurityDetailsToolStripMenuItem.PerformClick())
+        Assert.Equal("Error purging securities.", refusal)
+        Assert.Single(SerializedTables.StockTable.Rows)
+    End Sub
+
+    <Fact>
+    Public Sub HelpShowsTheHelpTextWithItsHeadingsStyled()
+        Dim bold As Boolean
+        Answering(Sub(f)
+                      Dim box = DirectCast(f, Investment_OFX_Writer.Help).RichTextBox1
+                      box.Find("3. The File Settings", RichTextBoxFinds.MatchCase)
+                      bold = box.SelectionFont.Bold
+                      f.Close()
+                  End Sub, Sub() Program.HelpToolStripMenuItem.PerformClick())
+        Assert.True(bold)
+    End Sub
+End Class
