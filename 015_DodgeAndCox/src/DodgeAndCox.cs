@@ -82,11 +82,11 @@ namespace DodgeAndCox
                                 dr["Price"] = decimal.Parse(fields[4].Trim().Substring(1), NumberStyles.Any);
                                 dr["Units"] = decimal.Parse(fields[5].Trim(), NumberStyles.Any);
 
-                                // Rows are counted per settlement date. The ID is the trade date
-                                // as yyyyMMdd followed by that count in three digits, so a third
-                                // row with the same settlement date ends in 003.
-                                if (dDateFitid.ContainsKey(d)) dDateFitid[d] += 1; else dDateFitid.Add(d, 1);
-                                dr["FITID"] = "FITID" + Strings.Format(Conversions.ToDate(dr["tDate"].ToString()), "yyyyMMdd") + dDateFitid[d].ToString("000");
+                                // Rows are counted per trade date. The ID is the trade date as
+                                // yyyyMMdd followed by that count in three digits, so a third row
+                                // with the same trade date ends in 003.
+                                DateTime t = (DateTime)dr["tDate"]; if (dDateFitid.ContainsKey(t)) dDateFitid[t] += 1; else dDateFitid.Add(t, 1);
+                                dr["FITID"] = "FITID" + Strings.Format(Conversions.ToDate(dr["tDate"].ToString()), "yyyyMMdd") + dDateFitid[t].ToString("000");
 
                                 if (fields[2].Contains("-"))
                                 {

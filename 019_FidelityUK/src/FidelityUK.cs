@@ -133,12 +133,12 @@ namespace FidelityUK
                                     '-'
                                 });
                                 dataRow["OAction"] = RuntimeHelpers.GetObjectValue(dataRow["Action"]);
-                                // In this layout holdingName is never set, so new securities are
-                                // added with a null name.
+                                // In this layout the security's name is the row's Investments
+                                // value.
                                 if (this.UpdateStock(stockTable, new object[]
                                 {
                                     Conversions.ToString(dataRow["Ticker"]),
-                                    holdingName,
+                                    holdingName = fields[columns["Investments"]].Trim(),
                                     Conversions.ToDecimal(dataRow["Price"]),
                                     orderDate
                                 }))

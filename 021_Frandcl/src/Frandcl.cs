@@ -141,13 +141,12 @@ namespace Frandcl
                             row["Ticker"] = sTicker;
                             row["OAction"] = row["Action"];
 
-                            // The charge is 0.8% of Total times Units again, so 250 x 100 x 0.008
-                            // = 200.
+                            // The charge is 0.8% of Total, so 250 x 0.008 = 2.
                             dCharge = decimal.Parse(row["Total"].ToString(),ci) *
-                                      Conversions.ToDecimal(row["Units"]) * decimal.Parse("0.008",ci);
+                                      decimal.Parse("0.008",ci);
                             // For a sale the charge is added back before dividing by units; for
-                            // other actions it is subtracted, for example (250 - 200) / 100 =
-                            // 0.50.
+                            // other actions it is subtracted, for example (250 - 2) / 100 =
+                            // 2.48.
                             if (Conversions.ToString(row["Action"]).Equals("Sold"))
                             {
                                 row["Price"] = (Conversions.ToDecimal(row["Total"]) + dCharge) /
