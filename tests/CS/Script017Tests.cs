@@ -13,18 +13,15 @@ namespace Tests.CS
         [Fact]
         public void ReadsTheLayoutWithAccountColumns()
         {
-            Harness.Clear();
-            var csv = Harness.TempFile("fitek.csv", "Transactions", Head,
+            var rows = BrokerCsv.Import("FITEK", "Transactions", Head,
                 "5/7/2024,912828XX1,Dividend,A-100,\"Smith, J\",ABC: Alpha Bond Corp Dividend paid,12.50,0.00",
                 "5/7/2024,,Cash Disbursement,A-100,\"Smith, J\",Monthly payment,-100.00,0.00",
                 "5/8/2024,,Unknown Thing,A-100,\"Smith, J\",Other,1.00,0.00",
                 "Total,,,,,,13.50,");
-            Harness.Import(Harness.LoadScript("FITEK"), csv);
-            var rows = Harness.Rows;
-            Assert.Equal(new[] { "Stock - DIV Income", "Cash Withdrawal", "Not Applicable" }, rows.Select(r => (string)r["Action"]));
-            Assert.Equal(new object[] { "ABC", System.DBNull.Value, System.DBNull.Value }, rows.Select(r => r["Ticker"]));
-            Assert.Equal(new[] { 12.5m, -100m, 1m }, rows.Select(r => (decimal)r["Total"]));
-            Assert.Equal(new[] { "FITID202405071.000", "FITID202405072.000", "FITID202405081.000" }, rows.Select(r => (string)r["FITID"]));
+            Assert.Equal(new[] { "Stock - DIV Income", "Cash Withdrawal", "Not Applicable" }, rows.Col<string>("Action"));
+            Assert.Equal(new object[] { "ABC", System.DBNull.Value, System.DBNull.Value }, rows.Col<object>("Ticker"));
+            Assert.Equal(new[] { 12.5m, -100m, 1m }, rows.Col<decimal>("Total"));
+            Assert.Equal(new[] { "FITID202405071.000", "FITID202405072.000", "FITID202405081.000" }, rows.Col<string>("FITID"));
             var stock = SerializedTables.StockTable.Rows.Cast<DataRow>().Single();
             Assert.Equal(new object[] { "ABC", "Alpha Bond Corp", "912828XX1" }, new[] { stock["Ticker"], stock["Name"], stock["CUSIP"] });
         }
@@ -32,12 +29,10 @@ namespace Tests.CS
         [Fact]
         public void ARowWithoutANumberForIncomeIsLoggedAndLeftOut()
         {
-            Harness.Clear();
-            var csv = Harness.TempFile("fitek.csv", Head,
+            var rows = BrokerCsv.Import("FITEK", Head,
                 "5/7/2024,,Interest,A-100,J,Interest paid,n/a,0.00",
                 "5/8/2024,,Interest,A-100,J,Interest paid,2.00,0.00");
-            Harness.Import(Harness.LoadScript("FITEK"), csv);
-            Assert.Equal(new[] { "FITID202405081.000" }, Harness.Rows.Select(r => (string)r["FITID"]));
+            Assert.Equal(new[] { "FITID202405081.000" }, rows.Col<string>("FITID"));
             Assert.Contains("Input string was not in a correct format", Harness.OnUI(() => Harness.Program.TextBox1.Text));
         }
     }

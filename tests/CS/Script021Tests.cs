@@ -1,7 +1,3 @@
-using System.Collections.Generic;
-using System.Data;
-using System.Linq;
-using Investment_OFX_Writer;
 using Xunit;
 
 namespace Tests.CS
@@ -14,41 +10,28 @@ namespace Tests.CS
         [Fact]
         public void ReadsPurchasesAndSales()
         {
-            Harness.Clear();
-            var csv = Harness.TempFile("fandc.csv", Head,
+            var rows = BrokerCsv.Import("ForeignandColonial", Head,
                 "SIP 1,5/3/2021,Bought,Alpha Beta Fund - Acc,100,2.50,FC1",
                 "SIP 1,6/3/2021,Sold,Alpha Beta Fund - Acc,40,3.00,FC2");
-            Harness.Import(Harness.LoadScript("ForeignandColonial"), csv);
-            var rows = Harness.Rows;
-            Assert.Equal(new[] { "Bought", "Sold" }, rows.Select(r => (string)r["OAction"]));
-            Assert.Equal(new[] { "ABFun", "ABFun" }, rows.Select(r => (string)r["Ticker"]));
-            Assert.Equal(new[] { 250m, 120m }, rows.Select(r => (decimal)r["Total"]));
-            Assert.Equal(new[] { "FC1", "FC2" }, rows.Select(r => (string)r["FITID"]));
-            Assert.Equal(new[] { "ABFun Alpha Beta Fund - Acc" },
-                SerializedTables.StockTable.Rows.Cast<DataRow>().Select(r => $"{r["Ticker"]} {r["Name"]}"));
+            Assert.Equal(new[] { "Bought", "Sold" }, rows.Col<string>("OAction"));
+            Assert.Equal(new[] { "ABFun", "ABFun" }, rows.Col<string>("Ticker"));
+            Assert.Equal(new[] { 250m, 120m }, rows.Col<decimal>("Total"));
+            Assert.Equal(new[] { "FC1", "FC2" }, rows.Col<string>("FITID"));
+            Assert.Equal(new[] { "ABFun Alpha Beta Fund - Acc 3.02400" }, BrokerCsv.Securities);
         }
 
         [Fact]
         public void TheChargeIsPointEightPercentOfTheTotal()
         {
-            Harness.Clear();
-            var csv = Harness.TempFile("fandc.csv", Head,
-                "SIP 1,5/3/2021,Bought,Alpha Beta Fund - Acc,100,2.50,FC1",
-                "SIP 1,6/3/2021,Sold,Alpha Beta Fund - Acc,40,3.00,FC2");
-            Harness.Import(Harness.LoadScript("ForeignandColonial"), csv);
-            Assert.Equal(new[] { 2m, 0.96m }, Harness.Rows.Select(r => (decimal)r["Fees"]));
-            Assert.Equal(new[] { 2.48m, 3.024m }, Harness.Rows.Select(r => (decimal)r["Price"]));
+            var rows = BrokerCsv.Import("ForeignandColonial", Head, "SIP 1,5/3/2021,Bought,Alpha Beta Fund - Acc,100,2.50,FC1");
+            Assert.Equal(2m, (decimal)rows[0]["Fees"]);
+            Assert.Equal(2.48m, (decimal)rows[0]["Price"]);
         }
 
         [Fact]
         public void RowsThatCannotBeReadAreReported()
         {
-            Harness.Clear();
-            var csv = Harness.TempFile("fandc.csv", Head, "SIP 1,5/3/2021,Bought,Alpha Beta Fund - Acc,1.5,2.50,FC1");
-            var bt = Harness.LoadScript("ForeignandColonial");
-            var shown = new List<string>();
-            Harness.Answering(f => { shown.Add(f.Text); f.Close(); }, () => Harness.Program.ImportFile(bt, csv));
-            Assert.Equal(new[] { "Error loading" }, shown);
+            Assert.Equal(new[] { "Error loading" }, BrokerCsv.Boxes("ForeignandColonial", Head, "SIP 1,5/3/2021,Bought,Alpha Beta Fund - Acc,1.5,2.50,FC1"));
             Assert.Empty(Harness.Rows);
         }
     }

@@ -1,0 +1,30 @@
+using Xunit;
+
+namespace Tests.CS
+{
+    /// <summary>Script 033, Stock Market Eye: its transactions CSV.</summary>
+    public class Script033Tests
+    {
+        const string Head = "Date,Action,Symbol,Shares,Price,Cost,Fees,Total,Notes,Account,Currency,Rate,Type,Name,Detail";
+
+        [Fact]
+        public void ReadsTradesDividendsAndCash()
+        {
+            var rows = BrokerCsv.Import("StockMarketEye", Head,
+                "2023-03-07,Buy,AAPL,10,150.00,,1.00,1501.00,,Main,USD,1.2,Stock,Apple Inc,",
+                "2023-03-07,Dividend,AAPL,,,,,2.40,,Main,USD,1.2,Stock,Apple Inc,Q1 dividend",
+                "2023-03-08,Cash In,,,,,,1000.00,,Main,USD,1.2,,,");
+            Assert.Equal(new[] { "Stock - Buy", "Stock - DIV Income", "Cash Deposit" }, rows.Col<string>("Action"));
+            Assert.Equal(new object[] { "AAPL", "AAPL", System.DBNull.Value }, rows.Col<object>("Ticker"));
+            Assert.Equal(new[] { 1501m, 2.4m, 1000m }, rows.Col<decimal>("Total"));
+            Assert.Equal(new[] { "20230307001", "20230307002", "20230308001" }, rows.Col<string>("FITID"));
+            Assert.Equal(new[] { "AAPL Apple Inc 150.00" }, BrokerCsv.Securities);
+        }
+
+        [Fact]
+        public void AFileWithoutTransactionsSaysSo()
+        {
+            Assert.Equal(new[] { "File empty error." }, BrokerCsv.Boxes("StockMarketEye", Head, "7 March 2023,Buy,AAPL,10,150.00,,1.00,1501.00,,Main,USD,1.2,Stock,Apple Inc,"));
+        }
+    }
+}
