@@ -142,7 +142,7 @@ namespace RetirementStrategies
 
                     // Rows whose total is empty or formats to 0.00 are discarded and never added
                     // to the table.
-                    if (retRow["Total"] != null && retRow["Total"].ToString()!.Length > 0 && !retRow["Total"].Equals(Strings.FormatNumber(0, 2)))
+                    if (retRow["Total"] != null && retRow["Total"].ToString()!.Length > 0 && Conversions.ToDecimal(retRow["Total"]) != 0M)
                     {
                         try
                         {

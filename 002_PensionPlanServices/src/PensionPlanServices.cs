@@ -115,7 +115,6 @@ namespace PensionPlanServices
                             {
                                 // Total is stored as a two-decimal string of its absolute value,
                                 // for example "-1234.5" becomes "1,234.50" in an en-US culture.
-                                // The zero check below compares against this same formatting.
                                 newRow[kvp.Key] = kvp.Key.Equals("Total") ? 
                                         Strings.FormatNumber(Math.Abs(Conversions.ToDecimal(fields[kvp.Value].Trim())),2)
                                         : fields[kvp.Value].Trim();
@@ -136,9 +135,10 @@ namespace PensionPlanServices
                            )
                             newRow["Action"] = "Buy Stock";
 
-                        // The counter is keyed on dt as the settle-date parse left it. The
-                        // three-digit suffix numbers the rows sharing that key; for example, the
-                        // third one dated 2024-01-15 becomes FITID20240115003.
+                        // The counter is keyed on the trade date. The three-digit suffix numbers
+                        // the rows sharing that date; for example, the third one dated 2024-01-15
+                        // becomes FITID20240115003.
+                        dt = Conversions.ToDate(newRow["tDate"]);
                         if (doubleDates.ContainsKey(dt)) ++doubleDates[dt];
                         else doubleDates.Add(dt, 1);
 
@@ -155,8 +155,8 @@ namespace PensionPlanServices
                             });
                         // Rows whose total is empty or formats as zero are dropped before they are
                         // added to the table.
-                        if (string.IsNullOrEmpty(newRow["Total"].ToString()) || newRow["Total"]
-                            .Equals(Strings.FormatNumber(0, 2)))
+                        if (string.IsNullOrEmpty(newRow["Total"].ToString()) || Conversions.ToDecimal(newRow["Total"])
+                            == 0)
                         {
                             newRow.Delete();
                             continue;

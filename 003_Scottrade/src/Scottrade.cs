@@ -169,7 +169,7 @@ namespace Scottrade
 								ProjectData.ClearProjectError();
 							}
 						}
-						if (string.IsNullOrEmpty(dr["Total"].ToString()) || dr["Total"].Equals(Strings.FormatNumber(0, 2)))
+						if (string.IsNullOrEmpty(dr["Total"].ToString()) || Conversions.ToDecimal(dr["Total"]) == 0)
 						{
 							dr.Delete();
 						}

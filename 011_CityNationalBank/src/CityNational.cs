@@ -304,14 +304,14 @@ namespace CityNationalBank
                         // OAction keeps the imported action even if Action is later edited.
                         drh["OAction"] = Conversions.ToString(drh["Action"]);               //   save a copy of action that's protected after edits
 
+                        q = Conversions.ToDecimal(drh["Price"]);                           //   the file's price, unless derived below
                         // A unit price is derived only when the file gives no price, and Amount
                         // and Quantity are both positive.
                         if (decimal.Compare(Conversions.ToDecimal(drh["Price"]), decimal.Zero) == 0 && headers.TryGetValue("Amount", out iCol) && Information.IsNumeric(row[iCol].Trim()) && decimal.Compare(Conversions.ToDecimal(row[iCol]), decimal.Zero) > 0 && headers.TryGetValue("Quantity", out iOff) && Information.IsNumeric(row[iOff].Trim()) && decimal.Compare(Conversions.ToDecimal(row[iOff]), decimal.Zero) > 0)
                         {
                             try
                             {
-                                // For example, Amount 1500 and Quantity 10 give a price of 150. q
-                                // is not reset between rows.
+                                // For example, Amount 1500 and Quantity 10 give a price of 150.
                                 q = (decimal)(Conversions.ToDouble(row[iCol]) / Conversions.ToDouble(row[iOff]));
                             }
                             catch (Exception)

@@ -84,18 +84,18 @@ namespace DailyAccess
                                 dRow["tDate"] = txD.ToShortDateString();
                                 dRow["sDate"] = txD.ToShortDateString();
                                 // Per-date counter that makes FITIDs unique. It is keyed by the
-                                // full parsed DateTime, including any time part.
-                                if (_dates.ContainsKey(txD))
+                                // day alone, as the FITID is, without any time part.
+                                if (_dates.ContainsKey(txD.Date))
                                 {
-                                    _dates[txD] += 1;
+                                    _dates[txD.Date] += 1;
                                 }
                                 else
                                 {
-                                    _dates.Add(txD, 1);
+                                    _dates.Add(txD.Date, 1);
                                 }
                                 // Example: two rows dated 5 March 2024 give FITID20240305001 and
                                 // FITID20240305002.
-                                dRow["FITID"] = "FITID" + Strings.Format(Conversions.ToDate(dRow["tDate"].ToString()), "yyyyMMdd") + _dates[txD].ToString("000");
+                                dRow["FITID"] = "FITID" + Strings.Format(Conversions.ToDate(dRow["tDate"].ToString()), "yyyyMMdd") + _dates[txD.Date].ToString("000");
 
                                 foreach (KeyValuePair<string, int> item in myHeads)
                                 {
