@@ -56,7 +56,6 @@ Public Module ScriptDialogs
                            Click(f, "OK")
                        Case "MessageBoxForm"
                            Shown.Add($"{f.Text}: {f.GetType.GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(f)}")
-                           IO.File.AppendAllText("/tmp/shown.txt", Shown.Last & vbLf)
                            Click(f, messageButton)
                        Case Else
                            other(f)
