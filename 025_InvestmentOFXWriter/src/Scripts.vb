@@ -12,6 +12,8 @@ Public Class Scripts
 
 
         DataGridView1.AutoSizeColumnsMode = DataGridViewAutoSizeColumnsMode.Fill
+        ' No new-row placeholder while the columns are added: Mono sizes the columns on it and fails.
+        DataGridView1.AllowUserToAddRows = False
         DataGridView1.Columns.AddRange(New DataGridViewColumn() _
                                     {New DataGridViewImageColumn() With {.ReadOnly = True, _
                                      .DefaultCellStyle = New DataGridViewCellStyle() With {.Alignment = DataGridViewContentAlignment.MiddleCenter, .SelectionBackColor = Color.White}, _
@@ -25,7 +27,6 @@ Public Class Scripts
 
         DataGridView1.DefaultCellStyle = New DataGridViewCellStyle() With {.Font = New System.Drawing.Font("Tahoma", 9, FontStyle.Regular)}
         DataGridView1.BorderStyle = BorderStyle.None
-        DataGridView1.AllowUserToAddRows = False
         DataGridView1.Columns(0).AutoSizeMode = DataGridViewAutoSizeColumnMode.None
         DataGridView1.RowHeadersVisible = False
         DataGridView1.AllowUserToResizeRows = False

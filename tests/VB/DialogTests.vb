@@ -82,3 +82,28 @@ Public Class DialogTests
         Assert.True(bold)
     End Sub
 End Class
+
+Public Class ScriptsDialogTests
+    Private Shared Sub ToggleInScriptsDialog(tag As String)
+        Answering(Sub(f)
+                      If TypeOf f Is Scripts Then
+                          Dim grid = DirectCast(f.GetType.GetField("_DataGridView1", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(f), DataGridView)
+                          Dim row = grid.Rows.Cast(Of DataGridViewRow).Single(Function(r) CStr(r.Cells(1).Value) = tag)
+                          f.GetType.GetMethod("DataGridView1_CellClick", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(f, {grid, New DataGridViewCellEventArgs(5, row.Index)})
+                          Click(f, "OK")
+                      End If
+                  End Sub, Sub() Program.DownloadsToolStripMenuItem.PerformClick())
+    End Sub
+
+    <Fact>
+    Public Sub ShowAndHideAScriptsButtonAndRememberIt()
+        Assert.False(LoadScript("DodgeAndCox").Available)
+        ToggleInScriptsDialog("Dodge And Cox")
+        Restart()
+        Assert.True(LoadScript("DodgeAndCox").Available)
+        ToggleInScriptsDialog("Dodge And Cox")
+        Assert.False(OnUI(Function() Program.ToolStrip1.Items.OfType(Of ToolStripButton).Single(Function(b) CStr(b.Tag) = "Dodge And Cox").Available))
+        Restart()
+        Assert.False(LoadScript("DodgeAndCox").Available)
+    End Sub
+End Class

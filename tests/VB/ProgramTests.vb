@@ -13,6 +13,19 @@ Public Class ProgramTests
     End Sub
 
     <Fact>
+    Public Sub ALicenseFileOfAnotherMachineIsRefused()
+        Dim licPath = IO.Path.Combine(Investment_OFX_Writer.My.MyProject.Application.Info.DirectoryPath, "InvLicense.dat")
+        IO.File.WriteAllText(licPath, "bm90IHRoaXMgbWFjaGluZQ==")
+        Try
+            Dim result = LicenseValidator.ValidateLicense()
+            Assert.Equal(LicenseValidator.ValidationResult.InvalidLicense, result.Result)
+            Assert.Equal("The license file does not belong to this machine.", result.Message)
+        Finally
+            IO.File.Delete(licPath)
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub LoadPluginsPutsTheScriptsButtonInTheStack()
         Dim bt = LoadScript("Generic")
         Assert.Equal("Generic", bt.Tag)
