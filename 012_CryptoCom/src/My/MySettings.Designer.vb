@@ -96,4 +96,13 @@ Namespace My
             End Set
         End Property
     End Class
+
+    <Global.Microsoft.VisualBasic.HideModuleNameAttribute()>
+    Friend Module MySettingsProperty
+        Friend ReadOnly Property Settings() As Global.CryptoCom.My.MySettings
+            Get
+                Return Global.CryptoCom.My.MySettings.Default
+            End Get
+        End Property
+    End Module
 End Namespace
