@@ -163,7 +163,7 @@ Public Class BMOInvestorline
             MessageBox.Show("No transactions found." + vbCrLf + "Make sure you have selected a BMO Investorline CSV file.", "File empty error.", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
         Else
             Dim rowDel = (From x In retTable.Rows
-                          Where {"Exchange MF (Buy)", "Exchange MF (Sell)"}.Contains(x("Action").ToString) AndAlso IsDBNull(x("Ticker"))).Select(Function(x) x).ToList
+                          Where {"Mutual Fund - Exchange (Buy)", "Mutual Fund - Exchange (Sell)"}.Contains(x("Action").ToString) AndAlso IsDBNull(x("Ticker"))).Select(Function(x) x).ToList
             For Each z As DataRow In rowDel
                 Try
                     z("Ticker") = (From q In retTable.Rows Where z(0).Equals(q(0)) AndAlso Not z("Action").Equals(q("Action"))).Select(Function(q) q("Ticker")).FirstOrDefault

@@ -208,8 +208,8 @@ Public Class CharlesSchwabb
                             ' qualify without a Total check, while both being zero also needs a
                             ' Total. Such a row is booked as a cash amount: Units = Total at Price
                             ' 1.
-                            If IsDBNull(newrow("Units")) AndAlso IsDBNull(newrow("Price")) OrElse (newrow("Units").Equals(0) _
-                                   AndAlso newrow("Price").Equals(0)) AndAlso
+                            If IsDBNull(newrow("Units")) AndAlso IsDBNull(newrow("Price")) OrElse (newrow("Units").Equals(0D) _
+                                   AndAlso newrow("Price").Equals(0D)) AndAlso
                                    Not IsDBNull(newrow("Total")) Then
                                 newrow("Units") = newrow("Total")
                                 newrow("Price") = 1

@@ -35,11 +35,11 @@ Public Class CryptoCom
     End Structure
 
     Public Function DeserializeCryptos() As CryptoDictionary
-        Dim d = New DataContractJsonSerializer(GetType(CryptoDictionary))
-        Dim o As CryptoDictionary
+        Dim d = New DataContractJsonSerializer(GetType(Dictionary(Of String, String)), New DataContractJsonSerializerSettings With {.UseSimpleDictionaryFormat = True})
+        Dim o As New CryptoDictionary
         ' The assets setting holds the asset list as JSON text, read as UTF-8.
         Using ms As New MemoryStream(Encoding.UTF8.GetBytes(My.Settings.assets))
-            o = d.ReadObject(ms)
+            o.dict = d.ReadObject(ms)
         End Using
         Return o
     End Function

@@ -188,7 +188,7 @@ Public Class FidelityUS
 
                                 ' The split letter follows the description: 'P' for a "PUT "
                                 ' description, 'C' otherwise.
-                                optionDetails = CType(newTrade("Ticker"), String).Split(If(line(headerPositions("Security Description")).StartsWith("PUT "), "P"c, "C"c))
+                                optionDetails = Regex.Split(CType(newTrade("Ticker"), String), If(line(headerPositions("Security Description")).StartsWith("PUT "), "P(?!.*P)", "C(?!.*C)"))
                                 regexMatch = Regex.Matches(line(headerPositions("Security Description")).Trim, "\(([^)]*)\)")
                                 ' For ticker "XYZ240119C150" and a description "CALL (XYZ)
                                 ' ...", splitting on 'C' gives "XYZ240119" and "150". Removing
@@ -234,8 +234,8 @@ Public Class FidelityUS
                                                                "SELLTOCLOSE", "BUYTOCLOSE"))
 
                                     newTrade("Option1") = 100
-                                    ' for option transaction - the first part of the ticker (before the C or P) holds the underlying and expiry.
-                                    optionDetails = CType(newTrade("Ticker"), String).Split(If(line(headerPositions("Security Description")).StartsWith("PUT "), "P"c, "C"c))
+                                    ' for option transaction - the first part of the ticker (before the last C or P) holds the underlying and expiry.
+                                    optionDetails = Regex.Split(CType(newTrade("Ticker"), String), If(line(headerPositions("Security Description")).StartsWith("PUT "), "P(?!.*P)", "C(?!.*C)"))
                                     regexMatch = Regex.Matches(line(headerPositions("Security Description")).Trim, "\(([^)]*)\)")
 
                                     newTrade("dtExpire") = If(Date.TryParseExact(optionDetails.First().Replace(regexMatch(0).Value.Replace("(", String.Empty).Replace(")", String.Empty), String.Empty).Trim, "yyMMdd", Nothing, DateTimeStyles.None, dtExpire), dtExpire, Date.Now)

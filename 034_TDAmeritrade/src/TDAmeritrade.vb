@@ -93,7 +93,7 @@ Public Class TDAmeritrade : Implements IDynamic
                             End Try
                         End If
                     Next
-                    rRow("OAction") = rRow("Action")
+                    rRow("OAction") = rowData(headers("Action")).Trim
                     '' check Action field
                     Select Case rowData(headers("Action")).Trim
                         Case "ELECTRONIC NEW ACCOUNT FUNDING",
@@ -246,10 +246,9 @@ Public Class TDAmeritrade : Implements IDynamic
 
                     End If
 
-                    ' This compares against the same FormatNumber text written above, so
-                    ' zero-total rows are discarded without an error.
+                    ' Zero-total rows are discarded without an error.
                     If String.IsNullOrEmpty(rRow("Total").ToString) OrElse
-                      rRow("Total").Equals(FormatNumber(0, 2)) Then
+                      CDec(rRow("Total")) = 0 Then
                         rRow.Delete()
                     Else
                         Try
