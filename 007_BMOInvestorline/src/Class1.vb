@@ -166,7 +166,7 @@ Public Class BMOInvestorline
                           Where {"Mutual Fund - Exchange (Buy)", "Mutual Fund - Exchange (Sell)"}.Contains(x("Action").ToString) AndAlso IsDBNull(x("Ticker"))).Select(Function(x) x).ToList
             For Each z As DataRow In rowDel
                 Try
-                    z("Ticker") = (From q In retTable.Rows Where z(0).Equals(q(0)) AndAlso Not z("Action").Equals(q("Action"))).Select(Function(q) q("Ticker")).FirstOrDefault
+                    z("Ticker") = (From q In retTable.Rows Where z("tDate").Equals(q("tDate")) AndAlso Not z("Action").Equals(q("Action"))).Select(Function(q) q("Ticker")).FirstOrDefault
                 Catch ex As Exception
 
                 End Try
