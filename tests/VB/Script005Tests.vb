@@ -1,0 +1,84 @@
+Imports System.IO
+
+''' <summary>
+''' What the script tests of parts 005, 006, 007, 009, 012, 013, 020 and 034 read back: the grid and
+''' the securities as text, and the answers to the boxes and file dialogs an import opens.
+''' </summary>
+Friend Module ScriptRows
+    Private Function Num(value As Object) As String
+        Return CDec(value).ToString("0.####", Globalization.CultureInfo.InvariantCulture)
+    End Function
+
+    ''' <summary>The grid's rows as "FITID|Action|Ticker|Units|Price|Total".</summary>
+    Public Function Grid() As String()
+        Return SerializedTables.PayLoad.Rows.Cast(Of DataRow).Select(Function(r) String.Join("|", r("FITID"), r("Action"), r("Ticker"), Num(r("Units")), Num(r("Price")), Num(r("Total")))).ToArray
+    End Function
+
+    ''' <summary>One column of the grid's rows, as text.</summary>
+    Public Function Column(name As String) As String()
+        Return SerializedTables.PayLoad.Rows.Cast(Of DataRow).Select(Function(r) Convert.ToString(r(name), Globalization.CultureInfo.InvariantCulture)).ToArray
+    End Function
+
+    ''' <summary>The securities as "Ticker|Name|CUSIP|Price".</summary>
+    Public Function Securities() As String()
+        Return SerializedTables.StockTable.Rows.Cast(Of DataRow).Select(Function(r) String.Join("|", r("Ticker"), r("Name"), r("CUSIP"), Num(r("Price")))).ToArray
+    End Function
+
+    Public Function DataFile(part As String, name As String) As String
+        Return Path.Combine(Root, "tests", "data", part, name)
+    End Function
+
+    ''' <summary>
+    ''' Imports as the button's click does once a file is known (fpath Nothing for a script with its
+    ''' own dialog, which is then answered with chosen), and returns the titles of the forms that
+    ''' opened: a file dialog is answered, every other box closed.
+    ''' </summary>
+    Public Function ImportAnswering(bt As ToolStripButton, fpath As String, Optional chosen As String = Nothing) As List(Of String)
+        Dim titles As New List(Of String)
+        Answering(Sub(f)
+                      titles.Add(f.Text)
+                      Dim name = FindAll(f).OfType(Of ComboBox).FirstOrDefault(Function(c) c.DropDownStyle = ComboBoxStyle.DropDown)
+                      If chosen IsNot Nothing AndAlso name IsNot Nothing AndAlso FindAll(f).OfType(Of Button).Any(Function(b) b.Text.Replace("&", "") = "Open") Then
+                          name.Text = chosen
+                          Click(f, "Open")
+                      Else
+                          f.Close()
+                      End If
+                  End Sub, Sub() Program.ImportFile(bt, fpath))
+        Return titles
+    End Function
+
+    ''' <summary>An empty file: the script's "File empty error." box, and no rows.</summary>
+    Public Sub EmptyFileIsReported(script As String)
+        Clear()
+        Assert.Equal({"File empty error."}, ImportAnswering(LoadScript(script), TempFile("empty.csv")))
+        Assert.Empty(Grid())
+    End Sub
+
+    Private Function FindAll(c As Control) As IEnumerable(Of Control)
+        Return c.Controls.Cast(Of Control).SelectMany(Function(x) {x}.Concat(FindAll(x)))
+    End Function
+End Module
+
+''' <summary>Alpaca (JSON, its own file dialog; the account number kept in its settings).</summary>
+Public Class Script005Tests
+    <Fact>
+    Public Sub ImportsTheJsonFileChosenInItsOwnDialog()
+        Clear()
+        Dim titles = ImportAnswering(LoadScript("Alpaca"), Nothing, DataFile("005", "alpaca.json"))
+        Assert.Equal({"Select Alpaca json File"}, titles)
+        Assert.Equal({"ord-1|Stock - Buy|AAPL|10|185.5|1855", "d1|Stock - DIV Income|AAPL|2.4|1|2.4", "c1|Cash Deposit||500|1|500"}, Grid())
+        Assert.Equal({"FILL_buy", "DIV_", "CSD"}, Column("OAction"))
+        Assert.Equal({"AAPL|AAPL|iCreateOFX0001|185.5"}, Securities())
+        ' The file's account number, saved in the script's settings and read back padded, fills the File Settings.
+        Assert.Equal("xxxxx12345", OnUI(Function() Program.AccountIDBox.Text))
+    End Sub
+
+    <Fact>
+    Public Sub AnEmptyFileShowsTheErrorsLogged()
+        Clear()
+        Dim titles = ImportAnswering(LoadScript("Alpaca"), Nothing, TempFile("empty.json"))
+        Assert.Equal({"Select Alpaca json File", "Error(s) loading Alpaca json file"}, titles)
+        Assert.Empty(Grid())
+    End Sub
+End Class

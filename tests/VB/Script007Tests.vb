@@ -1,0 +1,23 @@
+''' <summary>BMO Investorline (CSV).</summary>
+Public Class Script007Tests
+    <Fact>
+    Public Sub ImportsAFile()
+        Clear()
+        Assert.True(Import(LoadScript("BMOInvestorline"), DataFile("007", "bmo.csv")))
+        Assert.Equal({"FITID20240103001|Mutual Fund - Buy|ACM100|10|12.5|125", "FITID20240131001|Cash Deposit||0|0|1.5"}, Grid())
+        Assert.Equal({"ACM100|ACME FUND|iCreateOFX0001|12.5"}, Securities())
+    End Sub
+
+    <Fact>
+    Public Sub AnExchangeLegWithoutTickerTakesTheOtherLegsOfItsDate()
+        Clear()
+        Import(LoadScript("BMOInvestorline"), DataFile("007", "exchange.csv"))
+        Assert.Equal({"Mutual Fund - Buy", "Mutual Fund - Exchange (Sell)", "Mutual Fund - Exchange (Buy)"}, Column("Action"))
+        Assert.Equal({"OTH200", "ACM100", "ACM100"}, Column("Ticker"))
+    End Sub
+
+    <Fact>
+    Public Sub AnEmptyFileIsReported()
+        EmptyFileIsReported("BMOInvestorline")
+    End Sub
+End Class
