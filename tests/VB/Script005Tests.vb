@@ -4,27 +4,27 @@ Imports System.IO
 ''' What the script tests of parts 005, 006, 007, 009, 012, 013, 020 and 034 read back: the grid and
 ''' the securities as text, and the answers to the boxes and file dialogs an import opens.
 ''' </summary>
-Friend Module ScriptRows
-    Private Function Num(value As Object) As String
+Public MustInherit Class ScriptRows
+    Private Shared Function Num(value As Object) As String
         Return CDec(value).ToString("0.####", Globalization.CultureInfo.InvariantCulture)
     End Function
 
     ''' <summary>The grid's rows as "FITID|Action|Ticker|Units|Price|Total".</summary>
-    Public Function Grid() As String()
+    Protected Shared Function Grid() As String()
         Return SerializedTables.PayLoad.Rows.Cast(Of DataRow).Select(Function(r) String.Join("|", r("FITID"), r("Action"), r("Ticker"), Num(r("Units")), Num(r("Price")), Num(r("Total")))).ToArray
     End Function
 
     ''' <summary>One column of the grid's rows, as text.</summary>
-    Public Function Column(name As String) As String()
+    Protected Shared Function Column(name As String) As String()
         Return SerializedTables.PayLoad.Rows.Cast(Of DataRow).Select(Function(r) Convert.ToString(r(name), Globalization.CultureInfo.InvariantCulture)).ToArray
     End Function
 
     ''' <summary>The securities as "Ticker|Name|CUSIP|Price".</summary>
-    Public Function Securities() As String()
+    Protected Shared Function Securities() As String()
         Return SerializedTables.StockTable.Rows.Cast(Of DataRow).Select(Function(r) String.Join("|", r("Ticker"), r("Name"), r("CUSIP"), Num(r("Price")))).ToArray
     End Function
 
-    Public Function DataFile(part As String, name As String) As String
+    Protected Shared Function DataFile(part As String, name As String) As String
         Return Path.Combine(Root, "tests", "data", part, name)
     End Function
 
@@ -33,7 +33,7 @@ Friend Module ScriptRows
     ''' own dialog, which is then answered with chosen), and returns the titles of the forms that
     ''' opened: a file dialog is answered, every other box closed.
     ''' </summary>
-    Public Function ImportAnswering(bt As ToolStripButton, fpath As String, Optional chosen As String = Nothing) As List(Of String)
+    Protected Shared Function ImportAnswering(bt As ToolStripButton, fpath As String, Optional chosen As String = Nothing) As List(Of String)
         Dim titles As New List(Of String)
         Answering(Sub(f)
                       titles.Add(f.Text)
@@ -49,19 +49,21 @@ Friend Module ScriptRows
     End Function
 
     ''' <summary>An empty file: the script's "File empty error." box, and no rows.</summary>
-    Public Sub EmptyFileIsReported(script As String)
+    Protected Shared Sub EmptyFileIsReported(script As String)
         Clear()
         Assert.Equal({"File empty error."}, ImportAnswering(LoadScript(script), TempFile("empty.csv")))
         Assert.Empty(Grid())
     End Sub
 
-    Private Function FindAll(c As Control) As IEnumerable(Of Control)
+    Private Shared Function FindAll(c As Control) As IEnumerable(Of Control)
         Return c.Controls.Cast(Of Control).SelectMany(Function(x) {x}.Concat(FindAll(x)))
     End Function
-End Module
+End Class
 
 ''' <summary>Alpaca (JSON, its own file dialog; the account number kept in its settings).</summary>
 Public Class Script005Tests
+    Inherits ScriptRows
+
     <Fact>
     Public Sub ImportsTheJsonFileChosenInItsOwnDialog()
         Clear()

@@ -1,5 +1,7 @@
 ''' <summary>Veldania (CSV, its own file dialog; funds matched by name to the securities).</summary>
 Public Class Script006Tests
+    Inherits ScriptRows
+
     ''' <summary>The fund's symbol, as a user puts it in through Security Details.</summary>
     Private Shared Sub AddGrowthFund()
         Clear()

@@ -1,5 +1,7 @@
 ''' <summary>BMO Investorline (CSV).</summary>
 Public Class Script007Tests
+    Inherits ScriptRows
+
     <Fact>
     Public Sub ImportsAFile()
         Clear()

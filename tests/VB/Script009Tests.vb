@@ -1,5 +1,7 @@
 ''' <summary>Charles Schwabb (CSV; here the "Transactions" title layout).</summary>
 Public Class Script009Tests
+    Inherits ScriptRows
+
     <Fact>
     Public Sub ImportsATransactionsFile()
         Clear()

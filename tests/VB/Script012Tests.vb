@@ -1,5 +1,7 @@
 ''' <summary>Crypto.com (CSV; new coins are named from the asset list in its settings).</summary>
 Public Class Script012Tests
+    Inherits ScriptRows
+
     <Fact>
     Public Sub ImportsAFileAndNamesTheNewCoins()
         Clear()

@@ -1,5 +1,7 @@
 ''' <summary>Custom1 (CSV: Date, Action code, Ticker, Units, Price, Total).</summary>
 Public Class Script013Tests
+    Inherits ScriptRows
+
     <Fact>
     Public Sub ImportsAFile()
         Clear()

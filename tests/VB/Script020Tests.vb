@@ -1,5 +1,7 @@
 ''' <summary>Fidelity US (CSV from the "Run Date" header on).</summary>
 Public Class Script020Tests
+    Inherits ScriptRows
+
     <Fact>
     Public Sub ImportsAFile()
         Clear()

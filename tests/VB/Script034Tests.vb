@@ -1,5 +1,7 @@
 ''' <summary>TD Ameritrade (CSV).</summary>
 Public Class Script034Tests
+    Inherits ScriptRows
+
     <Fact>
     Public Sub ImportsAFile()
         Clear()
