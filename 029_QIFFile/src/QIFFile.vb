@@ -59,6 +59,7 @@ Public Class QIFFile
         Dim rec As New Dictionary(Of Char, String)
         Dim section As String = Nothing
         Dim lineNo As Integer = 0
+        Dim firstNew As Integer = retTable.Rows.Count
         For Each line As String In IO.File.ReadLines(fpath)
             lineNo += 1
             If String.IsNullOrEmpty(line.Trim) Then Continue For
@@ -111,6 +112,9 @@ Public Class QIFFile
                         ElseIf qifActions.ContainsKey(act) Then
                             outRow("Action") = $"{kind} - {qifActions(act)(0)}"
                             outRow("Option") = qifActions(act)(1)
+                            ' A share transfer's direction, IN or OUT, is the TFERACTION the program
+                            ' writes from FundAcc.
+                            If act.StartsWith("Shrs") Then outRow("FundAcc") = act.Substring(4).ToUpper
                         Else
                             outRow("Action") = "Not Applicable"
                         End If
@@ -129,7 +133,7 @@ Public Class QIFFile
             End Try
             rec.Clear()
         Next
-        If retTable.Rows.Count = 0 Then
+        If retTable.Rows.Count = firstNew Then
             MessageBox.Show("No transactions found." & vbNewLine & "See help file for the QIF file layout." & vbCr & vbCr & If(uStr.Length > 5, uStr.ToString, Nothing), "File empty error.", MessageBoxButtons.OK, MessageBoxIcon.Warning)
         ElseIf uStr.Length > 5 Then
             MessageBox.Show(uStr.ToString, "Errors loading file", MessageBoxButtons.OK, MessageBoxIcon.Warning)
