@@ -9,14 +9,14 @@ Public Class Script029Tests
         Clear()
         Dim qif = TempFile("invest.qif",
                            "!Type:Security", "NApple Inc", "SAAPL", "TStock", "^",
-                           "NVanguard 500", "SVFIAX", "TMutual Fund", "^",
                            "!Type:Invst",
                            "D1/ 2'24", "NXIn", "T1,500.00", "MDeposit", "L[Checking]", "$1,500.00", "^",
                            "D1/3/2024", "NBuyX", "YApple Inc", "I150.00", "Q5", "O10.00", "T760.00", "L[Checking]", "^",
                            "D2/15/2024", "NDiv", "YApple Inc", "T12.50", "^",
                            "D3/1/2024", "NReinvDiv", "YVanguard 500", "I400.00", "Q0.5", "T200.00", "^",
                            "D3/1/2024", "NSell", "YApple Inc", "I170.00", "Q2", "O10.00", "T330.00", "^",
-                           "D3/ 5'24", "NXOut", "T300.00", "^")
+                           "D3/ 5'24", "NXOut", "T300.00", "^",
+                           "!Type:Security", "NVanguard 500", "SVFIAX", "TMutual Fund", "^")
         Dim bt = LoadScript("QIFFile")
         Assert.Equal("QIF File", bt.Tag)
         Assert.True(Import(bt, qif))
