@@ -1,0 +1,38 @@
+using Xunit;
+
+namespace Tests.CS
+{
+    /// <summary>Script 021, Foreign and Colonial: its transactions CSV.</summary>
+    public class Script021Tests
+    {
+        const string Head = "Account,Date,Transaction,Description,Quantity,Costs,Reference";
+
+        [Fact]
+        public void ReadsPurchasesAndSales()
+        {
+            var rows = BrokerCsv.Import("ForeignandColonial", Head,
+                "SIP 1,5/3/2021,Bought,Alpha Beta Fund - Acc,100,2.50,FC1",
+                "SIP 1,6/3/2021,Sold,Alpha Beta Fund - Acc,40,3.00,FC2");
+            Assert.Equal(new[] { "Bought", "Sold" }, rows.Col<string>("OAction"));
+            Assert.Equal(new[] { "ABFun", "ABFun" }, rows.Col<string>("Ticker"));
+            Assert.Equal(new[] { 250m, 120m }, rows.Col<decimal>("Total"));
+            Assert.Equal(new[] { "FC1", "FC2" }, rows.Col<string>("FITID"));
+            Assert.Equal(new[] { "ABFun Alpha Beta Fund - Acc 3.02400" }, BrokerCsv.Securities);
+        }
+
+        [Fact]
+        public void TheChargeIsPointEightPercentOfTheTotal()
+        {
+            var rows = BrokerCsv.Import("ForeignandColonial", Head, "SIP 1,5/3/2021,Bought,Alpha Beta Fund - Acc,100,2.50,FC1");
+            Assert.Equal(2m, (decimal)rows[0]["Fees"]);
+            Assert.Equal(2.48m, (decimal)rows[0]["Price"]);
+        }
+
+        [Fact]
+        public void RowsThatCannotBeReadAreReported()
+        {
+            Assert.Equal(new[] { "Error loading" }, BrokerCsv.Boxes("ForeignandColonial", Head, "SIP 1,5/3/2021,Bought,Alpha Beta Fund - Acc,1.5,2.50,FC1"));
+            Assert.Empty(Harness.Rows);
+        }
+    }
+}
