@@ -19,7 +19,8 @@ Public Class Script029Tests
                            "!Type:Security", "NVanguard 500", "SVFIAX", "TMutual Fund", "^")
         Dim bt = LoadScript("QIFFile")
         Assert.Equal("QIF File", bt.Tag)
-        Assert.True(Import(bt, qif))
+        ' As a user: the QIF File button, the .qif chosen in its file dialog.
+        Answering(Sub(f) ChooseFile(f, qif), Sub() bt.PerformClick())
         Dim rows = SerializedTables.PayLoad.Rows.Cast(Of DataRow).ToList
         Assert.Equal({"Cash Deposit", "Stock - Buy", "Stock - DIV Income", "Mutual Fund - Re Invest", "Stock - Sell", "Cash Withdrawal"},
                      rows.Select(Function(r) CStr(r("Action"))))
