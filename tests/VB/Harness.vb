@@ -11,6 +11,8 @@ Public Module Harness
     Private ui As Thread
     Private main As Form1
     Private answer As Action(Of Form)
+    ''' <summary>The log as start-up left it (scripts clear the log when they read a file).</summary>
+    Public StartLog As String
     Private failure As Exception
     Private ReadOnly handled As New HashSet(Of Form)
 
@@ -51,6 +53,7 @@ Public Module Harness
                 If Not SpinWait.SpinUntil(Function() CBool(main.Invoke(Function() main._initializationComplete AndAlso main.ToolStrip1.Enabled)), 60000) Then
                     Throw New InvalidOperationException("The program did not open its script stack (run the tests with the console runner beside them, as the README says): " & CStr(main.Invoke(Function() main.TextBox1.Text)))
                 End If
+                StartLog = CStr(main.Invoke(Function() main.TextBox1.Text))
             End If
             Return main
         End Get

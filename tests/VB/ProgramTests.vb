@@ -4,8 +4,7 @@
 Public Class ProgramTests
     <Fact>
     Public Sub StartsInTheTrialWithTheScriptStackOpen()
-        Dim log = OnUI(Function() Program.TextBox1.Text)
-        Assert.Matches("Trial: \d+ days remaining", log)
+        Assert.Matches("Trial: \d+ days remaining", OnUI(Function() StartLog))
         Assert.True(OnUI(Function() Program.ToolStrip1.Enabled))
         Dim result = LicenseValidator.ValidateLicense()
         Assert.Equal(LicenseValidator.ValidationResult.TrialActive, result.Result)
