@@ -25,7 +25,7 @@ Public Class Scripts
                                         New DataGridViewButtonColumn() With {.AutoSizeMode = DataGridViewAutoSizeColumnMode.AllCells, .DefaultCellStyle = New DataGridViewCellStyle() With {.Alignment = DataGridViewContentAlignment.MiddleCenter, .SelectionBackColor = Color.White}, .Text = "Show", .HeaderText = "Show / Hide"}})
 
 
-        DataGridView1.DefaultCellStyle = New DataGridViewCellStyle() With {.Font = New System.Drawing.Font("Tahoma", 9, FontStyle.Regular)}
+        DataGridView1.DefaultCellStyle.Font = New System.Drawing.Font("Tahoma", 9, FontStyle.Regular)
         DataGridView1.BorderStyle = BorderStyle.None
         DataGridView1.Columns(0).AutoSizeMode = DataGridViewAutoSizeColumnMode.None
         DataGridView1.RowHeadersVisible = False
@@ -190,7 +190,7 @@ Public Class Scripts
                             CType(row.Cells(5), DataGridViewButtonCell).Value = If({"Generic", "QIF File", "OFX File"}.Contains(CStr(row.Cells(1).Value)) OrElse SerializedTables.DiplayedDictionary.ContainsKey(CStr(row.Cells(1).Value)), "Hide", "Show")
 
                             If li.Split(","c)(0).Trim().ToString() = CStr(row.Cells(1).Value) Then
-                                row.Cells(3).Value = li.Split(","c)(1)
+                                row.Cells(3).Value = li.Split(","c)(1).Trim()
                                 newScriptFound = True
                                 Exit For
                             End If
@@ -288,6 +288,8 @@ Public Class Scripts
 
     Private Sub ScriptInstall_RunWorkerCompleted(ByVal sender As Object,
                             ByVal e As RunWorkerCompletedEventArgs) Handles scriptInstall.RunWorkerCompleted
+        ' Enabled first: Mono does not close a disabled form.
+        Me.Enabled = True
         Try
             Label2.Text = String.Empty
             Dim thePath As String = System.IO.Path.Combine(My.Application.Info.DirectoryPath, "downloads")
@@ -298,7 +300,6 @@ Public Class Scripts
         Catch ex As Exception
             Form1.TextBox1.AppendText("Install script Error: " + ex.Message + vbCrLf)
         End Try
-        Me.Enabled = True
     End Sub
 
     Private Sub OK_Button_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles OK_Button.Click
