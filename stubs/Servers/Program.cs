@@ -5,7 +5,8 @@
 //   OpenFIGI's search (POST /v2/search) and Robinhood's instrument (/instruments/<id>/) and quote
 //     (/quotes/<SYMBOL>/) look-ups, answered from securities.csv beside this exe.
 // Usage: mono Servers.exe <port> <scriptsDir>. Listens on 127.0.0.1 only; reached as an http proxy
-// (http_proxy=http://127.0.0.1:<port>, request lines carry the whole URL) or directly.
+// (http_proxy=http://127.0.0.1:<port>, request lines carry the whole URL) or directly. A script's Tag
+// is read from the button its GetButton makes, so like the program this needs a display.
 using System;
 using System.Collections.Generic;
 using System.IO;
