@@ -20,7 +20,9 @@ Public Class ServersTests
             probe.Stop()
             Dim exe = Path.Combine(Root, "stubs", "Servers", "bin", "Debug", "net48", "Servers.exe")
             Dim p = Process.Start(New ProcessStartInfo("mono", $"""{exe}"" {port} ""{Downloads}""") With {.UseShellExecute = False, .RedirectStandardOutput = True})
-            AddHandler AppDomain.CurrentDomain.ProcessExit, Sub() If Not p.HasExited Then p.Kill()
+            Dim ends As EventHandler = Sub() If Not p.HasExited Then p.Kill()
+            AddHandler AppDomain.CurrentDomain.DomainUnload, ends
+            AddHandler AppDomain.CurrentDomain.ProcessExit, ends
             Dim line As String
             Do
                 line = p.StandardOutput.ReadLine()
@@ -53,6 +55,8 @@ Public Class ServersTests
         StartServers()
         Idle()
         Dim started = Date.Now.AddSeconds(-1)
+        Dim installed = Path.Combine(Investment_OFX_Writer.My.MyProject.Application.Info.DirectoryPath, "downloads")
+        Directory.CreateDirectory(installed)
         ' Generic is published but not in the stack.
         OnUI(Sub() Program.ToolStrip1.Items.OfType(Of ToolStripButton).Where(Function(b) CStr(b.Tag) = "Generic").ToList.ForEach(AddressOf Program.ToolStrip1.Items.Remove))
         Dim listed As String() = Nothing
@@ -81,7 +85,7 @@ Public Class ServersTests
         Assert.False(leftOpen)
         Dim bt = OnUI(Function() Program.ToolStrip1.Items.OfType(Of ToolStripButton).Single(Function(b) CStr(b.Tag) = "Generic"))
         Assert.True(bt.Available)
-        Assert.True(File.GetLastWriteTime(Path.Combine(Investment_OFX_Writer.My.MyProject.Application.Info.DirectoryPath, "downloads", "Generic.dll")) >= started)
+        Assert.True(File.GetLastWriteTime(Path.Combine(installed, "Generic.dll")) >= started)
         Assert.DoesNotContain("Error downloading", OnUI(Function() Program.TextBox1.Text))
     End Sub
 
