@@ -157,6 +157,36 @@ Public Module Harness
              End Sub)
     End Sub
 
+    Private servers As String
+
+    ''' <summary>
+    ''' Starts the built stand-in (stubs/Servers) once per run on a free port, publishing the
+    ''' program's downloads folder; the program's web requests then go through it as their proxy,
+    ''' and the scripts' OpenFIGI searches (OPENFIGI_URL) to its /v2/search. Returns its address.
+    ''' </summary>
+    Public Function StartServers() As String
+        If servers Is Nothing Then
+            Dim probe As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+            probe.Start()
+            Dim port = CType(probe.LocalEndpoint, Net.IPEndPoint).Port
+            probe.Stop()
+            Dim exe = Path.Combine(Root, "stubs", "Servers", "bin", "Debug", "net48", "Servers.exe")
+            Dim p = Process.Start(New ProcessStartInfo("mono", $"""{exe}"" {port} ""{Downloads}""") With {.UseShellExecute = False, .RedirectStandardOutput = True})
+            Dim ends As EventHandler = Sub() If Not p.HasExited Then p.Kill()
+            AddHandler AppDomain.CurrentDomain.DomainUnload, ends
+            AddHandler AppDomain.CurrentDomain.ProcessExit, ends
+            Dim line As String
+            Do
+                line = p.StandardOutput.ReadLine()
+                If line Is Nothing Then Throw New InvalidOperationException("The servers' stand-in ended before listening.")
+            Loop Until line = "listening"
+            servers = $"http://127.0.0.1:{port}/"
+            Environment.SetEnvironmentVariable("OPENFIGI_URL", servers & "v2/search")
+            Net.WebRequest.DefaultWebProxy = New Net.WebProxy(servers)
+        End If
+        Return servers
+    End Function
+
     ''' <summary>A file of the given lines in a fresh temporary folder.</summary>
     Public Function TempFile(name As String, ParamArray lines As String()) As String
         Dim dir = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName())

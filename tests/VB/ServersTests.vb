@@ -5,36 +5,6 @@ Imports System.IO
 ''' their stand-in (stubs/Servers).
 ''' </summary>
 Public Class ServersTests
-    Private Shared servers As String
-
-    ''' <summary>
-    ''' Starts the built stand-in (stubs/Servers) once per run on a free port, publishing the
-    ''' program's downloads folder; the program's web requests then go through it as their proxy,
-    ''' and the scripts' OpenFIGI searches (OPENFIGI_URL) to its /v2/search. Returns its address.
-    ''' </summary>
-    Public Shared Function StartServers() As String
-        If servers Is Nothing Then
-            Dim probe As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
-            probe.Start()
-            Dim port = CType(probe.LocalEndpoint, Net.IPEndPoint).Port
-            probe.Stop()
-            Dim exe = Path.Combine(Root, "stubs", "Servers", "bin", "Debug", "net48", "Servers.exe")
-            Dim p = Process.Start(New ProcessStartInfo("mono", $"""{exe}"" {port} ""{Downloads}""") With {.UseShellExecute = False, .RedirectStandardOutput = True})
-            Dim ends As EventHandler = Sub() If Not p.HasExited Then p.Kill()
-            AddHandler AppDomain.CurrentDomain.DomainUnload, ends
-            AddHandler AppDomain.CurrentDomain.ProcessExit, ends
-            Dim line As String
-            Do
-                line = p.StandardOutput.ReadLine()
-                If line Is Nothing Then Throw New InvalidOperationException("The servers' stand-in ended before listening.")
-            Loop Until line = "listening"
-            servers = $"http://127.0.0.1:{port}/"
-            Environment.SetEnvironmentVariable("OPENFIGI_URL", servers & "v2/search")
-            Net.WebRequest.DefaultWebProxy = New Net.WebProxy(servers)
-        End If
-        Return servers
-    End Function
-
     ''' <summary>Waits until start-up's own dialog is answered and only the main window is open.</summary>
     Private Shared Sub Idle()
         Threading.SpinWait.SpinUntil(Function() OnUI(Function() Application.OpenForms.Count = 1), 10000)
