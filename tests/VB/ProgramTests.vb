@@ -4,12 +4,24 @@
 Public Class ProgramTests
     <Fact>
     Public Sub StartsInTheTrialWithTheScriptStackOpen()
-        Dim log = OnUI(Function() Program.TextBox1.Text)
-        Assert.Matches("Trial: \d+ days remaining", log)
+        Assert.Matches("Trial: \d+ days remaining", OnUI(Function() StartLog))
         Assert.True(OnUI(Function() Program.ToolStrip1.Enabled))
         Dim result = LicenseValidator.ValidateLicense()
         Assert.Equal(LicenseValidator.ValidationResult.TrialActive, result.Result)
         Assert.InRange(result.DaysRemaining, 1, 30)
+    End Sub
+
+    <Fact>
+    Public Sub ALicenseFileOfAnotherMachineIsRefused()
+        Dim licPath = IO.Path.Combine(Investment_OFX_Writer.My.MyProject.Application.Info.DirectoryPath, "InvLicense.dat")
+        IO.File.WriteAllText(licPath, "bm90IHRoaXMgbWFjaGluZQ==")
+        Try
+            Dim result = LicenseValidator.ValidateLicense()
+            Assert.Equal(LicenseValidator.ValidationResult.InvalidLicense, result.Result)
+            Assert.Equal("The license file does not belong to this machine.", result.Message)
+        Finally
+            IO.File.Delete(licPath)
+        End Try
     End Sub
 
     <Fact>
