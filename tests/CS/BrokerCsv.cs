@@ -8,8 +8,7 @@ namespace Tests.CS
 {
     /// <summary>
     /// A broker's file of the given lines, written for a test and read by a script through the
-    /// program's import step, into an emptied grid. A script's own file dialog is answered with
-    /// the file (its name typed into the dialog's file box, then Open); any other box is closed.
+    /// program's import step (ScriptFile.Import), into an emptied grid.
     /// </summary>
     public static class BrokerCsv
     {
@@ -21,26 +20,7 @@ namespace Tests.CS
         }
 
         /// <summary>The titles of the boxes the import showed.</summary>
-        public static List<string> Boxes(string script, params string[] lines)
-        {
-            Harness.Clear();
-            var bt = Harness.LoadScript(script);
-            var fpath = Harness.TempFile(script + ".csv", lines);
-            var shown = new List<string>();
-            Harness.Answering(f =>
-            {
-                var fileBox = f.Controls.OfType<ComboBox>().FirstOrDefault(c => c.DropDownStyle == ComboBoxStyle.DropDown);
-                if (fileBox == null)
-                {
-                    shown.Add(f.Text);
-                    f.Close();
-                    return;
-                }
-                fileBox.Text = fpath;
-                Harness.Click(f, "Open");
-            }, () => Harness.Program.ImportFile(bt, fpath));
-            return shown;
-        }
+        public static List<string> Boxes(string script, params string[] lines) => ScriptFile.Import(script, Harness.TempFile(script + ".csv", lines));
 
         /// <summary>A column of the rows.</summary>
         public static List<T> Col<T>(this IEnumerable<DataRow> rows, string name) => rows.Select(r => (T)r[name]).ToList();

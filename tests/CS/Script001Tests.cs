@@ -2,6 +2,7 @@ using System.Collections.Generic;
 using System.Data;
 using System.IO;
 using System.Linq;
+using System.Windows.Forms;
 using Investment_OFX_Writer;
 using Xunit;
 
@@ -16,13 +17,27 @@ namespace Tests.CS
         /// <summary>The test data file tests/data/part/name.</summary>
         public static string Data(string part, string name) => Path.Combine(Harness.Root, "tests", "data", part, name);
 
-        /// <summary>The titles of the boxes the import showed.</summary>
+        /// <summary>
+        /// The titles of the boxes the import showed. A script's own file dialog is answered with
+        /// the file (its name typed into the dialog's file box, then Open); any other box is closed.
+        /// </summary>
         public static List<string> Import(string script, string fpath)
         {
             Harness.Clear();
             var bt = Harness.LoadScript(script);
             var shown = new List<string>();
-            Harness.Answering(f => { shown.Add(f.Text); f.Close(); }, () => Harness.Program.ImportFile(bt, fpath));
+            Harness.Answering(f =>
+            {
+                var fileBox = f.Controls.OfType<ComboBox>().FirstOrDefault(c => c.DropDownStyle == ComboBoxStyle.DropDown);
+                if (fileBox == null)
+                {
+                    shown.Add(f.Text);
+                    f.Close();
+                    return;
+                }
+                fileBox.Text = fpath;
+                Harness.Click(f, "Open");
+            }, () => Harness.Program.ImportFile(bt, fpath));
             return shown;
         }
 
