@@ -11,6 +11,9 @@ Public Module Harness
     Private ui As Thread
     Private main As Form1
     Private answer As Action(Of Form)
+    ''' <summary>The log as start-up left it (scripts clear the log when they read a file).</summary>
+    Public StartLog As String
+    Private failure As Exception
     Private ReadOnly handled As New HashSet(Of Form)
 
     ''' <summary>The repository's root folder.</summary>
@@ -50,6 +53,7 @@ Public Module Harness
                 If Not SpinWait.SpinUntil(Function() CBool(main.Invoke(Function() main._initializationComplete AndAlso main.ToolStrip1.Enabled)), 60000) Then
                     Throw New InvalidOperationException("The program did not open its script stack (run the tests with the console runner beside them, as the README says): " & CStr(main.Invoke(Function() main.TextBox1.Text)))
                 End If
+                StartLog = CStr(main.Invoke(Function() main.TextBox1.Text))
             End If
             Return main
         End Get
@@ -58,7 +62,17 @@ Public Module Harness
     Private Sub Answer_Tick(sender As Object, e As EventArgs)
         For Each f In Application.OpenForms.Cast(Of Form).ToList
             If f Is main OrElse Not f.Visible OrElse Not handled.Add(f) Then Continue For
-            If answer Is Nothing Then f.Close() Else answer(f)
+            ' Answered from the message loop, so a dialog the answer opens gets its own turn.
+            Dim handler = answer
+            f.BeginInvoke(Sub()
+                              Try
+                                  If handler Is Nothing Then f.Close() Else handler(f)
+                              Catch ex As Exception
+                                  ' A handler that fails closes the form, so the test reports it instead of waiting.
+                                  failure = ex
+                                  f.Close()
+                              End Try
+                          End Sub)
         Next
     End Sub
 
@@ -73,12 +87,15 @@ Public Module Harness
 
     ''' <summary>While action runs, each form that opens is handed to handler to answer.</summary>
     Public Sub Answering(handler As Action(Of Form), action As Action)
+        Dim started = Program
         answer = handler
+        failure = Nothing
         Try
             OnUI(action)
         Finally
             answer = Nothing
         End Try
+        If failure IsNot Nothing Then Throw New InvalidOperationException("A dialog's answer failed.", failure)
     End Sub
 
     ''' <summary>Clicks the form's button whose text (without its "&amp;") is text.</summary>
@@ -93,6 +110,19 @@ Public Module Harness
             Next
         Loop
         all.OfType(Of Button).First(Function(b) b.Text.Replace("&", "") = text).PerformClick()
+    End Sub
+
+    ''' <summary>Answers a file dialog's form with the file's full path.</summary>
+    Public Sub ChooseFile(f As Form, fpath As String)
+        Dim pending As New Queue(Of Control)({f})
+        Do While pending.Count > 0
+            Dim c = pending.Dequeue()
+            If TypeOf c Is ComboBox AndAlso DirectCast(c, ComboBox).DropDownStyle = ComboBoxStyle.DropDown Then c.Text = fpath
+            For Each child As Control In c.Controls
+                pending.Enqueue(child)
+            Next
+        Loop
+        Click(f, If(f.Text.StartsWith("Save") OrElse f.Text.Contains("Export"), "Save", "Open"))
     End Sub
 
     ''' <summary>Form1.LoadPlugins on the built script, and the button it put in the stack.</summary>
@@ -126,6 +156,36 @@ Public Module Harness
                  Program.DataGridView1.DataSource = SerializedTables.PayLoad
              End Sub)
     End Sub
+
+    Private servers As String
+
+    ''' <summary>
+    ''' Starts the built stand-in (stubs/Servers) once per run on a free port, publishing the
+    ''' program's downloads folder; the program's web requests then go through it as their proxy,
+    ''' and the scripts' OpenFIGI searches (OPENFIGI_URL) to its /v2/search. Returns its address.
+    ''' </summary>
+    Public Function StartServers() As String
+        If servers Is Nothing Then
+            Dim probe As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+            probe.Start()
+            Dim port = CType(probe.LocalEndpoint, Net.IPEndPoint).Port
+            probe.Stop()
+            Dim exe = Path.Combine(Root, "stubs", "Servers", "bin", "Debug", "net48", "Servers.exe")
+            Dim p = Process.Start(New ProcessStartInfo("mono", $"""{exe}"" {port} ""{Downloads}""") With {.UseShellExecute = False, .RedirectStandardOutput = True})
+            Dim ends As EventHandler = Sub() If Not p.HasExited Then p.Kill()
+            AddHandler AppDomain.CurrentDomain.DomainUnload, ends
+            AddHandler AppDomain.CurrentDomain.ProcessExit, ends
+            Dim line As String
+            Do
+                line = p.StandardOutput.ReadLine()
+                If line Is Nothing Then Throw New InvalidOperationException("The servers' stand-in ended before listening.")
+            Loop Until line = "listening"
+            servers = $"http://127.0.0.1:{port}/"
+            Environment.SetEnvironmentVariable("OPENFIGI_URL", servers & "v2/search")
+            Net.WebRequest.DefaultWebProxy = New Net.WebProxy(servers)
+        End If
+        Return servers
+    End Function
 
     ''' <summary>A file of the given lines in a fresh temporary folder.</summary>
     Public Function TempFile(name As String, ParamArray lines As String()) As String
