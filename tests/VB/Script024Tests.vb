@@ -1,40 +1,41 @@
 ''' <summary>
-''' Script 024 Hargreaves And Lansdown: a buy and a sell of a fund looked up at the OpenFIGI stand-in,
-''' a sell of a fund the securities table has, and an empty file.
+''' 024 Hargreaves And Lansdown: a buy and a sell of a fund looked up at the OpenFIGI stand-in, a sell
+''' of a fund the securities table has, and an empty file.
 ''' </summary>
 Public Class Script024Tests
     Private Const Header As String = "Trade date,Settle date,Reference,Description,Unit cost (p),Quantity,Value (£)"
 
     <Fact>
+    Public Sub ImportsABuyAndASellOfAFundFoundAtOpenFIGI()
+        StartServers()
+        Clear()
+        Import(LoadScript("HargreavesAndLansdown"), TempFile("hl.csv", Header,
+                           "01/03/2024,05/03/2024,B123,Global Bond Index Fund Acc 40 @ 250,250,40,-100.00",
+                           "02/03/2024,06/03/2024,S456,Global Bond Index Fund Acc 40 @ 260,260,40,104.00"))
+        Assert.Equal({"Mutual Fund - Buy", "Mutual Fund - Sell"}, Column(Of String)("Action"))
+        Assert.Equal({"B123", "S456"}, Column(Of String)("FITID"))
+        Assert.Equal({"GBIF", "GBIF"}, Column(Of String)("Ticker"))
+        Assert.Equal({100D, 104D}, Column(Of Decimal)("Total"))
+        Dim stock = SerializedTables.StockTable.Rows.Cast(Of DataRow).Single
+        Assert.Equal({"GBIF", "Global Bond Index Fund Acc", "iCreateOFX0001"}, {stock("Ticker"), stock("Name"), stock("CUSIP")})
+        Assert.Equal(2.6D, CDec(stock("Price")))
+    End Sub
+
+    ''' <summary>The sell's ticker is the fund without its units, and the price goes in in pounds.</summary>
+    <Fact>
     Public Sub ASellNamesTheFundsSecurityAndPricesItInPounds()
         Clear()
         OnUI(Sub() SerializedTables.StockTable.Rows.Add("AGF", "Alpha Global Fund Acc", "GB00AGF00001", 2D, #1/1/2024#))
-        Dim csv = TempFile("hl.csv", Header, "02/03/2024,06/03/2024,S456,Alpha Global Fund Acc 40 @ 260,260,40,104.00")
-        Import(LoadScript("HargreavesAndLansdown"), csv)
-        Dim row = SerializedTables.PayLoad.Rows.Cast(Of DataRow).Single
-        Assert.Equal({"Mutual Fund - Sell", "AGF", "S456"}, {row("Action"), row("Ticker"), row("FITID")})
-        Assert.Equal(104D, CDec(row("Total")))
-        Dim stock = SerializedTables.StockTable.Rows.Cast(Of DataRow).Single
-        Assert.Equal(2.6D, CDec(stock("Price")))
+        Import(LoadScript("HargreavesAndLansdown"), TempFile("hl.csv", Header, "02/03/2024,06/03/2024,S456,Alpha Global Fund Acc 40 @ 260,260,40,104.00"))
+        Assert.Equal({"AGF"}, Column(Of String)("Ticker"))
+        Assert.Equal(2.6D, CDec(SerializedTables.StockTable.Rows(0)("Price")))
     End Sub
 
     <Fact>
     Public Sub AnEmptyFileIsReported()
         Clear()
-        Dim boxes = Captions(Sub() Import(LoadScript("HargreavesAndLansdown"), TempFile("hl.csv", Header)))
-        Assert.Equal({"File empty error."}, boxes)
+        Dim bt = LoadScript("HargreavesAndLansdown")
+        Answering(Answer({}), Sub() Import(bt, TempFile("hl.csv", Header)))
+        Assert.Equal({"File empty error.: No transactions found." & vbCrLf & "Make sure you have selected a Hargreaves and Lansdown CSV file."}, Shown)
     End Sub
 End Class
-
-''' <summary>The message boxes of the scripts in the Script024 to Script038 tests.</summary>
-Friend Module MessageBoxes
-    ''' <summary>Runs action on the UI thread, closing each box that opens; returns their captions.</summary>
-    Friend Function Captions(action As Action) As List(Of String)
-        Dim boxes As New List(Of String)
-        Answering(Sub(f)
-                      boxes.Add(f.Text)
-                      f.Close()
-                  End Sub, action)
-        Return boxes
-    End Function
-End Module

@@ -1,21 +1,20 @@
 ''' <summary>
-''' Script 031 Robinhood: the activity layout, the app layout's sells and same-day rows, the account
-''' layout's look-ups at the servers' stand-in, and rows that do not parse.
+''' 031 Robinhood: the activity layout, the app layout's sells and same-day rows, the account layout's
+''' look-ups at the servers' stand-in, and a row that does not parse.
 ''' </summary>
 Public Class Script031Tests
+    Private Const Activity As String = """Activity Date"",""Process Date"",""Settle Date"",""Instrument"",""Description"",""Trans Code"",""Quantity"",""Price"",""Amount"""
+
     <Fact>
     Public Sub ImportsTheActivityLayout()
         Clear()
-        Dim csv = TempFile("robinhood.csv",
-                           """Activity Date"",""Process Date"",""Settle Date"",""Instrument"",""Description"",""Trans Code"",""Quantity"",""Price"",""Amount""",
+        Import(LoadScript("Robinhood"), TempFile("robinhood.csv", Activity,
                            """3/5/2024"",""3/5/2024"",""3/7/2024"",""AAPL"",""Apple", "CUSIP: 037833100"",""Buy"",""10"",""$170.00"",""($1,700.00)""",
-                           """3/6/2024"",""3/6/2024"",""3/8/2024"",""AAPL"",""Apple", "CUSIP: 037833100"",""Sell"",""4"",""$175.00"",""$700.00""")
-        Import(LoadScript("Robinhood"), csv)
-        Dim rows = SerializedTables.PayLoad.Rows.Cast(Of DataRow).ToList
-        Assert.Equal({"Buy", "Sell"}, rows.Select(Function(r) CStr(r("Action"))))
-        Assert.Equal({"FITID20240305001", "FITID20240306001"}, rows.Select(Function(r) CStr(r("FITID"))))
-        Assert.Equal({1700D, 700D}, rows.Select(Function(r) CDec(r("Total"))))
-        Assert.All(rows, Sub(r) Assert.Equal("AAPL", r("Ticker")))
+                           """3/6/2024"",""3/6/2024"",""3/8/2024"",""AAPL"",""Apple", "CUSIP: 037833100"",""Sell"",""4"",""$175.00"",""$700.00"""))
+        Assert.Equal({"Buy", "Sell"}, Column(Of String)("Action"))
+        Assert.Equal({"FITID20240305001", "FITID20240306001"}, Column(Of String)("FITID"))
+        Assert.Equal({"AAPL", "AAPL"}, Column(Of String)("Ticker"))
+        Assert.Equal({1700D, 700D}, Column(Of Decimal)("Total"))
         Dim stock = SerializedTables.StockTable.Rows.Cast(Of DataRow).Single
         Assert.Equal({"AAPL", "Apple", "037833100"}, {stock("Ticker"), stock("Name"), stock("CUSIP")})
     End Sub
@@ -23,24 +22,37 @@ Public Class Script031Tests
     <Fact>
     Public Sub AppLayoutSellNetsItsFeesAndSameDayRowsKeepTheirOwnIds()
         Clear()
-        Dim csv = TempFile("robinhood.csv",
-                           "date,time,symbol,price,quantity,fees,action,details",
+        Import(LoadScript("Robinhood"), TempFile("robinhood.csv", "date,time,symbol,price,quantity,fees,action,details",
                            "3/5/2024,10:30:00 AM,AAPL,10.50,3,0.05,sell,Market sell",
-                           "3/5/2024,11:30:00 AM,AAPL,10.00,3,0.05,buy,Market buy")
-        Import(LoadScript("Robinhood"), csv)
-        Dim rows = SerializedTables.PayLoad.Rows.Cast(Of DataRow).ToList
-        Assert.Equal({"FITID20240305001", "FITID20240305002"}, rows.Select(Function(r) CStr(r("FITID"))))
-        Assert.Equal({31.45D, 30.05D}, rows.Select(Function(r) CDec(r("Total"))))
+                           "3/5/2024,11:30:00 AM,AAPL,10.00,3,0.05,buy,Market buy"))
+        Assert.Equal({"FITID20240305001", "FITID20240305002"}, Column(Of String)("FITID"))
+        Assert.Equal({31.45D, 30.05D}, Column(Of Decimal)("Total"))
     End Sub
 
     <Fact>
-    Public Sub RowsThatDoNotParseAreReported()
+    Public Sub ImportsTheAccountLayoutLookingUpItsInstrument()
+        Dim instrument = StartServers() & "instruments/a1b2c3d4-0001-4000-8000-000000000001/"
         Clear()
-        Dim csv = TempFile("robinhood.csv",
-                           """Activity Date"",""Process Date"",""Settle Date"",""Instrument"",""Description"",""Trans Code"",""Quantity"",""Price"",""Amount""",
-                           """3/5/2024"",""3/5/2024"",""3/7/2024"",""AAPL"",""Apple"",""Buy"",""ten"",""$170.00"",""($1,700.00)""")
-        Dim boxes = Captions(Sub() Import(LoadScript("Robinhood"), csv))
-        Assert.Equal({"Error loading"}, boxes)
-        Assert.Empty(SerializedTables.PayLoad.Rows)
+        Import(LoadScript("Robinhood"), TempFile("robinhood.csv", "account,created_at,fees,id,instrument,price,quantity,side,symbol,settlement_date",
+                           $"https://api.robinhood.com/accounts/5RY00000/,2024-03-05T15:30:00,0.50,ord-1,{instrument},170.00,10,buy,AAPL,2024-03-07",
+                           $"https://api.robinhood.com/accounts/5RY00000/,2024-03-06T15:30:00,0.50,ord-2,{instrument},175.00,4,sell,AAPL,2024-03-08"))
+        Assert.Equal({"Stock - Buy", "Stock - Sell"}, Column(Of String)("Action"))
+        Assert.Equal({"ord-1", "ord-2"}, Column(Of String)("FITID"))
+        Assert.Equal({"AAPL", "AAPL"}, Column(Of String)("Ticker"))
+        Assert.Equal({1700.5D, 699.5D}, Column(Of Decimal)("Total"))
+        Dim stock = SerializedTables.StockTable.Rows.Cast(Of DataRow).Single
+        Assert.Equal({"AAPL", "APPLE INC", "EQ0010169500001000"}, {stock("Ticker"), stock("Name"), stock("CUSIP")})
+        ' The quote (3/1) is older than the sell, whose price stays.
+        Assert.Equal(175D, CDec(stock("Price")))
+    End Sub
+
+    <Fact>
+    Public Sub ARowThatDoesNotParseIsReported()
+        Clear()
+        Dim bt = LoadScript("Robinhood")
+        Answering(Answer({}), Sub() Import(bt, TempFile("robinhood.csv", Activity,
+                           """3/5/2024"",""3/5/2024"",""3/7/2024"",""AAPL"",""Apple"",""Buy"",""ten"",""$170.00"",""($1,700.00)""")))
+        Assert.StartsWith("Error loading: Error parsing 1 transaction rows.", Assert.Single(Shown))
+        Assert.Empty(Rows)
     End Sub
 End Class
