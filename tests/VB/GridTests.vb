@@ -5,10 +5,6 @@ Imports System.Windows.Forms
 ''' Importing through the script stack into the transactions' grid, and the grid's own jobs.
 ''' </summary>
 Public Class GridTests
-    Private Shared Function Rows() As List(Of DataRow)
-        Return SerializedTables.PayLoad.Rows.Cast(Of DataRow).ToList
-    End Function
-
     Private Shared Function GenericFile(ParamArray lines As String()) As String
         Return TempFile("generic.csv", {"Trade Date,Settle Date,Action,Ticker,Units,Price,Fees,Total,Memo"}.Concat(lines).ToArray)
     End Function

@@ -38,6 +38,13 @@ Public Module Harness
     Public ReadOnly Property Program As Form1
         Get
             If ui Is Nothing Then
+                ' The program finds the scripts' packages (ExcelDataReader) in downloads through its App.config's
+                ' probing; the test process, whose configuration is its own, looks there too.
+                AddHandler AppDomain.CurrentDomain.AssemblyResolve,
+                    Function(sender, e)
+                        Dim dll = Path.Combine(Downloads, New Reflection.AssemblyName(e.Name).Name & ".dll")
+                        Return If(File.Exists(dll), Reflection.Assembly.LoadFrom(dll), Nothing)
+                    End Function
                 Dim started As New ManualResetEventSlim
                 ui = New Thread(Sub()
                                     main = Investment_OFX_Writer.My.MyProject.Forms.Form1
@@ -112,17 +119,17 @@ Public Module Harness
         all.OfType(Of Button).First(Function(b) b.Text.Replace("&", "") = text).PerformClick()
     End Sub
 
-    ''' <summary>Answers a file dialog's form with the file's full path.</summary>
+    ''' <summary>The file dialog (Mono's) whose form f is, or Nothing for any other form.</summary>
+    Public Function FileDialogOf(f As Form) As FileDialog
+        If f.GetType.Name <> "DialogForm" Then Return Nothing
+        Return TryCast(f.GetType.GetField("owner", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(f), FileDialog)
+    End Function
+
+    ''' <summary>Answers a file dialog's form with the file's full path: typed as its file name, then Open (Save in a save dialog).</summary>
     Public Sub ChooseFile(f As Form, fpath As String)
-        Dim pending As New Queue(Of Control)({f})
-        Do While pending.Count > 0
-            Dim c = pending.Dequeue()
-            If TypeOf c Is ComboBox AndAlso DirectCast(c, ComboBox).DropDownStyle = ComboBoxStyle.DropDown Then c.Text = fpath
-            For Each child As Control In c.Controls
-                pending.Enqueue(child)
-            Next
-        Loop
-        Click(f, If(f.Text.StartsWith("Save") OrElse f.Text.Contains("Export"), "Save", "Open"))
+        Dim dialog = FileDialogOf(f)
+        CType(GetType(FileDialog).GetField("fileNameComboBox", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(dialog), ComboBox).Text = fpath
+        Click(f, If(TypeOf dialog Is SaveFileDialog, "Save", "Open"))
     End Sub
 
     ''' <summary>Form1.LoadPlugins on the built script, and the button it put in the stack.</summary>
@@ -185,6 +192,16 @@ Public Module Harness
             Net.WebRequest.DefaultWebProxy = New Net.WebProxy(servers)
         End If
         Return servers
+    End Function
+
+    ''' <summary>A test data file: tests/data/part/name.</summary>
+    Public Function DataFile(part As String, name As String) As String
+        Return Path.Combine(Root, "tests", "data", part, name)
+    End Function
+
+    ''' <summary>The grid's rows.</summary>
+    Public Function Rows() As List(Of DataRow)
+        Return SerializedTables.PayLoad.Rows.Cast(Of DataRow).ToList
     End Function
 
     ''' <summary>A file of the given lines in a fresh temporary folder.</summary>

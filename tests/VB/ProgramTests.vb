@@ -42,7 +42,7 @@ Public Class ProgramTests
                            "01/02/2024,01/04/2024,Stock - Buy,ABC,10,5.00,1.00,51.00,First row",
                            "01/03/2024,01/05/2024,Stock - Sell,ABC,4,6.00,1.00,23.00,Second row")
         Assert.True(Import(LoadScript("Generic"), csv))
-        Dim rows = SerializedTables.PayLoad.Rows.Cast(Of DataRow).ToList
+        Dim rows = Harness.Rows()
         Assert.Equal({"First row", "Second row"}, rows.Select(Function(r) CStr(r("Memo"))))
         Assert.Equal({"FITID20240102001", "FITID20240103001"}, rows.Select(Function(r) CStr(r("FITID"))))
         Assert.Equal(51D, CDec(rows(0)("Total")))

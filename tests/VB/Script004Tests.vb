@@ -8,7 +8,7 @@ Public Class Script004Tests
         StartServers()
         Clear()
         Dim bt = LoadScript("TelvaTra")
-        Answering(Answer({Data("004", "telvatra.xls")}), Sub() Import(bt, Nothing))
+        Answering(Answer({DataFile("004", "telvatra.xls")}), Sub() Import(bt, Nothing))
         Assert.Empty(Shown)
         Assert.Equal({"FITID20210305001", "FITID20210305002", "FITID20210305003"}, Column(Of String)("FITID"))
         Assert.Equal({"Stock - Buy", "Stock - Re Invest", "Stock - Sell"}, Column(Of String)("Action"))
@@ -28,7 +28,7 @@ Public Class Script004Tests
     Public Sub AStatementListingNoFundIsRefused()
         Clear()
         Dim bt = LoadScript("TelvaTra")
-        Answering(Answer({Data("004", "nofunds.xls")}), Sub() Import(bt, Nothing))
+        Answering(Answer({DataFile("004", "nofunds.xls")}), Sub() Import(bt, Nothing))
         Assert.Equal({"Securities' error.: Unable to extract securities' list. Ensure you are using the XLS file downloaded from TelvaTra."}, Shown)
         Assert.Empty(Rows)
     End Sub

@@ -1,5 +1,3 @@
-Imports System.IO
-
 ''' <summary>
 ''' What the script tests of parts 005, 006, 007, 009, 012, 013, 020 and 034 read back: the grid and
 ''' the securities as text, and the answers to the boxes and file dialogs an import opens.
@@ -11,12 +9,12 @@ Public MustInherit Class ScriptRows
 
     ''' <summary>The grid's rows as "FITID|Action|Ticker|Units|Price|Total".</summary>
     Protected Shared Function Grid() As String()
-        Return SerializedTables.PayLoad.Rows.Cast(Of DataRow).Select(Function(r) String.Join("|", r("FITID"), r("Action"), r("Ticker"), Num(r("Units")), Num(r("Price")), Num(r("Total")))).ToArray
+        Return Rows().Select(Function(r) String.Join("|", r("FITID"), r("Action"), r("Ticker"), Num(r("Units")), Num(r("Price")), Num(r("Total")))).ToArray
     End Function
 
     ''' <summary>One column of the grid's rows, as text.</summary>
     Protected Shared Function Column(name As String) As String()
-        Return SerializedTables.PayLoad.Rows.Cast(Of DataRow).Select(Function(r) Convert.ToString(r(name), Globalization.CultureInfo.InvariantCulture)).ToArray
+        Return Rows().Select(Function(r) Convert.ToString(r(name), Globalization.CultureInfo.InvariantCulture)).ToArray
     End Function
 
     ''' <summary>The securities as "Ticker|Name|CUSIP|Price".</summary>
@@ -24,23 +22,17 @@ Public MustInherit Class ScriptRows
         Return SerializedTables.StockTable.Rows.Cast(Of DataRow).Select(Function(r) String.Join("|", r("Ticker"), r("Name"), r("CUSIP"), Num(r("Price")))).ToArray
     End Function
 
-    Protected Shared Function DataFile(part As String, name As String) As String
-        Return Path.Combine(Root, "tests", "data", part, name)
-    End Function
-
     ''' <summary>
     ''' Imports as the button's click does once a file is known (fpath Nothing for a script with its
     ''' own dialog, which is then answered with chosen), and returns the titles of the forms that
-    ''' opened: a file dialog is answered, every other box closed.
+    ''' opened: a file dialog that opens a file is answered, every other box closed.
     ''' </summary>
     Protected Shared Function ImportAnswering(bt As ToolStripButton, fpath As String, Optional chosen As String = Nothing) As List(Of String)
         Dim titles As New List(Of String)
         Answering(Sub(f)
                       titles.Add(f.Text)
-                      Dim name = FindAll(f).OfType(Of ComboBox).FirstOrDefault(Function(c) c.DropDownStyle = ComboBoxStyle.DropDown)
-                      If chosen IsNot Nothing AndAlso name IsNot Nothing AndAlso FindAll(f).OfType(Of Button).Any(Function(b) b.Text.Replace("&", "") = "Open") Then
-                          name.Text = chosen
-                          Click(f, "Open")
+                      If chosen IsNot Nothing AndAlso TypeOf FileDialogOf(f) Is OpenFileDialog Then
+                          ChooseFile(f, chosen)
                       Else
                           f.Close()
                       End If
@@ -54,10 +46,6 @@ Public MustInherit Class ScriptRows
         Assert.Equal({"File empty error."}, ImportAnswering(LoadScript(script), TempFile("empty.csv")))
         Assert.Empty(Grid())
     End Sub
-
-    Private Shared Function FindAll(c As Control) As IEnumerable(Of Control)
-        Return c.Controls.Cast(Of Control).SelectMany(Function(x) {x}.Concat(FindAll(x)))
-    End Function
 End Class
 
 ''' <summary>Alpaca (JSON, its own file dialog; the account number kept in its settings).</summary>

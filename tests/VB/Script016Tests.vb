@@ -4,7 +4,7 @@ Public Class Script016Tests
     Public Sub ImportsTradesAndAccruedIncome()
         Clear()
         Dim bt = LoadScript("LandaVik")
-        Answering(Answer({Data("016", "landavik.xls")}), Sub() Import(bt, Nothing))
+        Answering(Answer({DataFile("016", "landavik.xls")}), Sub() Import(bt, Nothing))
         Assert.Equal(New String() {}, Shown)
         Assert.Equal({"FITID20230301001", "FITID20230301002", "FITID20230301003"}, Column(Of String)("FITID"))
         Assert.Equal({"Buy", "Sell", "Accrued Income"}, Column(Of String)("Action"))
@@ -26,7 +26,7 @@ Public Class Script016Tests
     Public Sub ASheetWithoutTheHeaderRowIsRefused()
         Clear()
         Dim bt = LoadScript("LandaVik")
-        Answering(Answer({Data("016", "noheader.xls")}), Sub() Import(bt, Nothing))
+        Answering(Answer({DataFile("016", "noheader.xls")}), Sub() Import(bt, Nothing))
         Assert.Equal({"LandaVik Excel Error: The Selected file does not contain the required columns for processing."}, Shown)
         Assert.Empty(Rows)
     End Sub

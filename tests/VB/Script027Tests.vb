@@ -9,7 +9,7 @@ Public Class Script027Tests
     Public Sub ImportsAnXlsxActivityFile()
         Clear()
         Dim bt = LoadScript("MorganStanley")
-        Answering(Answer({Data("027", "morganstanley.xlsx")}), Sub() Import(bt, Nothing))
+        Answering(Answer({DataFile("027", "morganstanley.xlsx")}), Sub() Import(bt, Nothing))
         Assert.Empty(Shown)
         Assert.Equal({"FITID20240115001", "FITID20240120001", "FITID20240131001"}, Column(Of String)("FITID"))
         Assert.Equal({"AAPL", "VFIAX", "AAPL"}, Column(Of String)("Ticker"))
@@ -29,7 +29,7 @@ Public Class Script027Tests
     Public Sub ActivitiesAreMappedToTheProgramsActions()
         Clear()
         Dim bt = LoadScript("MorganStanley")
-        Answering(Answer({Data("027", "morganstanley.xls")}), Sub() Import(bt, Nothing))
+        Answering(Answer({DataFile("027", "morganstanley.xls")}), Sub() Import(bt, Nothing))
         Assert.Empty(Shown)
         ' The OleDb path walks the sheet from the bottom.
         Assert.Equal({"FITID20240131001", "FITID20240120001", "FITID20240115001"}, Column(Of String)("FITID"))

@@ -10,7 +10,7 @@ Public Class Script028Tests
     Public Sub ImportsAnXlsxActivityFile()
         Clear()
         Dim bt = LoadScript("Pershing")
-        Answering(Answer({Data("028", "pershing.xlsx")}), Sub() Import(bt, Nothing))
+        Answering(Answer({DataFile("028", "pershing.xlsx")}), Sub() Import(bt, Nothing))
         Assert.Empty(Shown)
         Assert.Equal({"FITID20240115001", "FITID20240120001", "FITID20240131001"}, Column(Of String)("FITID"))
         Assert.Equal({"Buy", "Sell_X", "Cash Dividend Received"}, Column(Of String)("Action"))
@@ -33,7 +33,7 @@ Public Class Script028Tests
         For Each asked In {True, False}
             Clear()
             Dim currencyAsked = False
-            Dim answers = Answer({Data("028", "pershing.xlsx")}, "EUR")
+            Dim answers = Answer({DataFile("028", "pershing.xlsx")}, "EUR")
             Answering(Sub(f)
                           currencyAsked = currencyAsked OrElse f.GetType.Name = "CurrencyDialog"
                           answers(f)
@@ -50,7 +50,7 @@ Public Class Script028Tests
     Public Sub ARowWithoutASettlementDateIsKept()
         Clear()
         Dim bt = LoadScript("Pershing")
-        Answering(Answer({Data("028", "pershing.xls")}), Sub() Import(bt, Nothing))
+        Answering(Answer({DataFile("028", "pershing.xls")}), Sub() Import(bt, Nothing))
         Assert.Empty(Shown)
         Assert.Equal({"FITID20240115001", "FITID20240120001", "FITID20240131001"}, Column(Of String)("FITID"))
         Assert.Equal({New Date(2024, 1, 17), New Date(2024, 1, 22), New Date(2024, 1, 31)}, Column(Of Date)("sDate"))

@@ -21,7 +21,7 @@ Public Class Script029Tests
         Assert.Equal("QIF File", bt.Tag)
         ' As a user: the QIF File button, the .qif chosen in its file dialog.
         Answering(Sub(f) ChooseFile(f, qif), Sub() bt.PerformClick())
-        Dim rows = SerializedTables.PayLoad.Rows.Cast(Of DataRow).ToList
+        Dim rows = Harness.Rows()
         Assert.Equal({"Cash Deposit", "Stock - Buy", "Stock - DIV Income", "Mutual Fund - Re Invest", "Stock - Sell", "Cash Withdrawal"},
                      rows.Select(Function(r) CStr(r("Action"))))
         Assert.Equal({"XIn", "BuyX", "Div", "ReinvDiv", "Sell", "XOut"}, rows.Select(Function(r) CStr(r("OAction"))))

@@ -9,7 +9,7 @@ Public Class Script030Tests
         Clear()
         Dim bt = LoadScript("RabobankDirect")
         Dim listed As Integer
-        Answering(Answer({Data("030", "movements.xlsx")},
+        Answering(Answer({DataFile("030", "movements.xlsx")},
                          other:=Sub(f)
                                     ' transfers: the sale no movement matches, for the user to complete.
                                     Dim grid = f.Controls.OfType(Of DataGridView).Single
@@ -18,7 +18,7 @@ Public Class Script030Tests
                                     grid.Rows(0).Cells(4).Value = 3D
                                     Click(f, "OK")
                                 End Sub),
-                  Sub() Import(bt, Data("030", "rabobank.csv")))
+                  Sub() Import(bt, DataFile("030", "rabobank.csv")))
         Assert.StartsWith("Load Securities Account Movement XLS file.: The file contains transactions without price and units' details.", Shown.Single)
         Assert.Equal(1, listed)
         Dim byId = Rows.ToDictionary(Function(r) CStr(r("FITID")))
@@ -41,12 +41,12 @@ Public Class Script030Tests
         Clear()
         Dim bt = LoadScript("RabobankDirect")
         Dim listed As Integer
-        Answering(Answer({Data("030", "rabobank.csv")},
+        Answering(Answer({DataFile("030", "rabobank.csv")},
                          other:=Sub(f)
                                     listed = f.Controls.OfType(Of DataGridView).Single.Rows.Count
                                     Click(f, "Cancel")
                                 End Sub),
-                  Sub() Import(bt, Data("030", "rabobank.csv")))
+                  Sub() Import(bt, DataFile("030", "rabobank.csv")))
         Assert.Equal(2, Shown.Count)
         Assert.StartsWith("Error loading Security Movements file: Unable to read file", Shown(1))
         Assert.Equal(2, listed)
