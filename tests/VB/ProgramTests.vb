@@ -49,3 +49,17 @@ Public Class ProgramTests
         Assert.Equal("ABC", SerializedTables.StockTable.Rows(0)("Ticker"))
     End Sub
 End Class
+
+Public Class CrashLogTests
+    <Fact>
+    Public Sub AnUnhandledExceptionIsLoggedAndMarkedAndTheProgramGoesOn()
+        Dim app = Investment_OFX_Writer.My.MyProject.Application
+        Dim args As New Microsoft.VisualBasic.ApplicationServices.UnhandledExceptionEventArgs(True, New InvalidOperationException("crash for the log"))
+        OnUI(Sub() app.GetType.GetMethod("MyApplication_UnhandledException", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(app, {app, args}))
+        Assert.False(args.ExitApplication)
+        Assert.Equal("T", OnUI(Function() Program.UnExcLbl.Text))
+        Dim log = IO.Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData), "iCreateOFX Logs", "InvestmentOFXWriter_Unhandled.txt")
+        Assert.Contains("Unhandled Exception", IO.File.ReadAllLines(log).Last)
+        Assert.Contains("crash for the log", IO.File.ReadAllLines(log).Last)
+    End Sub
+End Class
