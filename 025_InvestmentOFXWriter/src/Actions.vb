@@ -70,8 +70,10 @@ Public Class Actions
         Label2.Text = If(e.ColumnIndex = 0, "Press 'Del' to delete action, 'F4' to purge all script actions.", String.Empty)
     End Sub
     Private Sub DataGridView1_CellValueChanged(sender As Object, e As DataGridViewCellEventArgs) Handles DataGridView1.CellValueChanged
-        If e.ColumnIndex = 1 Then
-            ' Commits the action choice right away and moves focus back to the grid.
+        If e.ColumnIndex = 1 AndAlso DataGridView1.IsCurrentCellDirty Then
+            ' Commits the action choice right away and moves focus back to the grid. Once
+            ' committed the cell is clean, so EndEdit's own commit (Mono raises this event again)
+            ' ends here.
             DataGridView1.EndEdit(DataGridViewDataErrorContexts.Commit)
             DataGridView1.Focus()
         End If
@@ -179,12 +181,16 @@ Public Class Actions
         Me.DialogResult = DialogResult.OK
         Me.Close()
     End Sub
-    Private Sub DataGridView1_RowsAdded(sender As Object, e As DataGridViewRowsAddedEventArgs) Handles DataGridView1.RowsAdded
-        Dim comboValue = DirectCast(sender, DataGridView)(1, e.RowIndex).Value
-        ' Swaps the action cell for a combo listing Form1.ActionCollect. The old value is kept
-        ' first and put back into the new cell.
-        DirectCast(sender, DataGridView)(1, e.RowIndex) = New DataGridViewComboBoxCell With {.DataSource = Form1.ActionCollect, .FlatStyle = FlatStyle.Flat}
-        CType(DirectCast(sender, DataGridView)(1, e.RowIndex), DataGridViewComboBoxCell).Value = comboValue
+    Private Sub DataGridView1_RowsAdded(sender As Object, e As EventArgs) Handles DataGridView1.RowsAdded, DataGridView1.DataBindingComplete
+        ' Swaps each row's action cell for a combo listing Form1.ActionCollect. The old value is kept
+        ' first and put back into the new cell. Mono raises no RowsAdded for bound rows, only
+        ' DataBindingComplete.
+        For Each row As DataGridViewRow In DirectCast(sender, DataGridView).Rows
+            If TypeOf row.Cells(1) Is DataGridViewComboBoxCell Then Continue For
+            Dim comboValue = row.Cells(1).Value
+            Form1.ReplaceCell(row, 1, New DataGridViewComboBoxCell With {.DataSource = Form1.ActionCollect, .FlatStyle = FlatStyle.Flat})
+            row.Cells(1).Value = comboValue
+        Next
     End Sub
     Private Sub Cancel_Button_Click(sender As Object, e As EventArgs) Handles Cancel_Button.Click
         Dim CurrentScriptMap = (From x In Form1.ToolStrip1.Items.Cast(Of Object) Where TypeOf x Is ToolStripButton AndAlso DirectCast(x, ToolStripButton).Checked Select x).FirstOrDefault

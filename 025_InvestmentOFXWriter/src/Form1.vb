@@ -9,8 +9,9 @@ Imports System.IO
 Public Class Form1
     ''' <summary>
     ''' Set once start-up is through, so the tables may be saved (SerializedTables waits for it).
+    ''' Shared: the save on exit runs after the main form is closed, when Form1 is a new instance.
     ''' </summary>
-    Public _initializationComplete As Boolean = False
+    Public Shared _initializationComplete As Boolean = False
     ''' <summary>
     ''' The program's actions, one for each OFXClass builder, and "Not Applicable" for rows left out.
     ''' </summary>
@@ -278,7 +279,7 @@ Public Class Form1
     Private Sub SetCombos(row As DataGridViewRow)
         Dim action = Convert.ToString(row.Cells("Action").Value)
         If Not ActionCollect.Contains(action) Then Exit Sub
-        If Not TypeOf row.Cells("Action") Is DataGridViewComboBoxCell Then row.Cells("Action") = New DataGridViewComboBoxCell With {.DataSource = ActionCollect, .FlatStyle = FlatStyle.Flat}
+        If Not TypeOf row.Cells("Action") Is DataGridViewComboBoxCell Then ReplaceCell(row, row.Cells("Action").ColumnIndex, New DataGridViewComboBoxCell With {.DataSource = ActionCollect, .FlatStyle = FlatStyle.Flat})
         Dim builder As String = Nothing
         Builders.TryGetValue(action, builder)
         Dim values As String() = Nothing
@@ -287,7 +288,7 @@ Public Class Form1
             IncomeTypes.TryGetValue(action.Split({" - "}, StringSplitOptions.None).Last, own)
             SetCombo(row, "Option", values.Skip(1).ToArray, If(own, values(1)))
         ElseIf TypeOf row.Cells("Option") Is DataGridViewComboBoxCell Then
-            row.Cells("Option") = New DataGridViewTextBoxCell
+            ReplaceCell(row, row.Cells("Option").ColumnIndex, New DataGridViewTextBoxCell)
         End If
         If SecAccBuilders.Contains(builder) Then SetCombo(row, "SecAcc", SubAccounts, "CASH")
         If FundAccBuilders.Contains(builder) Then SetCombo(row, "FundAcc", SubAccounts, "CASH")
@@ -297,7 +298,16 @@ Public Class Form1
         If Not values.Contains(Convert.ToString(row.Cells(column).Value)) Then row.Cells(column).Value = fill
         Dim combo As New DataGridViewComboBoxCell With {.FlatStyle = FlatStyle.Flat}
         combo.Items.AddRange(values)
-        row.Cells(column) = combo
+        ReplaceCell(row, row.Cells(column).ColumnIndex, combo)
+    End Sub
+
+    ''' <summary>
+    ''' Puts cell in the row's place index. Mono's grid inserts an assigned cell before the old one,
+    ''' which is then removed.
+    ''' </summary>
+    Public Shared Sub ReplaceCell(row As DataGridViewRow, index As Integer, cell As DataGridViewCell)
+        row.Cells(index) = cell
+        If row.Cells.Count > row.DataGridView.ColumnCount Then row.Cells.RemoveAt(index + 1)
     End Sub
 
     Private Sub DataGridView1_ColumnAdded(sender As Object, e As DataGridViewColumnEventArgs) Handles DataGridView1.ColumnAdded

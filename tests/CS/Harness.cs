@@ -59,7 +59,7 @@ namespace Tests.CS
                     ui.SetApartmentState(ApartmentState.STA);
                     ui.Start();
                     started.Wait();
-                    if (!SpinWait.SpinUntil(() => (bool)main.Invoke(new Func<bool>(() => main._initializationComplete && main.ToolStrip1.Enabled)), 60000))
+                    if (!SpinWait.SpinUntil(() => (bool)main.Invoke(new Func<bool>(() => Form1._initializationComplete && main.ToolStrip1.Enabled)), 60000))
                         throw new InvalidOperationException("The program did not open its script stack (run the tests with the console runner beside them, as the README says): " + (string)main.Invoke(new Func<string>(() => main.TextBox1.Text)));
                 }
                 return main;

@@ -7,27 +7,31 @@ Imports System.Windows.Forms
 Public Class DialogTests
     Private Shared Sub ImportABC()
         Clear()
-        Import(LoadScript("Generic"), TempFile("rows.csv", "Trade Date,Settle Date,Action,Ticker,Units,Price,Fees,Total,Memo",
+        ClickScript(LoadScript("Generic"), TempFile("rows.csv", "Trade Date,Settle Date,Action,Ticker,Units,Price,Fees,Total,Memo",
                                                "01/02/2024,01/04/2024,BOUGHT,ABC,10,5.00,1.00,51.00,one",
                                                "01/03/2024,01/04/2024,BOUGHT,ABC,1,5.00,0.00,5.00,two"))
     End Sub
 
-    Private Shared Sub Press(f As Form, key As Keys)
-        f.GetType.GetMethod("OnKeyDown", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(f, {New KeyEventArgs(key)})
-    End Sub
-
     <Fact>
-    Public Sub AnActionMapChangeReachesTheGridRowsOfThatCode()
+    Public Sub AnActionMapChangeReachesTheGridRowsOfThatCodeAndCancelPutsItBack()
         ImportABC()
-        Answering(Sub(f)
-                      If TypeOf f Is Actions Then
-                          Dim grid = DirectCast(f, Actions).DataGridView1
-                          grid.Rows.Cast(Of DataGridViewRow).Single(Function(r) CStr(r.Cells(0).Value) = "BOUGHT").Cells(1).Value = "Stock - Buy"
-                          Click(f, "OK")
-                      End If
-                  End Sub, Sub() Program.ActionMapToolStripMenuItem.PerformClick())
+        ' In the Action Map, BOUGHT's Program Action drop-down: a choice, then OK or Cancel.
+        Dim pick = Sub(action As String, button As String)
+                       Answering(Sub(f)
+                                     If TypeOf f Is Actions Then
+                                         Dim cell = DirectCast(f, Actions).DataGridView1.Rows.Cast(Of DataGridViewRow).Single(Function(r) CStr(r.Cells(0).Value) = "BOUGHT").Cells(1)
+                                         Assert.IsType(Of DataGridViewComboBoxCell)(cell)
+                                         EditCell(cell, action)
+                                         Click(f, button)
+                                     End If
+                                 End Sub, Sub() Program.ActionMapToolStripMenuItem.PerformClick())
+                   End Sub
+        pick("Stock - Buy", "OK")
         Assert.All(SerializedTables.PayLoad.Rows.Cast(Of DataRow), Sub(r) Assert.Equal("Stock - Buy", r("Action")))
         Assert.Equal("Stock - Buy", OnUI(Function() Program.MapsTables("Generic").Select("OAction = 'BOUGHT'")(0)(1)))
+        pick("Cash Deposit", "Cancel")
+        Assert.Equal("Stock - Buy", OnUI(Function() Program.MapsTables("Generic").Select("OAction = 'BOUGHT'")(0)(1)))
+        Assert.All(SerializedTables.PayLoad.Rows.Cast(Of DataRow), Sub(r) Assert.Equal("Stock - Buy", r("Action")))
     End Sub
 
     <Fact>

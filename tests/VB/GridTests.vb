@@ -38,19 +38,27 @@ Public Class GridTests
     End Sub
 
     <Fact>
-    Public Sub TotalsAreFlaggedRedOrYellow()
+    Public Sub TotalsAreFlaggedRedOrYellowOnTheTotalCellOnly()
         Clear()
-        Import(LoadScript("Generic"), GenericFile("01/02/2024,01/02/2024,Stock - Buy,ABC,10,5.00,1.00,51.00,exact",
-                                                  "01/02/2024,01/02/2024,Stock - Buy,ABC,10,5.00,1.00,51.20,rounding",
-                                                  "01/02/2024,01/02/2024,Stock - Sell,ABC,10,5.00,1.00,51.00,wrong",
-                                                  "01/02/2024,01/02/2024,Cash Deposit,,0,0,0,99.00,unchecked"))
-        OnUI(Sub()
-                 Dim cells = Program.DataGridView1.Rows.Cast(Of DataGridViewRow).Select(Function(r) r.Cells("Total")).ToList
-                 Assert.Equal({Color.Empty, Color.Yellow, Color.Red, Color.Empty}, cells.Select(Function(c) c.Style.BackColor))
-                 Assert.Contains("51.00", cells(1).ErrorText)
-                 Assert.Contains("49.00", cells(2).ErrorText)
-                 Assert.Equal("", cells(3).ErrorText)
-             End Sub)
+        ClickScript(LoadScript("Generic"), GenericFile("01/02/2024,01/02/2024,Stock - Buy,ABC,10,5.00,1.00,51.00,exact",
+                                                       "01/02/2024,01/02/2024,Stock - Buy,ABC,10,5.00,1.00,51.20,rounding",
+                                                       "01/02/2024,01/02/2024,Stock - Sell,ABC,10,5.00,1.00,51.00,wrong",
+                                                       "01/02/2024,01/02/2024,Cash Deposit,,0,0,0,99.00,unchecked"))
+        ' Every marked cell once the drop-downs are set: "row:column:colour:error text".
+        Dim marks = Function()
+                        SpinWait.SpinUntil(Function() OnUI(Function() Not Program.comboWorker.IsBusy), 10000)
+                        Return OnUI(Function() Program.DataGridView1.Rows.Cast(Of DataGridViewRow).SelectMany(Function(r) r.Cells.Cast(Of DataGridViewCell)).
+                                        Where(Function(c) c.ErrorText <> "" OrElse Not c.Style.BackColor.IsEmpty).
+                                        Select(Function(c) $"{c.RowIndex}:{c.OwningColumn.Name}:{c.Style.BackColor.Name}:{c.ErrorText}").ToList)
+                    End Function
+        Dim flagged = {"1:Total:Yellow:Total should be 51.00 (Units x Price + Fees).", "2:Total:Red:Total should be 49.00 (Units x Price - Fees)."}
+        Assert.Equal(flagged, marks())
+        Assert.IsType(Of DataGridViewComboBoxCell)(OnUI(Function() Program.DataGridView1.Rows(0).Cells("Action")))
+        ' The wrong total edited to the right one as a user does, then Ctrl+Z.
+        OnUI(Sub() EditCell(Program.DataGridView1.Rows(2).Cells("Total"), "49.00"))
+        Assert.Equal(flagged.Take(1), marks())
+        OnUI(Sub() Press(Program, Keys.Control Or Keys.Z))
+        Assert.Equal(flagged, marks())
     End Sub
 
     <Fact>
@@ -71,6 +79,7 @@ Public Class GridTests
         Clear()
         Import(LoadScript("Generic"), GenericFile("01/02/2024,01/02/2024,Stock - Buy,ABC,10,5.00,1.00,51.00,kept"))
         Restart()
+        Assert.Equal("kept", OnUI(Function() Program.DataGridView1.Rows(0).Cells("Memo").Value))
         Assert.Equal("kept", Rows.Single()("Memo"))
         Assert.Equal(51D, CDec(Rows.Single()("Total")))
         Assert.Equal("ABC", SerializedTables.StockTable.Rows(0)("Ticker"))

@@ -34,7 +34,13 @@ Public Module Harness
         End Get
     End Property
 
-    ''' <summary>The started main window; start-up's own dialog (the trial's License) is cancelled.</summary>
+    Private ReadOnly started As New ManualResetEventSlim
+
+    ''' <summary>
+    ''' The started main window; start-up's own dialog (the trial's License) is cancelled. Once
+    ''' closed (Restart), the settings are saved as at the program's Shutdown, after its main form,
+    ''' the tables read back, and the program started again on the same thread.
+    ''' </summary>
     Public ReadOnly Property Program As Form1
         Get
             If ui Is Nothing Then
@@ -45,26 +51,33 @@ Public Module Harness
                         Dim dll = Path.Combine(Downloads, New Reflection.AssemblyName(e.Name).Name & ".dll")
                         Return If(File.Exists(dll), Reflection.Assembly.LoadFrom(dll), Nothing)
                     End Function
-                Dim started As New ManualResetEventSlim
                 ui = New Thread(Sub()
-                                    main = Investment_OFX_Writer.My.MyProject.Forms.Form1
                                     Dim timer As New Windows.Forms.Timer With {.Interval = 100}
                                     AddHandler timer.Tick, AddressOf Answer_Tick
                                     timer.Start()
-                                    AddHandler main.Shown, Sub() started.Set()
-                                    Application.Run(main)
+                                    Do
+                                        main = Investment_OFX_Writer.My.MyProject.Forms.Form1
+                                        AddHandler main.Shown, Sub() started.Set()
+                                        Application.Run(main)
+                                        Investment_OFX_Writer.My.MySettings.Default.Save()
+                                        SerializedTables.ReloadFromSettings()
+                                    Loop
                                 End Sub) With {.IsBackground = True}
                 ui.SetApartmentState(ApartmentState.STA)
                 ui.Start()
-                started.Wait()
-                If Not SpinWait.SpinUntil(Function() CBool(main.Invoke(Function() main._initializationComplete AndAlso main.ToolStrip1.Enabled)), 60000) Then
-                    Throw New InvalidOperationException("The program did not open its script stack (run the tests with the console runner beside them, as the README says): " & CStr(main.Invoke(Function() main.TextBox1.Text)))
-                End If
-                StartLog = CStr(main.Invoke(Function() main.TextBox1.Text))
+                WaitForStart()
             End If
             Return main
         End Get
     End Property
+
+    Private Sub WaitForStart()
+        started.Wait()
+        If Not SpinWait.SpinUntil(Function() CBool(main.Invoke(Function() main._initializationComplete AndAlso main.ToolStrip1.Enabled)), 60000) Then
+            Throw New InvalidOperationException("The program did not open its script stack (run the tests with the console runner beside them, as the README says): " & CStr(main.Invoke(Function() main.TextBox1.Text)))
+        End If
+        StartLog = CStr(main.Invoke(Function() main.TextBox1.Text))
+    End Sub
 
     Private Sub Answer_Tick(sender As Object, e As EventArgs)
         For Each f In Application.OpenForms.Cast(Of Form).ToList
@@ -132,6 +145,25 @@ Public Module Harness
         Click(f, If(TypeOf dialog Is SaveFileDialog, "Save", "Open"))
     End Sub
 
+    ''' <summary>A script's button clicked as a user does, the file chosen in the file dialog it opens.</summary>
+    Public Sub ClickScript(button As ToolStripButton, fpath As String)
+        Answering(Sub(f) ChooseFile(f, fpath), Sub() button.PerformClick())
+    End Sub
+
+    ''' <summary>A grid's cell edited as a user does: made current, its editor given the value (picked in a drop-down), left.</summary>
+    Public Sub EditCell(cell As DataGridViewCell, value As String)
+        Dim grid = cell.DataGridView
+        grid.CurrentCell = cell
+        grid.BeginEdit(True)
+        If TypeOf grid.EditingControl Is ComboBox Then DirectCast(grid.EditingControl, ComboBox).SelectedItem = value Else grid.EditingControl.Text = value
+        grid.EndEdit()
+    End Sub
+
+    ''' <summary>A key pressed on a form.</summary>
+    Public Sub Press(f As Form, key As Keys)
+        f.GetType.GetMethod("OnKeyDown", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(f, {New KeyEventArgs(key)})
+    End Sub
+
     ''' <summary>Form1.LoadPlugins on the built script, and the button it put in the stack.</summary>
     Public Function LoadScript(name As String) As ToolStripButton
         Return OnUI(Function()
@@ -155,13 +187,13 @@ Public Module Harness
              End Sub)
     End Sub
 
-    ''' <summary>What a restart does to the tables: saved with the settings, read back, bound again.</summary>
+    ''' <summary>A restart: the main form closed (disposed), and the program started again (see Program).</summary>
     Public Sub Restart()
-        OnUI(Sub()
-                 Investment_OFX_Writer.My.MySettings.Default.Save()
-                 SerializedTables.ReloadFromSettings()
-                 Program.DataGridView1.DataSource = SerializedTables.PayLoad
-             End Sub)
+        Dim closed = Program
+        started.Reset()
+        OnUI(Sub() closed.Close())
+        WaitForStart()
+        Assert.True(closed.IsDisposed)
     End Sub
 
     Private servers As String
