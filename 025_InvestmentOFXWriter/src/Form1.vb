@@ -182,7 +182,9 @@ Public Class Form1
 
     ''' <summary>
     ''' The import after the file is chosen: the script reads the file into the tables, its Action
-    ''' Map learns the new source codes and maps the new rows, then the grid is refreshed.
+    ''' Map learns the new source codes and maps the new rows (the rows not in the grid before: some
+    ''' scripts empty it first), then the grid is refreshed. A mapped action is for a row whose Action
+    ''' is still its source code or Not Applicable; one the script chose stays.
     ''' </summary>
     Public Function ImportFile(bt As ToolStripButton, fpath As String) As Boolean
         For Each b In ToolStrip1.Items.OfType(Of ToolStripButton)
@@ -191,7 +193,9 @@ Public Class Form1
         Dim tag As String = CStr(bt.Tag)
         Dim script = ScriptObjects(tag)
         Dim payLoad = SerializedTables.PayLoad
-        Dim firstNew As Integer = payLoad.Rows.Count
+        Dim before As New HashSet(Of DataRow)(payLoad.Rows.Cast(Of DataRow))
+        ' A script's own currency (some set the column's default) is not the next script's.
+        payLoad.Columns("Currency").DefaultValue = New Globalization.RegionInfo(Threading.Thread.CurrentThread.CurrentCulture.Name).ISOCurrencySymbol
         Undo.RecordState(payLoad)
         TextBox1.Tag = Nothing
         ImportFile = False
@@ -207,14 +211,14 @@ Public Class Form1
             MapsTables.Add(tag, newMap)
         End If
         Dim map = MapsTables(tag)
-        For i = firstNew To payLoad.Rows.Count - 1
-            Dim row = payLoad.Rows(i)
+        For Each row In payLoad.Rows.Cast(Of DataRow).Where(Function(r) Not before.Contains(r)).ToList
             Dim code = Convert.ToString(row("OAction"))
             If String.IsNullOrEmpty(code) Then Continue For
             Dim mapped = map.Rows.Cast(Of DataRow).FirstOrDefault(Function(m) CStr(m(0)) = code)
             If mapped Is Nothing Then
                 map.Rows.Add(code, If(ActionCollect.Contains(CStr(row("Action"))), row("Action"), String.Empty))
-            ElseIf Not String.IsNullOrEmpty(Convert.ToString(mapped(1))) Then
+            ElseIf Not String.IsNullOrEmpty(Convert.ToString(mapped(1))) AndAlso
+                   (Not ActionCollect.Contains(Convert.ToString(row("Action"))) OrElse Convert.ToString(row("Action")) = "Not Applicable") Then
                 row("Action") = mapped(1)
             End If
         Next
@@ -239,8 +243,9 @@ Public Class Form1
 
     ''' <summary>
     ''' A buy or reinvestment totals Units x Price + Fees, a sell Units x Price - Fees (absolute
-    ''' values). A gap up to 0.5% of that is rounding and shows yellow, a larger one red; either way
-    ''' the cell's error text gives the expected total.
+    ''' values); an option's Units are contracts, each of Option1 shares when that is set. A gap up
+    ''' to 0.5% of that is rounding and shows yellow, a larger one red; either way the cell's error
+    ''' text gives the expected total.
     ''' </summary>
     Public Sub Checktotals(rowIndex As Integer)
         If rowIndex < 0 OrElse rowIndex >= DataGridView1.Rows.Count Then Exit Sub
@@ -253,6 +258,7 @@ Public Class Form1
         Dim isSell = builder.StartsWith("Sell")
         If Not (isSell OrElse builder.StartsWith("Buy") OrElse builder = "ReInvest") Then Exit Sub
         Dim gross = Math.Abs(CDec(row.Cells("Units").Value) * CDec(row.Cells("Price").Value))
+        If builder.EndsWith("Option") AndAlso IsNumeric(row.Cells("Option1").Value) Then gross *= CDec(row.Cells("Option1").Value)
         Dim fees = Math.Abs(CDec(row.Cells("Fees").Value))
         Dim expected = If(isSell, gross - fees, gross + fees)
         Dim gap = Math.Abs(Math.Abs(CDec(row.Cells("Total").Value)) - expected)

@@ -63,13 +63,14 @@ Public Class LicenseValidator
         ' 1. Config Settings
         Try
             Dim encryptedData As String = My.Settings.qScripts
-            ' The stored value is either encrypted text or a plain number. Its key uses the
+            ' The stored value is either encrypted text or a plain number, 0 for no stored date
+            ' (kept out, so it takes no part in the earliest date below). Its key uses the
             ' assembly name without the suffix used for the licence key.
             If IsBase64String(encryptedData) Then
                 Dim oStr As String = If(My.Settings.fpMigrated, oWrap.GetMBNew(), CStr(oWrap.GetMB))
                 Dim qWrap = New NorveTec.OFXIP(oWrap.PKFunction(My.Application.Info.AssemblyName, oStr))
                 itemList.Add(CDbl(qWrap.DecryptData(encryptedData)))
-            Else
+            ElseIf CDbl(encryptedData) <> 0 Then
                 itemList.Add(CDbl(encryptedData))
             End If
         Catch ex As Exception

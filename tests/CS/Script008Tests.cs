@@ -1,4 +1,3 @@
-using Investment_OFX_Writer;
 using Xunit;
 
 namespace Tests.CS
@@ -9,20 +8,10 @@ namespace Tests.CS
         [Fact]
         public void ReadsInvestmentsAndDistributionsInPounds()
         {
-            var currency = SerializedTables.PayLoad.Columns["Currency"];
-            var before = currency.DefaultValue;
-            try
-            {
-                Assert.Empty(ScriptFile.Import("BNYMellon", ScriptFile.Data("008", "bnymellon.csv")));
-                Assert.Equal(new[] { "Buy GEF 100.00 REF1001", "Dividend GEF 3.20 REF1002", "Buy UB2F 1000.00 REF1003" }, ScriptFile.Rows);
-                Assert.All(Harness.Rows, r => Assert.Equal("GBP", r["Currency"]));
-                Assert.Equal(new[] { "GEF|GEF|iCreateOFX0001|0.00", "UB2F|UB2F|iCreateOFX0002|0.00" }, ScriptFile.Securities);
-            }
-            finally
-            {
-                // The script makes pounds the grid's default currency; the other tests expect their own.
-                Harness.OnUI(() => currency.DefaultValue = before);
-            }
+            Assert.Empty(ScriptFile.Import("BNYMellon", ScriptFile.Data("008", "bnymellon.csv")));
+            Assert.Equal(new[] { "Buy GEF 100.00 REF1001", "Dividend GEF 3.20 REF1002", "Buy UB2F 1000.00 REF1003" }, ScriptFile.Rows);
+            Assert.All(Harness.Rows, r => Assert.Equal("GBP", r["Currency"]));
+            Assert.Equal(new[] { "GEF|GEF|iCreateOFX0001|0.00", "UB2F|UB2F|iCreateOFX0002|0.00" }, ScriptFile.Securities);
         }
 
         [Fact]

@@ -85,4 +85,44 @@ Public Class GridTests
         Assert.Equal("ABC", SerializedTables.StockTable.Rows(0)("Ticker"))
         Assert.True(OnUI(Function() Program.MapsTables.ContainsKey("Generic")))
     End Sub
+
+    <Fact>
+    Public Sub RowsOfAScriptThatEmptiesTheGridAreMapped()
+        Clear()
+        Dim bt = LoadScript("CharlesSchwabb")
+        ClickScript(bt, DataFile("009", "cash.csv"))
+        OnUI(Sub() Program.MapsTables("Charles Schwabb").Rows.Add("Buy", "Stock - Buy"))
+        ' The script empties the grid, then adds the second file's rows.
+        ClickScript(bt, DataFile("009", "schwab.csv"))
+        Assert.Equal({"Stock - Buy", "Sell to Open"}, Rows.Select(Function(r) CStr(r("Action"))))
+        Assert.Equal({"Bank Interest", "Buy", "Sell to Open"}, OnUI(Function() Program.MapsTables("Charles Schwabb").Rows.Cast(Of DataRow).Select(Function(r) CStr(r(0))).ToList))
+    End Sub
+
+    <Fact>
+    Public Sub AProgramActionTheScriptChoseIsNotOverriddenByTheMap()
+        Clear()
+        ' CIBC books both EFT lines, in and out, under the one source code.
+        ClickScript(LoadScript("CIBCInvestorsEdge"), TempFile("cibc.csv", "Account,12345678",
+            "Transaction Date,Settlement Date,Currency of Sub-account Held In,Transaction Type,Symbol,Market,Description,Quantity,Price,Currency of Price,Commission,Exchange Rate,Amount,Currency of Amount",
+            """March 6, 2024"",""March 6, 2024"",CAD,EFT,,,EFT IN,,,CAD,0,1,2000.00,CAD",
+            """March 7, 2024"",""March 7, 2024"",CAD,EFT,,,EFT OUT,,,CAD,0,1,-1000.00,CAD"))
+        Assert.Equal({"Cash Deposit", "Cash Withdrawal"}, Rows.Select(Function(r) CStr(r("Action"))))
+    End Sub
+
+    <Fact>
+    Public Sub AScriptsCurrencyIsNotTheNextScripts()
+        Clear()
+        ClickScript(LoadScript("BNYMellon"), DataFile("008", "bnymellon.csv"))
+        ClickScript(LoadScript("Generic"), GenericFile("01/02/2024,01/02/2024,Stock - Buy,ABC,10,5.00,1.00,51.00,after"))
+        Assert.Equal(New Globalization.RegionInfo(Globalization.CultureInfo.CurrentCulture.Name).ISOCurrencySymbol, Rows.Last()("Currency"))
+    End Sub
+
+    <Fact>
+    Public Sub AnOptionsTotalCountsTheSharesPerContract()
+        Clear()
+        ClickScript(LoadScript("CharlesSchwabb"), DataFile("009", "schwab.csv"))
+        ' 1 contract of 100 shares at 2.50, less 0.65 fees: 249.35.
+        OnUI(Sub() EditCell(Program.DataGridView1.Rows(1).Cells("Action"), "Option - Sell"))
+        Assert.Equal("", OnUI(Function() Program.DataGridView1.Rows(1).Cells("Total").ErrorText))
+    End Sub
 End Class

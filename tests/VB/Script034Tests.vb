@@ -16,14 +16,17 @@ Public Class Script034Tests
         Dim bt = LoadScript("TDAmeritrade")
         Import(bt, DataFile("034", "tdameritrade.csv"))
         Assert.Equal({"CLIENT REQUESTED ELECTRONIC FUNDING RECEIPT (FUNDS NOW)", "Bought 10 AAPL @ 185.00", "QUALIFIED DIVIDEND (AAPL)"}, Column("OAction"))
-        Dim map = OnUI(Function() Program.MapsTables("TD Ameritrade"))
-        ' The user maps a description; the next import of it takes that action.
+        ' A description the script does not know stays the row's action; once the user maps it, the
+        ' next import of it takes that action.
+        Dim fee = TempFile("fee.csv", IO.File.ReadLines(DataFile("034", "tdameritrade.csv")).First, "01/20/2024,1004,ADR FEE (AAPL),,AAPL,,,-0.10,,,,")
+        Import(bt, fee)
+        Assert.Equal("ADR FEE (AAPL)", Rows.Last()("Action"))
         OnUI(Sub()
-                 map.Select("OAction = 'QUALIFIED DIVIDEND (AAPL)'")(0)(1) = "Stock - Re Invest"
+                 Program.MapsTables("TD Ameritrade").Select("OAction = 'ADR FEE (AAPL)'")(0)(1) = "Stock - Expense"
                  SerializedTables.PayLoad.Clear()
              End Sub)
-        Import(bt, DataFile("034", "tdameritrade.csv"))
-        Assert.Equal("Stock - Re Invest", SerializedTables.PayLoad.Rows(2)("Action"))
+        Import(bt, fee)
+        Assert.Equal("Stock - Expense", Rows.Last()("Action"))
     End Sub
 
     <Fact>
