@@ -4,6 +4,7 @@ Imports System.Net
 Imports System.IO
 
 Public Class TelvaTra : Implements IDynamic
+    Public ownDialog As Boolean = True
 
     ''' <summary>
     ''' This maps the OpenFIGI search response. data is an empty list when nothing matches.

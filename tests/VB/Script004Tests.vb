@@ -32,4 +32,14 @@ Public Class Script004Tests
         Assert.Equal({"Securities' error.: Unable to extract securities' list. Ensure you are using the XLS file downloaded from TelvaTra."}, Shown)
         Assert.Empty(Rows)
     End Sub
+
+    ''' <summary>The button opens only the script's own dialog: the program asks for no file before it.</summary>
+    <Fact>
+    Public Sub TheButtonAsksForTheFileOnce()
+        StartServers()
+        Clear()
+        Dim bt = LoadScript("TelvaTra")
+        Answering(Answer({DataFile("004", "telvatra.xls")}), Sub() bt.PerformClick())
+        Assert.Equal({"FITID20210305001", "FITID20210305002", "FITID20210305003"}, Column(Of String)("FITID"))
+    End Sub
 End Class
