@@ -150,7 +150,7 @@ Public Class Alpaca
                     End If
                     ' PayloadTable was cleared when the file was picked, so the row count reflects
                     ' only this file. Unsupported or failed items make the counts differ.
-                    If AC.Transactions.Any Then
+                    If AC.Transactions?.Any Then
                         If AC.Transactions.Count <> PayloadTable.Rows.Count Then
                             MessageBox.Show($"In file = {AC.Transactions.Count}{vbCrLf}Loaded: {PayloadTable.Rows.Count}", "Transaction Count Discrepancy", MessageBoxButtons.OK, MessageBoxIcon.Warning)
                         End If
@@ -189,7 +189,7 @@ Public Class Alpaca
                     End If
                     ' This compares the file's activity count with the rows loaded, the same check
                     ' as for the custom format.
-                    If GA.Any AndAlso GA.Count <> PayloadTable.Rows.Count Then
+                    If GA?.Any AndAlso GA.Count <> PayloadTable.Rows.Count Then
                         MessageBox.Show($"In file = {GA.Count}{vbCrLf}Loaded: {PayloadTable.Rows.Count}", "Transaction Count Discrepancy", MessageBoxButtons.OK, MessageBoxIcon.Warning)
                     End If
                 End If

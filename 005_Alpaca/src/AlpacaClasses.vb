@@ -175,7 +175,7 @@ Public Class Transaction
     Public Property Symbol As String
 
     ''' <summary>
-    ''' leaves_qty and cum_qty are strings here, while GenericAlpaca holds them as Integer.
+    ''' leaves_qty and cum_qty are strings here, while GenericAlpaca holds them as Decimal.
     ''' </summary>
     <DataMember(Name:="leaves_qty")>
     Public Property LeavesQty As String
@@ -310,20 +310,17 @@ Public Class GenericAlpaca
     End Property
 
     Private _Price As Decimal
-    ''' <summary>
-    ''' Integer holds only whole quantities.
-    ''' </summary>
     <DataMember(Name:="qty", IsRequired:=False, EmitDefaultValue:=False)>
-    Public Property Qty() As Integer
+    Public Property Qty() As Decimal
         Get
             Return _Qty
         End Get
-        Set(value As Integer)
+        Set(value As Decimal)
             _Qty = value
         End Set
     End Property
 
-    Private _Qty As Integer
+    Private _Qty As Decimal
     <DataMember(Name:="side", IsRequired:=False, EmitDefaultValue:=False)>
     Public Property Side() As String
         Get
@@ -347,16 +344,16 @@ Public Class GenericAlpaca
 
     Private _Symbol As String
     <DataMember(Name:="leaves_qty", IsRequired:=False, EmitDefaultValue:=False)>
-    Public Property LeavesQty() As Integer
+    Public Property LeavesQty() As Decimal
         Get
             Return _LeavesQty
         End Get
-        Set(value As Integer)
+        Set(value As Decimal)
             _LeavesQty = value
         End Set
     End Property
 
-    Private _LeavesQty As Integer
+    Private _LeavesQty As Decimal
     <DataMember(Name:="order_id", IsRequired:=False, EmitDefaultValue:=False)>
     Public Property OrderId() As String
         Get
@@ -369,16 +366,16 @@ Public Class GenericAlpaca
 
     Private _OrderId As String
     <DataMember(Name:="cum_qty", IsRequired:=False, EmitDefaultValue:=False)>
-    Public Property CumQty() As Integer
+    Public Property CumQty() As Decimal
         Get
             Return _CumQty
         End Get
-        Set(value As Integer)
+        Set(value As Decimal)
             _CumQty = value
         End Set
     End Property
 
-    Private _CumQty As Integer
+    Private _CumQty As Decimal
     <DataMember(Name:="order_status", IsRequired:=False, EmitDefaultValue:=False)>
     Public Property OrderStatus() As String
         Get

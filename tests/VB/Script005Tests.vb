@@ -71,4 +71,13 @@ Public Class Script005Tests
         Assert.Equal({"Select Alpaca json File", "Error(s) loading Alpaca json file"}, titles)
         Assert.Empty(Grid())
     End Sub
+
+    ''' <summary>The generic layout, a bare array of activities, with a fractional fill beside a deposit.</summary>
+    <Fact>
+    Public Sub ImportsTheGenericArrayWithAFractionalFill()
+        Clear()
+        Dim titles = ImportAnswering(LoadScript("Alpaca"), Nothing, DataFile("005", "generic.json"))
+        Assert.Equal({"Select Alpaca json File"}, titles)
+        Assert.Equal({"ord-2|Stock - Buy|AAPL|0.5|190|95", "c2|Cash Deposit||100|1|100"}, Grid())
+    End Sub
 End Class
