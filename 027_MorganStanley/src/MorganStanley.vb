@@ -89,17 +89,16 @@ Public Class MorganStanley
         stRow("Action") = GetAction($"{rw(2)}", stBond <> String.Empty)
         stRow("OAction") = $"{rw(2)}{stBond}"
         If Not IsDBNull(rw(6)) Then stRow("Ticker") = rw(6).Trim
-        ' Zero quantity or price leaves the column null. An empty cell makes Double.Parse throw,
-        ' so the whole row goes to the error list and is not added.
-        If Not IsDBNull(rw(10)) AndAlso Double.Parse(rw(10)) <> 0 Then stRow("Units") = Double.Parse(rw(10))
-        If Not IsDBNull(rw(11)) AndAlso Double.Parse(rw(11)) <> 0 Then stRow("Price") = Double.Parse(rw(11))
+        ' A blank or zero quantity or price leaves the column null.
+        If Not String.IsNullOrWhiteSpace(rw(10)) AndAlso Double.Parse(rw(10)) <> 0 Then stRow("Units") = Double.Parse(rw(10))
+        If Not String.IsNullOrWhiteSpace(rw(11)) AndAlso Double.Parse(rw(11)) <> 0 Then stRow("Price") = Double.Parse(rw(11))
         ' Amount is required. If it fails to parse, the row is dropped before Rows.Add.
         stRow("Total") = Double.Parse(rw(12))
         ' Uses the Memo column, otherwise "Activity Symbol", then " - " and, for multi-line
         ' descriptions, "- " plus the last line.
         stRow("Memo") = $"{If(IsDBNull(rw(8)), $"{rw(2).Trim} {rw(6)}", rw(8))} - {If(Not IsDBNull(rw(5)) AndAlso rw(5).ToString.Contains(Chr(10)), $"- {rw(5).ToString.Split(Chr(10)).Last.Trim}", String.Empty)}".Trim
         retTable.Rows.Add(stRow)
-        If Not IsDBNull(rw(6)) Then
+        If Not String.IsNullOrWhiteSpace(rw(6)) Then
           ' The first row seen for a ticker supplies the name (first line of the description) and
           ' the CUSIP.
           If Not stockList.Where(Function(x) x.xTicker = rw(6).Trim).Any Then

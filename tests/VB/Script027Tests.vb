@@ -39,6 +39,18 @@ Public Class Script027Tests
         Assert.Equal({"AAPL", "VFIAX"}, Column(Of String)("Ticker", SerializedTables.StockTable).OrderBy(Function(t) t))
     End Sub
 
+    ''' <summary>Cash rows leave Symbol, Quantity and Price blank: they come in, and no security is made for them.</summary>
+    <Fact>
+    Public Sub CashRowsWithBlankCellsComeIn()
+        Clear()
+        Dim bt = LoadScript("MorganStanley")
+        Answering(Answer({DataFile("027", "cash.xlsx")}), Sub() Import(bt, Nothing))
+        Assert.Empty(Shown)
+        Assert.Equal({"Bought", "Interest Income", "Funds Received"}, Column(Of String)("OAction"))
+        Assert.Equal({-1855D, 1.23D, 500D}, Column(Of Decimal)("Total"))
+        Assert.Equal({"AAPL"}, Column(Of String)("Ticker", SerializedTables.StockTable))
+    End Sub
+
     <Fact>
     Public Sub AnUnreadableFileIsReported()
         Clear()
