@@ -184,7 +184,7 @@ Public Class Pershing
                     ElseIf constN.StartsWith("Sell") Then
                         rowNew.Item("Action") = $"Sell{markX}"
                     ElseIf constN.StartsWith("YOUR ASSET TRANSFERRED") Then
-                        If IsDBNull(ro(If(headerIndices.ContainsKey("Security ID"), headerIndices("Security ID"), 2))) Then
+                        If String.IsNullOrWhiteSpace(ro(If(headerIndices.ContainsKey("Security ID"), headerIndices("Security ID"), 2))) Then
                             rowNew.Item("Action") = $"{constN}-CASH"
                         Else
                             rowNew.Item("Action") = $"{constN}{markX}"
@@ -255,7 +255,7 @@ Public Class Pershing
 
                     ' Each Security ID is listed once. Its name is the ticker itself, and its
                     ' CUSIP comes from the "Cusip" column or from position 17.
-                    If Not IsDBNull(ro(If(headerIndices.ContainsKey("Security ID"), headerIndices("Security ID"), 2))) Then
+                    If Not String.IsNullOrWhiteSpace(ro(If(headerIndices.ContainsKey("Security ID"), headerIndices("Security ID"), 2))) Then
                         ' Used to update stock table
                         If Not dStockList.Any(Function(x) x.xTicker = ro(If(headerIndices.ContainsKey("Security ID"), headerIndices("Security ID"), 2))) Then
                             Dim tD As String = ro(If(headerIndices.ContainsKey("Security ID"), headerIndices("Security ID"), 2))

@@ -57,6 +57,17 @@ Public Class Script028Tests
         Assert.Equal({1859.95D, 900D, 12.5D}, Column(Of Decimal)("Total"))
     End Sub
 
+    ''' <summary>Cash rows have a blank Security ID: no security is made for them, and a cash asset transfer is marked -CASH.</summary>
+    <Fact>
+    Public Sub CashRowsWithoutASecurityID()
+        Clear()
+        Dim bt = LoadScript("Pershing")
+        Answering(Answer({DataFile("028", "cash.xlsx")}), Sub() Import(bt, Nothing))
+        Assert.Empty(Shown)
+        Assert.Equal({"Buy", "YOUR ASSET TRANSFERRED-CASH", "Cash Interest Received"}, Column(Of String)("Action"))
+        Assert.Equal({"AAPL"}, Column(Of String)("Ticker", SerializedTables.StockTable))
+    End Sub
+
     <Fact>
     Public Sub AnUnreadableFileIsReported()
         Clear()
