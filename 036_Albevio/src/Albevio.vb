@@ -99,6 +99,7 @@ Public Class Albevio
 
                                     Case "Transaction Type"
                                         newRecord("Action") = currentRecord(Array.IndexOf(headers, header)).Trim
+                                        newRecord("OAction") = newRecord("Action")
 
                                     Case "Unit Count"
                                         ' en-US parsing keeps "." as the decimal mark and "," as

@@ -33,4 +33,15 @@ Public Class Script036Tests
         Dim row = Assert.Single(Rows)
         Assert.Equal({"SVF", "FITID20240305001", "EE - Stable Value Fund"}, {row("Ticker"), row("FITID"), row("Memo")})
     End Sub
+
+    ''' <summary>The Transaction Type is the row's source code (OAction), which the script's Action Map learns.</summary>
+    <Fact>
+    Public Sub TheTransactionTypesReachTheActionMap()
+        Clear()
+        OnUI(Sub() SerializedTables.StockTable.Rows.Add("SVF", "Stable Value Fund", "iCreateOFX0001", 11D, #1/1/2024#))
+        Dim bt = LoadScript("Albevio")
+        Answering(Answer({DataFile("036", "albevio.csv")}), Sub() Import(bt, Nothing))
+        Assert.Equal({"Contribution", "Fee"}, Column(Of String)("OAction"))
+        Assert.Equal({"Contribution", "Fee"}, Column(Of String)("OAction", OnUI(Function() Program.MapsTables("Albevio"))))
+    End Sub
 End Class
