@@ -76,7 +76,7 @@ namespace DailyAccess
                         {
                             // The provider is null, so the current culture is used. The header row
                             // throws here and is logged instead of imported.
-                            DateTime txD = DateTime.ParseExact(currentRow[myHeads["Date"]].Trim(), myHeads["flag"] == 99 ? "M/d/yyyy hh:mm:ss" : "dd-MMM-yyyy", null);
+                            DateTime txD = DateTime.ParseExact(currentRow[myHeads["Date"]].Trim(), myHeads["flag"] == 99 ? "M/d/yyyy HH:mm:ss" : "dd-MMM-yyyy", null);
 
                             if (Information.IsDate(txD))
                             {

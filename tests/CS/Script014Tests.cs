@@ -31,5 +31,12 @@ namespace Tests.CS
                 "ACME 401k,Contribution,2024-03-05,VFIAX,Vanguard 500 Index,922908710,400.00,1.5,600.00,EE"), "File empty error.");
             Assert.Contains("not recognized as a valid DateTime", ScriptFile.Log);
         }
+
+        [Fact]
+        public void AfternoonRowsOfTheTimedLayoutAreRead()
+        {
+            Assert.Empty(ScriptFile.Import("DailyAccess", ScriptFile.Data("014", "afternoon.csv")));
+            Assert.Equal(new[] { "Contribution VFIAX 600.00 FITID20240305001", "Contribution VFIAX 200.00 FITID20240305002", "Contribution VBTLX 50.00 FITID20240306001" }, ScriptFile.Rows);
+        }
     }
 }
