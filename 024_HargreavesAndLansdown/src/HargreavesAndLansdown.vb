@@ -456,7 +456,7 @@ Public Class HargreavesAndLansdown
                         ' A file with no valuation row leaves sTime unset, and the current time is
                         ' used instead.
                         If sTime = noDate Then sTime = Date.Now
-                        If lBal IsNot Nothing Then Date.TryParseExact(lBal, "dd-M-yyyy hh:mm", Nothing, Globalization.DateTimeStyles.None, sTime)
+                        If lBal IsNot Nothing Then Date.TryParseExact(lBal, "dd-M-yyyy HH:mm", Nothing, Globalization.DateTimeStyles.None, sTime)
                         Dim floating As New List(Of String)
                         Dim stockAry As String() = stockTable.Rows.Cast(Of DataRow).Select(Function(o) CStr(o("Name"))).ToArray
                         While Not (csvReader.EndOfData)

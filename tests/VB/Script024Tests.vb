@@ -38,4 +38,17 @@ Public Class Script024Tests
         Answering(Answer({}), Sub() Import(bt, TempFile("hl.csv", Header)))
         Assert.Equal({"File empty error.: No transactions found." & vbCrLf & "Make sure you have selected a Hargreaves and Lansdown CSV file."}, Shown)
     End Sub
+
+    ''' <summary>A holdings file made in the afternoon: its positions are dated at its creation.</summary>
+    <Fact>
+    Public Sub HoldingsAreDatedAtTheFilesAfternoonCreation()
+        StartServers()
+        Clear()
+        OnUI(Sub() SerializedTables.StockTable.Rows.Add("AGF", "Alpha Global Fund Acc", "GB00AGF00001", 2D, #1/1/2024#))
+        Dim bt = LoadScript("HargreavesAndLansdown")
+        Answering(Answer({}, messageButton:="No"), Sub() Import(bt, DataFile("024", "holdings.csv")))
+        Assert.Equal({"AGF", "GBIF"}, Column(Of String)("Ticker"))
+        Assert.Equal({1040D, 217.5D}, Column(Of Decimal)("Total"))
+        Assert.Equal({#3/15/2024 2:30:00 PM#, #3/15/2024 2:30:00 PM#}, Column(Of Date)("tDate"))
+    End Sub
 End Class
