@@ -229,7 +229,7 @@ namespace  LightSpeed
                                         {
                                             xTicker = fields[2].Trim(),
                                             xName = fields[2].Trim(),
-                                            xCUSIP = fields[3].Trim()
+                                            xCUSIP = string.IsNullOrEmpty(fields[3].Trim()) ? null : fields[3].Trim()
                                         });
                                     }
                                 }

@@ -34,5 +34,13 @@ namespace Tests.CS
             Assert.Equal(new[] { "Error(s) loading Lightspeed CSV file" }, BrokerCsv.Boxes("LightSpeed", "Symbol,Qty", "AAPL,10"));
             Assert.Empty(Harness.Rows);
         }
+
+        [Fact]
+        public void OptionsWithoutCUSIPEachGetAnIdOfTheirOwn()
+        {
+            Assert.Empty(ScriptFile.Import("LightSpeed", ScriptFile.Data("026", "options.csv")));
+            Assert.Equal(new[] { "AAPL", "AAPL 20240419C170", "SPY 20240419P500" }, Harness.Rows.Col<string>("Ticker"));
+            Assert.Equal(new[] { "AAPL|AAPL|037833100|0.00", "AAPL 20240419C170|AAPL 20240419C170|iCreateOFX0001|0.00", "SPY 20240419P500|SPY 20240419P500|iCreateOFX0002|0.00" }, ScriptFile.Securities);
+        }
     }
 }
