@@ -112,6 +112,8 @@ Public Class QIFFile
                             outRow("OAction") = qAction
                             If act = "XIn" OrElse act = "XOut" Then
                                 outRow("Action") = If(act = "XIn", "Cash Deposit", "Cash Withdrawal")
+                            ElseIf act = "IntInc" AndAlso sec(0) Is Nothing Then
+                                outRow("Action") = "Cash Interest Received"
                             ElseIf qifActions.ContainsKey(act) Then
                                 outRow("Action") = $"{kind} - {qifActions(act)(0)}"
                                 outRow("Option") = qifActions(act)(1)

@@ -57,4 +57,16 @@ Public Class Script029Tests
         Assert.Equal({"File empty error."}, captions)
         Assert.Equal(0, SerializedTables.PayLoad.Rows.Count)
     End Sub
+
+    <Fact>
+    Public Sub InterestWithoutASecurityIsCashAndWritten()
+        Clear()
+        Dim bt = LoadScript("QIFFile")
+        Answering(Sub(f) ChooseFile(f, DataFile("029", "interest.qif")), Sub() bt.PerformClick())
+        Assert.Equal({"Cash Interest Received", "Stock - DIV Income"}, Column(Of String)("Action"))
+        Assert.Equal({Nothing, "AAPL"}, Column(Of String)("Ticker"))
+        Dim leftOut As Integer
+        Assert.Equal(2, OnUI(Function() Program.WriteOFX(TempFile("interest.ofx"), leftOut)))
+        Assert.Equal(0, leftOut)
+    End Sub
 End Class
