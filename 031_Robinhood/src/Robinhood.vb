@@ -120,10 +120,7 @@ Public Class Robinhood
                                         sdesc = trow(cols("Description")).Split(ControlChars.Lf).First.Trim
                                     ElseIf Not String.IsNullOrEmpty(trow(cols("Quantity")).Trim) Then
                                         Dim words = trow(cols("Description")).Split(" "c)
-                                        ' Only "M/dd/yyyy" is accepted here, so a single-digit day
-                                        ' throws. The Catch below then counts the row as an error
-                                        ' and drops it.
-                                        Dim tasOOF As Date = Date.ParseExact(words(1).Trim, "M/dd/yyyy", CultureInfo.InvariantCulture)
+                                        Dim tasOOF As Date = Date.ParseExact(words(1).Trim, "M/d/yyyy", CultureInfo.InvariantCulture)
                                         Dim strik = Math.Abs(Double.Parse(words.Last, NumberStyles.Any, New CultureInfo("en-US")))
 
                                         ' Builds an OCC-style option symbol from the description's

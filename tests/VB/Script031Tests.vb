@@ -55,4 +55,13 @@ Public Class Script031Tests
         Assert.StartsWith("Error loading: Error parsing 1 transaction rows.", Assert.Single(Shown))
         Assert.Empty(Rows)
     End Sub
+
+    <Fact>
+    Public Sub ReadsAnOptionExpiringOnAOneDigitDay()
+        Clear()
+        Import(LoadScript("Robinhood"), DataFile("031", "options.csv"))
+        Assert.Equal({"AAPL240419C00170000", "SPY240405P00500000", "AAPL"}, Column(Of String)("Ticker"))
+        Assert.Equal({New Date(2024, 4, 19), New Date(2024, 4, 5)}, Column(Of Date)("dtExpire").Take(2))
+        Assert.Equal({310D, 500D, 1700D}, Column(Of Decimal)("Total"))
+    End Sub
 End Class
