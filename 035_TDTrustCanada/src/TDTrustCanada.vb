@@ -174,7 +174,7 @@ Public Class TDTrustCanada
                                                            stockout.StartsWith(x("Name"))
                                                            Select CStr(x("Ticker"))).FirstOrDefault
                                     Else
-                                        If Double.Parse(currentline(headers("Quantity")).Trim()) <> 0 Then
+                                        If Not String.IsNullOrEmpty(currentline(headers("Quantity")).Trim) AndAlso Double.Parse(currentline(headers("Quantity")).Trim()) <> 0 Then
                                             stockList2Add.Add(New StockID With {.xTicker = GetTicker(stockout), .xName = stockout})
                                             drNew("Ticker") = stockList2Add.Last.xTicker
                                         End If

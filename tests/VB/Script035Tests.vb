@@ -33,4 +33,14 @@ Public Class Script035Tests
         Assert.Empty(Rows)
         Assert.Equal({"RY"}, Column(Of String)("Ticker", SerializedTables.StockTable))
     End Sub
+
+    <Fact>
+    Public Sub ReadsAnInterestRowWithoutQuantity()
+        Clear()
+        Dim bt = LoadScript("TDTrustCanada")
+        Answering(Answer({}, "CAD"), Sub() Import(bt, DataFile("035", "interest.csv")))
+        Assert.Equal({"Buy", "Interest"}, Column(Of String)("Action"))
+        Assert.Equal({"RBOC", Nothing}, Column(Of String)("Ticker"))
+        Assert.Equal({1314.99D, 2.15D}, Column(Of Decimal)("Total"))
+    End Sub
 End Class
