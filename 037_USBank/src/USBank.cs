@@ -86,15 +86,15 @@ namespace USBank
                                 xRow["Units"] = decimal.Parse(fields[fieldDict["Units"]], NumberStyles.Any, new CultureInfo("en-US"));
                                 xRow["Ticker"] = fields[fieldDict["Ticker"]];
                             }
-                            // Fees are the total minus price times units. For example, a total of
-                            // 1005 with a price of 10 and 100 units gives fees of 5. When the
-                            // product is zero, Fees is left unset.
+                            // Fees are the total minus price times units, without sign: a total of
+                            // 1005 (a buy) or 995 (a sell) with a price of 10 and 100 units gives
+                            // fees of 5. When the product is zero, Fees is left unset.
                             decimal resultAmount = decimal.Parse(fields[fieldDict["Price"]], NumberStyles.Currency, new CultureInfo("en-US")) * Microsoft.VisualBasic.CompilerServices.Conversions.ToDecimal(fields[fieldDict["Units"]]);
                             if (decimal.Compare(resultAmount, 0) != 0)
                             {
                                 // resultAmount contains non-zero value
                                 // this rule will apply to transactions with ticker, such as purchase, sale etc
-                                xRow["Fees"] = xAmount - resultAmount;
+                                xRow["Fees"] = Math.Abs(xAmount - resultAmount);
                             }
                             xRow["Memo"] = fields[fieldDict["Memo"]].Trim();
                             xRow["OAction"] = fields[fieldDict["Action"]];

@@ -27,5 +27,13 @@ namespace Tests.CS
         {
             Assert.Equal(new[] { "File empty error." }, BrokerCsv.Boxes("U.SBank", Head, "2024-03-05,BUY,ISHARES CORE S&P 500,IVV,10,$500.00,$5005.00,"));
         }
+
+        [Fact]
+        public void ASellsFeeIsPositive()
+        {
+            Assert.Empty(ScriptFile.Import("U.SBank", ScriptFile.Data("037", "sell.csv")));
+            Assert.Equal(new[] { 5m, 5m }, Harness.Rows.Col<decimal>("Fees"));
+            Assert.Equal(new[] { 5005m, 2035m }, Harness.Rows.Col<decimal>("Total"));
+        }
     }
 }
