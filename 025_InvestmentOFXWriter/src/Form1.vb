@@ -454,15 +454,15 @@ Public Class Form1
                 leftOut += 1
             End Try
         Next
-        Dim stamp = Date.Now.ToString("yyyyMMddhhmmss")
+        Dim stamp = Date.Now.ToString("yyyyMMddHHmmss")
         Dim status = Function() New XElement("STATUS", New XElement("CODE", 0), New XElement("SEVERITY", "INFO"))
         Dim statement As New XElement("INVSTMTRS",
             New XElement("DTASOF", stamp),
             New XElement("CURDEF", CurrencyBox.Text),
             New XElement("INVACCTFROM", New XElement("BROKERID", BrokerIDBox.Text), New XElement("ACCTID", AccountIDBox.Text)),
             New XElement("INVTRANLIST",
-                New XElement("DTSTART", If(dates.Any, dates.Min, Date.Now).ToString("yyyyMMddhhmmss")),
-                New XElement("DTEND", If(dates.Any, dates.Max, Date.Now).ToString("yyyyMMddhhmmss")),
+                New XElement("DTSTART", If(dates.Any, dates.Min, Date.Now).ToString("yyyyMMddHHmmss")),
+                New XElement("DTEND", If(dates.Any, dates.Max, Date.Now).ToString("yyyyMMddHHmmss")),
                 transactions))
         If positions.Any Then statement.Add(New XElement("INVPOSLIST", positions))
         Dim doc As New XDocument(New XDeclaration("1.0", "UTF-8", "no"),
@@ -482,7 +482,7 @@ Public Class Form1
         Dim info As New XElement("SECINFO", secId, New XElement("SECNAME", stock("Name")), New XElement("TICKER", ticker))
         If Not IsDBNull(stock("Price")) Then
             info.Add(New XElement("UNITPRICE", stock("Price")))
-            If Not IsDBNull(stock("PriceDate")) Then info.Add(New XElement("DTASOF", CDate(stock("PriceDate")).ToString("yyyyMMddhhmmss")))
+            If Not IsDBNull(stock("PriceDate")) Then info.Add(New XElement("DTASOF", CDate(stock("PriceDate")).ToString("yyyyMMddHHmmss")))
         End If
         Dim row = DataGridView1.Rows(rowIndex)
         Select Case kind
@@ -496,7 +496,7 @@ Public Class Form1
                 Return New XElement("OPTINFO", info,
                                     New XElement("OPTTYPE", row.Cells("Option3").Value),
                                     New XElement("STRIKEPRICE", row.Cells("Option2").Value),
-                                    New XElement("DTEXPIRE", CDate(row.Cells("dtExpire").Value).ToString("yyyyMMddhhmmss")),
+                                    New XElement("DTEXPIRE", CDate(row.Cells("dtExpire").Value).ToString("yyyyMMddHHmmss")),
                                     New XElement("SHPERCTRCT", row.Cells("Option1").Value))
             Case Else
                 Return New XElement("OTHERINFO", info)

@@ -35,8 +35,8 @@ Public Class OFXClass
             ' DBNull.
             Dim Memo = If(IsDBNull(Row.Cells("Memo").Value), String.Empty, CStr(Row.Cells("Memo").Value))
             result.Add(New XElement("FITID", Row.Cells("FITID").Value))
-            result.Add(New XElement("DTTRADE", CDate(Row.Cells("tDate").Value).ToString("yyyyMMddhhmmss")))
-            result.Add(New XElement("DTSETTLE", CDate(Row.Cells("sDate").Value).ToString("yyyyMMddhhmmss")))
+            result.Add(New XElement("DTTRADE", CDate(Row.Cells("tDate").Value).ToString("yyyyMMddHHmmss")))
+            result.Add(New XElement("DTSETTLE", CDate(Row.Cells("sDate").Value).ToString("yyyyMMddHHmmss")))
             ' MEMO is omitted for a null cell and cut to its first 32 characters otherwise. For
             ' example, a 40-character memo keeps characters 1 to 32.
             If Not IsDBNull(Row.Cells("Memo").Value) Then _
@@ -622,7 +622,7 @@ Public Class OFXClass
             result.Add(New XElement("UNITS", Row.Cells("Units").Value))
             result.Add(New XElement("UNITPRICE", Row.Cells("Price").Value))
             result.Add(New XElement("MKTVAL", Row.Cells("Total").Value))
-            result.Add(New XElement("DTPRICEASOF", CDate(Row.Cells("sDate").Value).ToString("yyyyMMddhhmmss")))
+            result.Add(New XElement("DTPRICEASOF", CDate(Row.Cells("sDate").Value).ToString("yyyyMMddHHmmss")))
             If CStr(Row.Cells("Currency").Value) <> Currency Then _
            result.Add(New XElement("CURRENCY",
                                    New XElement("CURRATE", Row.Cells("Rate").Value),
@@ -745,7 +745,7 @@ Public Class OFXClass
                                     If(Action.Equals("Deposit"),
                                         "CREDIT",
                                         "DEBIT")))))
-            stmtTrn.Add(New XElement("DTPOSTED", CDate(Row.Cells("sDate").Value).ToString("yyyyMMddhhmmss")))
+            stmtTrn.Add(New XElement("DTPOSTED", CDate(Row.Cells("sDate").Value).ToString("yyyyMMddHHmmss")))
             ' The amount is negated only for Paid or Withdrawal rows that hold a positive total. A
             ' Withdrawal of 200 becomes -200, a Withdrawal of -200 stays -200, and a Deposit is
             ' written as stored.

@@ -45,7 +45,9 @@ Public Class WriteOFXTests
         Assert.Equal("ACC-1", rs.Element("INVACCTFROM").Element("ACCTID").Value)
         Dim list = rs.Element("INVTRANLIST")
         Assert.Equal({"DTSTART", "DTEND", "BUYSTOCK", "SELLSTOCK", "INCOME", "REINVEST", "INVBANKTRAN"}, list.Elements.Select(Function(e) e.Name.LocalName))
-        Assert.StartsWith("20240102", list.Element("DTSTART").Value)
+        ' OFX times are on the 24-hour clock: a date's midnight is 000000.
+        Assert.Equal("20240102000000", list.Element("DTSTART").Value)
+        Assert.Equal("20240102000000", list.Element("BUYSTOCK").Descendants("DTTRADE").Single.Value)
         Assert.StartsWith("20240110", list.Element("DTEND").Value)
         Assert.Equal("-51.00", list.Element("BUYSTOCK").Descendants("TOTAL").Single.Value)
         Assert.Equal("BUY", list.Element("BUYSTOCK").Element("BUYTYPE").Value)
