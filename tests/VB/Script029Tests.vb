@@ -20,7 +20,7 @@ Public Class Script029Tests
         Dim bt = LoadScript("QIFFile")
         Assert.Equal("QIF File", bt.Tag)
         ' As a user: the QIF File button, the .qif chosen in its file dialog.
-        Answering(Sub(f) ChooseFile(f, qif), Sub() bt.PerformClick())
+        ClickScript(bt, qif)
         Dim rows = Harness.Rows()
         Assert.Equal({"Cash Deposit", "Stock - Buy", "Stock - DIV Income", "Mutual Fund - Re Invest", "Stock - Sell", "Cash Withdrawal"},
                      rows.Select(Function(r) CStr(r("Action"))))
@@ -62,7 +62,7 @@ Public Class Script029Tests
     Public Sub InterestWithoutASecurityIsCashAndWritten()
         Clear()
         Dim bt = LoadScript("QIFFile")
-        Answering(Sub(f) ChooseFile(f, DataFile("029", "interest.qif")), Sub() bt.PerformClick())
+        ClickScript(bt, DataFile("029", "interest.qif"))
         Assert.Equal({"Cash Interest Received", "Stock - DIV Income"}, Column(Of String)("Action"))
         Assert.Equal({Nothing, "AAPL"}, Column(Of String)("Ticker"))
         Dim leftOut As Integer
