@@ -96,7 +96,7 @@ Public Class MorganStanley
         stRow("Total") = Double.Parse(rw(12))
         ' Uses the Memo column, otherwise "Activity Symbol", then " - " and, for multi-line
         ' descriptions, "- " plus the last line.
-        stRow("Memo") = $"{If(IsDBNull(rw(8)), $"{rw(2).Trim} {rw(6)}", rw(8))} - {If(Not IsDBNull(rw(5)) AndAlso rw(5).ToString.Contains(Chr(10)), $"- {rw(5).ToString.Split(Chr(10)).Last.Trim}", String.Empty)}".Trim
+        stRow("Memo") = $"{If(String.IsNullOrWhiteSpace(rw(8)), $"{rw(2).Trim} {rw(6)}", rw(8))} - {If(Not IsDBNull(rw(5)) AndAlso rw(5).ToString.Contains(Chr(10)), $"- {rw(5).ToString.Split(Chr(10)).Last.Trim}", String.Empty)}".Trim
         retTable.Rows.Add(stRow)
         If Not String.IsNullOrWhiteSpace(rw(6)) Then
           ' The first row seen for a ticker supplies the name (first line of the description) and

@@ -51,6 +51,22 @@ Public Class Script027Tests
         Assert.Equal({"AAPL"}, Column(Of String)("Ticker", SerializedTables.StockTable))
     End Sub
 
+    ''' <summary>
+    ''' Through the button: a blank Memo cell gives "Activity Symbol -" and the description's last line,
+    ''' from an .xlsx as from the same rows' .xls; a Memo is kept.
+    ''' </summary>
+    <Fact>
+    Public Sub ABlankMemoIsBuiltTheSameFromXlsxAsFromXls()
+        Clear()
+        Dim bt = LoadScript("MorganStanley")
+        Dim memos = {"Service Fee  -", "Bought MSFT - - COMMON STOCK", "Q1 DIVIDEND - - COMMON STOCK"}
+        Answering(Answer({DataFile("027", "memo.xlsx")}), Sub() bt.PerformClick())
+        Assert.Equal(memos, Column(Of String)("Memo"))
+        Clear()
+        Answering(Answer({DataFile("027", "memo.xls")}), Sub() bt.PerformClick())
+        Assert.Equal(memos.Reverse, Column(Of String)("Memo"))
+    End Sub
+
     <Fact>
     Public Sub AnUnreadableFileIsReported()
         Clear()
