@@ -57,7 +57,7 @@ Public Module Harness
                                     timer.Start()
                                     Do
                                         main = Investment_OFX_Writer.My.MyProject.Forms.Form1
-                                        AddHandler main.Shown, Sub() started.Set()
+                                        AddHandler main.Bizwrk.RunWorkerCompleted, Sub() started.Set()
                                         Application.Run(main)
                                         Investment_OFX_Writer.My.MySettings.Default.Save()
                                         SerializedTables.ReloadFromSettings()
@@ -71,10 +71,13 @@ Public Module Harness
         End Get
     End Property
 
+    ''' <summary>
+    ''' Waits until the licence check's completion, and so its dialog (the trial's License), has
+    ''' returned: a main form closed while that dialog's modal loop runs never ends its Application.Run.
+    ''' </summary>
     Private Sub WaitForStart()
-        started.Wait()
-        If Not SpinWait.SpinUntil(Function() CBool(main.Invoke(Function() main._initializationComplete AndAlso main.ToolStrip1.Enabled)), 60000) Then
-            Throw New InvalidOperationException("The program did not open its script stack (run the tests with the console runner beside them, as the README says): " & CStr(main.Invoke(Function() main.TextBox1.Text)))
+        If Not started.Wait(60000) OrElse Not SpinWait.SpinUntil(Function() CBool(main.Invoke(Function() main._initializationComplete AndAlso main.ToolStrip1.Enabled)), 60000) Then
+            Throw New InvalidOperationException("The program did not open its script stack (run the tests with the console runner beside them, as the README says): " & main.TextBox1.Text)
         End If
         StartLog = CStr(main.Invoke(Function() main.TextBox1.Text))
     End Sub
