@@ -91,6 +91,15 @@ namespace Tests.CS
 
         public static T OnUI<T>(Func<T> func) => (T)Program.Invoke(func);
 
+        /// <summary>Runs action with the program's UI thread in the given culture (as on a machine set to it).</summary>
+        public static void InCulture(string name, Action action)
+        {
+            var was = OnUI(() => Thread.CurrentThread.CurrentCulture);
+            OnUI(() => Thread.CurrentThread.CurrentCulture = new System.Globalization.CultureInfo(name));
+            try { action(); }
+            finally { OnUI(() => Thread.CurrentThread.CurrentCulture = was); }
+        }
+
         /// <summary>While action runs, each form that opens is handed to handler to answer.</summary>
         public static void Answering(Action<Form> handler, Action action)
         {

@@ -108,6 +108,17 @@ Public Module Harness
         Return CType(Program.Invoke(func), T)
     End Function
 
+    ''' <summary>Runs action with the program's UI thread in the given culture (as on a machine set to it).</summary>
+    Public Sub InCulture(name As String, action As Action)
+        Dim was = OnUI(Function() Thread.CurrentThread.CurrentCulture)
+        OnUI(Sub() Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo(name))
+        Try
+            action()
+        Finally
+            OnUI(Sub() Thread.CurrentThread.CurrentCulture = was)
+        End Try
+    End Sub
+
     ''' <summary>While action runs, each form that opens is handed to handler to answer.</summary>
     Public Sub Answering(handler As Action(Of Form), action As Action)
         Dim started = Program
