@@ -146,9 +146,11 @@ Public Class Actions
                     Dim ActionIndexTable As New Dictionary(Of String, List(Of Integer))
                     For Each action In ActionList.Keys
                         ' A transaction matches on an exact OAction or on one that starts with the
-                        ' source code. For example, code "DIV" also matches "DIVX".
+                        ' source code. For example, code "DIV" also matches "DIVX", unless the map
+                        ' holds a longer code that it starts with ("DIVX" itself).
                         Dim irow = (From x In dataGrid.Rows.Cast(Of Object) Select dRow = CType(x, DataRow) Where Not IsDBNull(dRow("OAction")) AndAlso
-                                      (CStr(dRow("OAction")).Equals(action) OrElse CStr(dRow("OAction")).StartsWith(action)) Select dRow).ToArray
+                                      (CStr(dRow("OAction")).Equals(action) OrElse CStr(dRow("OAction")).StartsWith(action) AndAlso
+                                      Not ActionList.Keys.Any(Function(k) k.Length > action.Length AndAlso CStr(dRow("OAction")).StartsWith(k))) Select dRow).ToArray
                         ' A list is created for every target action. The empty lists are dropped
                         ' below.
                         If Not ActionIndexTable.ContainsKey(ActionList(action)) Then ActionIndexTable.Add(ActionList(action), New List(Of Integer))

@@ -7,11 +7,10 @@ Public Class CalendarCell
     End Sub
 
     Public Overrides Sub InitializeEditingControl(rowIndex As Integer, initialFormattedValue As Object, dataGridViewCellStyle As DataGridViewCellStyle)
-        ' The editor is set up only when the formatted value parses as a date; otherwise the base
-        ' initialization is skipped too.
-        If IsDate(initialFormattedValue) Then
-            MyBase.InitializeEditingControl(rowIndex, initialFormattedValue, dataGridViewCellStyle)
-            ' The cast holds because EditType names CalendarEditingControl.
+        ' The editor is set up for every cell, an empty one (no date) too. Mono's text box cell puts
+        ' a text box of its own in as the editor; the picker is set only where it is the editor.
+        MyBase.InitializeEditingControl(rowIndex, initialFormattedValue, dataGridViewCellStyle)
+        If TypeOf DataGridView.EditingControl Is CalendarEditingControl Then
             Dim dtpControl As CalendarEditingControl = DirectCast(DataGridView.EditingControl, CalendarEditingControl)
             If (Me.Value Is Nothing) Then
                 dtpControl.Value = CDate(DefaultNewRowValue)

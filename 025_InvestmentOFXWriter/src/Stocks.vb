@@ -247,9 +247,9 @@ Public Class Stocks
                                 End If
                             End If
                         Catch ex As Exception
-                            ' A line that fails to parse or update is logged with its fields, and
-                            ' reading continues with the next line.
-                            Form1.TextBox1.AppendText($"importStock1: {ex.Message}" & vbCrLf & String.Join(", ", import) & vbCrLf & vbCrLf)
+                            ' A line that fails to parse is logged as read, one that fails to update
+                            ' with its fields, and reading continues with the next line.
+                            Form1.TextBox1.AppendText($"importStock1: {ex.Message}" & vbCrLf & String.Join(", ", If(TypeOf ex Is Microsoft.VisualBasic.FileIO.MalformedLineException, {sr2.ErrorLine}, import)) & vbCrLf & vbCrLf)
                         End Try
                     End While
                 End Using

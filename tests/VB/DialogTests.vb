@@ -35,6 +35,24 @@ Public Class DialogTests
     End Sub
 
     <Fact>
+    Public Sub EachCodeOfTheMapHasItsDropDownAndALongerCodeKeepsItsOwnAction()
+        Clear()
+        ClickScript(LoadScript("Generic"), TempFile("rows.csv", "Trade Date,Settle Date,Action,Ticker,Units,Price,Fees,Total,Memo",
+                                               "01/03/2024,01/03/2024,DIVX,ABC,0,0,0,4.75,special",
+                                               "01/06/2024,01/06/2024,DIV,ABC,0,0,0,2.00,dividend"))
+        Answering(Sub(f)
+                      If TypeOf f Is Actions Then
+                          Dim rows = DirectCast(f, Actions).DataGridView1.Rows.Cast(Of DataGridViewRow).ToList
+                          Assert.All(rows, Sub(r) Assert.IsType(Of DataGridViewComboBoxCell)(r.Cells(1)))
+                          EditCell(rows.Single(Function(r) CStr(r.Cells(0).Value) = "DIVX").Cells(1), "Cash Interest Received")
+                          EditCell(rows.Single(Function(r) CStr(r.Cells(0).Value) = "DIV").Cells(1), "Stock - DIV Income")
+                          Click(f, "OK")
+                      End If
+                  End Sub, Sub() Program.ActionMapToolStripMenuItem.PerformClick())
+        Assert.Equal({"Cash Interest Received", "Stock - DIV Income"}, Rows.Select(Function(r) CStr(r("Action"))))
+    End Sub
+
+    <Fact>
     Public Sub ASecuritiesCsvAddsAndUpdatesRows()
         ImportABC()
         Dim csv = TempFile("stocks.csv", """Ticker"",""Name"",""CUSIP""", "ABC,ABC Corp,000000ABC,12.5", "NEW,New Co,000000NEW,3")
@@ -55,6 +73,54 @@ Public Class DialogTests
         Assert.Equal("ABC Corp", abc("Name"))
         Assert.Equal(12.5D, CDec(abc("Price")))
         Assert.Equal("New Co", SerializedTables.StockTable.Select("Ticker = 'NEW'").Single()("Name"))
+    End Sub
+
+    <Fact>
+    Public Sub AMalformedLineOfASecuritiesCsvIsLoggedAsReadAndTheRestImported()
+        Clear()
+        Dim csv = TempFile("stocks.csv", """BAD""x,Bad Co,000000BAD", "GOOD,Good Co,000000GOOD,2", """WORSE""y,Worse Co,000000WRS")
+        Answering(Sub(f)
+                      If TypeOf f Is Stocks Then
+                          Click(f, "Import Stocks")
+                          Click(f, "OK")
+                      ElseIf f.Text.Contains("Stocks' CSV") Then
+                          ChooseFile(f, csv)
+                      Else
+                          Click(f, "OK")
+                      End If
+                  End Sub, Sub() Program.SecurityDetailsToolStripMenuItem.PerformClick())
+        Dim log = OnUI(Function() Program.TextBox1.Text)
+        Assert.Contains("""BAD""x,Bad Co,000000BAD", log)
+        Assert.Contains("""WORSE""y,Worse Co,000000WRS", log)
+        Assert.DoesNotContain("GOOD, Good Co", log)
+        Assert.Equal("Good Co", SerializedTables.StockTable.Select("Ticker = 'GOOD'").Single()("Name"))
+    End Sub
+
+    <Fact>
+    Public Sub APriceDateIsEditedInTheSecurityDetailsAnEmptyOneToo()
+        Clear()
+        OnUI(Sub()
+                 SerializedTables.StockTable.Rows.Add("DTD", "Dated Co", "000000DTD", 1D, #1/31/2024#)
+                 SerializedTables.StockTable.Rows.Add("NOD", "Undated Co", "000000NOD", 1D, DBNull.Value)
+             End Sub)
+        Dim editorText As String = Nothing
+        Answering(Sub(f)
+                      If TypeOf f Is Stocks Then
+                          Dim grid = DirectCast(f, Stocks).DataGridView1
+                          Dim dateCell = Function(ticker As String) grid.Rows.Cast(Of DataGridViewRow).Single(Function(r) CStr(r.Cells("Ticker").Value) = ticker).Cells("PriceDate")
+                          EditCell(dateCell("DTD"), "2/14/2024")
+                          ' The empty cell's editor does not show the date edited before.
+                          grid.CurrentCell = dateCell("NOD")
+                          grid.BeginEdit(True)
+                          editorText = grid.EditingControl.Text
+                          grid.EditingControl.Text = "2/15/2024"
+                          grid.EndEdit()
+                          Click(f, "OK")
+                      End If
+                  End Sub, Sub() Program.SecurityDetailsToolStripMenuItem.PerformClick())
+        Assert.DoesNotContain("2/14/2024", editorText)
+        Assert.Equal(#2/14/2024#, SerializedTables.StockTable.Select("Ticker = 'DTD'").Single()("PriceDate"))
+        Assert.Equal(#2/15/2024#, SerializedTables.StockTable.Select("Ticker = 'NOD'").Single()("PriceDate"))
     End Sub
 
     <Fact>

@@ -63,4 +63,22 @@ Public Class CrashLogTests
         Assert.Contains("Unhandled Exception", IO.File.ReadAllLines(log).Last)
         Assert.Contains("crash for the log", IO.File.ReadAllLines(log).Last)
     End Sub
+
+    <Fact>
+    Public Sub ALogThatCannotBeWrittenDoesNotCrashTheHandler()
+        Dim app = Investment_OFX_Writer.My.MyProject.Application
+        Dim args As New Microsoft.VisualBasic.ApplicationServices.UnhandledExceptionEventArgs(True, New InvalidOperationException("crash without a log"))
+        Dim log = IO.Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData), "iCreateOFX Logs", "InvestmentOFXWriter_Unhandled.txt")
+        Dim kept = log & ".kept"
+        If IO.File.Exists(log) Then IO.File.Move(log, kept)
+        ' A folder where the log file goes: the log cannot be appended to.
+        IO.Directory.CreateDirectory(log)
+        Try
+            OnUI(Sub() app.GetType.GetMethod("MyApplication_UnhandledException", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(app, {app, args}))
+            Assert.False(args.ExitApplication)
+        Finally
+            IO.Directory.Delete(log)
+            If IO.File.Exists(kept) Then IO.File.Move(kept, log)
+        End Try
+    End Sub
 End Class

@@ -48,6 +48,8 @@ Public Class WriteOFXTests
         ' OFX times are on the 24-hour clock: a date's midnight is 000000.
         Assert.Equal("20240102000000", list.Element("DTSTART").Value)
         Assert.Equal("20240102000000", list.Element("BUYSTOCK").Descendants("DTTRADE").Single.Value)
+        Assert.Equal("20240109000000", list.Element("INVBANKTRAN").Descendants("DTPOSTED").Single.Value)
+        Assert.Equal("20240110000000", rs.Element("INVPOSLIST").Descendants("DTPRICEASOF").Single.Value)
         Assert.StartsWith("20240110", list.Element("DTEND").Value)
         Assert.Equal("-51.00", list.Element("BUYSTOCK").Descendants("TOTAL").Single.Value)
         Assert.Equal("BUY", list.Element("BUYSTOCK").Element("BUYTYPE").Value)

@@ -30,6 +30,8 @@ Partial Friend Class MyApplication
                            $"{My.Computer.Clock.GmtTime} - Unhandled Exception ({My.Application.Info.Version}): {e.Exception.Message} - {e.Exception.StackTrace}{vbCrLf}")
         Catch ex As ConfigurationErrorsException
             My.Application.Log.WriteException(e.Exception, TraceEventType.Warning, $"Error resetting configuraion in iCreateOFX Basic {My.Application.Info.Version.ToString} at {My.Computer.Clock.GmtTime.ToString} {vbCrLf}StackTrace=> {e.Exception.StackTrace}.")
+        Catch ex As Exception When TypeOf ex Is IOException OrElse TypeOf ex Is UnauthorizedAccessException
+            ' The log could not be written: the notice's own write below is tried, its failure logged.
         End Try
         'give the user notice of the error 
         Try
