@@ -118,7 +118,8 @@ namespace Scottrade
 						}
 						foreach (KeyValuePair<string, int> item in xSR)
 						{
-							if (!string.IsNullOrEmpty(fields[item.Value]))
+							// A row of 11 fields has no Memo (Description) field.
+							if (item.Value < fields.Length && !string.IsNullOrEmpty(fields[item.Value]))
 							{
 								try
 								{

@@ -185,7 +185,7 @@ Public Class TelvaTra : Implements IDynamic
                 Next fName
 
                 If newAdditions.Count > 0 Then
-                    Dim result As Dictionary(Of String, OpenFIGIResponse) = GetSecurities(newAdditions.ToArray, stockTable)
+                    Dim result As Dictionary(Of String, OpenFIGIResponse) = If(GetSecurities(newAdditions.ToArray, stockTable), New Dictionary(Of String, OpenFIGIResponse))
                     For Each js As String In result.Keys
                         Try
                             'check if all exist
@@ -277,11 +277,14 @@ Public Class TelvaTra : Implements IDynamic
                         End Try
                     Next nfo
                 Next key
+                If log.Length > 0 Then tBox.AppendText(log.ToString)
+                Return True
             Else
                 Return False
             End If
         Catch ex As Exception
-
+            MessageBox.Show("Error reading TelvaTra file." & vbCrLf & ex.Message, "TelvaTra Error.", MessageBoxButtons.OK, MessageBoxIcon.Error)
+            Return False
         End Try
     End Function
 
@@ -306,39 +309,42 @@ Public Class TelvaTra : Implements IDynamic
             Dim str_query As String = Nothing
 
             For Each item As String In args
-                ' A class suffix is cut to its last word before searching, so "Balanced Fund
-                ' (Class C)" is sent as "Balanced Fund C".
-                str_query = If(item.Contains("(Class"), $"{item.Split("(").First}{item.Split("("c, ")"c)(1).Split(" ").Last}", item)
-                ' The body has the form {"query": "<name>"}. The name is inserted without
-                ' escaping.
-                json_str = "{" & String.Format("""{0}"": ""{1}""", "query", str_query) & "}"
-                ' The environment variable OPENFIGI_URL, when set, names another search address.
-                Dim url As Net.WebRequest = WebRequest.Create(If(Environment.GetEnvironmentVariable("OPENFIGI_URL"), "https://api.openfigi.com/v2/search"))
-                url.Method = "POST"
-                url.ContentType = "text/json"
-                url.Headers.Add("X-OPENFIGI-APIKEY", "YOUR-OPENFIGI-API-KEY")
-                ' ContentLength counts characters. It matches the bytes the StreamWriter sends
-                ' only while the query is ASCII.
-                url.ContentLength = json_str.Length
+                Try
+                    ' A class suffix is cut to its last word before searching, so "Balanced Fund
+                    ' (Class C)" is sent as "Balanced Fund C".
+                    str_query = If(item.Contains("(Class"), $"{item.Split("(").First}{item.Split("("c, ")"c)(1).Split(" ").Last}", item)
+                    ' The body has the form {"query": "<name>"}. The name is inserted without
+                    ' escaping.
+                    json_str = "{" & String.Format("""{0}"": ""{1}""", "query", str_query) & "}"
+                    ' The environment variable OPENFIGI_URL, when set, names another search address.
+                    Dim url As Net.WebRequest = WebRequest.Create(If(Environment.GetEnvironmentVariable("OPENFIGI_URL"), "https://api.openfigi.com/v2/search"))
+                    url.Method = "POST"
+                    url.ContentType = "text/json"
+                    url.Headers.Add("X-OPENFIGI-APIKEY", "YOUR-OPENFIGI-API-KEY")
+                    ' ContentLength counts the UTF-8 bytes the StreamWriter sends.
+                    url.ContentLength = Text.Encoding.UTF8.GetByteCount(json_str)
 
-                Using workStream As New StreamWriter(url.GetRequestStream())
-                    workStream.Write(json_str)
-                    workStream.Flush()
-                    workStream.Close()
-                End Using
+                    Using workStream As New StreamWriter(url.GetRequestStream())
+                        workStream.Write(json_str)
+                        workStream.Flush()
+                        workStream.Close()
+                    End Using
 
-                Using respr As New StreamReader(url.GetResponse.GetResponseStream())
-                    ' The response text is re-encoded as UTF-16 bytes before deserialising. A name
-                    ' repeated in args makes Add throw, and the whole method then returns Nothing.
-                    RetData.Add(item, ser.ReadObject(New MemoryStream(Text.Encoding.Unicode.GetBytes(respr.ReadToEnd))))
-                End Using
+                    Using respr As New StreamReader(url.GetResponse.GetResponseStream())
+                        ' The response text is re-encoded as UTF-16 bytes before deserialising. A name
+                        ' repeated in args makes Add throw, and its first result stands.
+                        RetData.Add(item, ser.ReadObject(New MemoryStream(Text.Encoding.Unicode.GetBytes(respr.ReadToEnd))))
+                    End Using
 
-                ' An empty data list means the service found no match, so a local identifier is
-                ' made in its place.
-                If RetData(RetData.Keys.Last).data.Count = 0 Then
-                    prevID += 1
-                    RetData(RetData.Keys.Last).data = _generateSec(item, stocks, prevID)
-                End If
+                    ' An empty data list means the service found no match, so a local identifier is
+                    ' made in its place.
+                    If RetData(RetData.Keys.Last).data.Count = 0 Then
+                        prevID += 1
+                        RetData(RetData.Keys.Last).data = _generateSec(item, stocks, prevID)
+                    End If
+                Catch ex As Exception
+                    ' A failed request leaves this name out; the other names are still looked up.
+                End Try
             Next
 
             Return If(RetData.Keys.Count > 0, RetData, Nothing)
@@ -353,8 +359,9 @@ Public Class TelvaTra : Implements IDynamic
             Dim str_query As String = If(name.Contains("(Class"), $"{name.Split("(").First}{name.Split("("c, ")"c)(1).Split(" ").Last}", name)
             ' The ticker is the first letter of each space-separated word, so "Balanced Fund C"
             ' gives "BFC". An empty word (a double space) throws, and an empty list is returned.
+            ' A fund already in stocks keeps its id; only a new one takes the seed.
             Return New List(Of SecurityDatum) From {New SecurityDatum With {.name = name, .ticker = String.Join(String.Empty, str_query.Split(" ").Select(Function(s) s(0))),
-                                                                                                           .uniqueID = $"iCreateOFX{seed.ToString("0000")}"}}
+                                                                                                           .uniqueID = If((From x As DataRow In stocks.Rows Where x("Name").Equals(name) Select CStr(x("CUSIP"))).FirstOrDefault, $"iCreateOFX{seed.ToString("0000")}")}}
         Catch ex As Exception
             Return New List(Of SecurityDatum)
         End Try
@@ -455,7 +462,7 @@ Public Class TelvaTra : Implements IDynamic
                 Return New OleDb.OleDbConnection(String.Format("Provider=Microsoft.ACE.OLEDB.12.0;Data Source={0};Extended Properties={1}{2}{3};", filePath, Chr(34), If(ishtml, "HTML Import;HDR=No;IMEX=1", "Excel 12.0;HDR=No"), Chr(34)))
             ElseIf installedProvider.Where(Function(x) x.StartsWith("Microsoft.ACE.OLEDB")).Select(Function(x) x).FirstOrDefault IsNot Nothing Then
                 'if Microsoft.ACE.OLEDB.12.0 provider is not present, but other Microsoft.ACE.OLEDB.* type providers are, use the latest version. Try to read both xls and xlsx file type
-                Dim ver As String = installedProvider.Where(Function(x) x.StartsWith("Microsoft.ACE.OLEDB")).Select(Function(x) x).FirstOrDefault.Replace("Microsoft.ACE.OLEDB", String.Empty).Trim
+                Dim ver As String = installedProvider.Where(Function(x) x.StartsWith("Microsoft.ACE.OLEDB")).Select(Function(x) x).FirstOrDefault.Replace("Microsoft.ACE.OLEDB.", String.Empty).Trim
                 Return New OleDb.OleDbConnection(String.Format("Provider={0};Data Source={1};Extended Properties={2}{3}{4};",
                                                                installedProvider.Where(Function(x) x.StartsWith("Microsoft.ACE.OLEDB")).Select(Function(x) x).FirstOrDefault.Trim,
                                                                filePath, Chr(34), If(ishtml, "HTML Import;HDR=No;IMEX=1", $"Excel {ver};HDR=No"), Chr(34)))

@@ -58,7 +58,7 @@ Public Class Veldania
                 If csvData.Length > 1 Then
                     ' Only rows whose third field is a date are used, so header and summary lines
                     ' drop out here.
-                    If Date.TryParseExact(csvData(2).Trim, {"M/d/yyyy", "M/dd/yyyy"}, Nothing, DateTimeStyles.None, dDate) Then
+                    If Date.TryParseExact(csvData(2).Trim, {"M/d/yyyy", "M/dd/yyyy"}, CultureInfo.InvariantCulture, DateTimeStyles.None, dDate) Then
                         ' Names must match a stockTable "Name" exactly after trimming. Each
                         ' unmatched name is listed once.
                         If IsNothing((From x As DataRow In stockTable.Rows Where x.Item("Name").Equals(csvData(1).Trim)).FirstOrDefault) Then
@@ -125,7 +125,7 @@ Public Class Veldania
 
         For Each line In tList
             Try
-                If Date.TryParseExact(line(2).Trim, {"M/d/yyyy", "M/dd/yyyy"}, Nothing, DateTimeStyles.None, dDate) Then
+                If Date.TryParseExact(line(2).Trim, {"M/d/yyyy", "M/dd/yyyy"}, CultureInfo.InvariantCulture, DateTimeStyles.None, dDate) Then
                     ' An Ending Balance row makes no transaction. It only sets the security's
                     ' price and price date.
                     If line(3).Trim.Equals("Ending Balance") Then
@@ -155,7 +155,7 @@ Public Class Veldania
                         rRow.Item("Ticker") = (From psid As DataRow In stockTable.Rows Where psid.Item("Name").Equals(line(1).Trim) Select psid.Item("Ticker")).FirstOrDefault
                         rRow.Item("OAction") = line(3).Trim
                         rRow.Item("Action") = GetAction(line(3).Trim)
-                        rRow.Item("Units") = Math.Abs(Decimal.Parse(line(6).Trim))
+                        rRow.Item("Units") = Math.Abs(Decimal.Parse(line(6).Trim, nProvider))
                         rRow.Item("Price") = Decimal.Parse(line(5).Trim, nStyle, nProvider)
                         rRow.Item("Total") = Math.Abs(Decimal.Parse(line(4).Trim, nStyle, nProvider))
                         rRow.Item("Memo") = $"{line(3).Trim} {line(1).Trim}"
@@ -165,7 +165,7 @@ Public Class Veldania
                         ' from the reported amount becomes Fees. For example, 10.1234 × 12.345 =
                         ' 124.97, and with a reported amount of 125.00 the fee is 0.03.
                         If GetAction(line(3).Trim).EndsWith("Sell", StringComparison.CurrentCultureIgnoreCase) OrElse GetAction(line(3).Trim).EndsWith("Buy", StringComparison.CurrentCultureIgnoreCase) Then
-                            Dim calcTot As Decimal = CDec((Math.Abs(Decimal.Parse(line(6).Trim)) * Decimal.Parse(line(5).Trim, nStyle, nProvider)).ToString("N2"))
+                            Dim calcTot As Decimal = CDec((Math.Abs(Decimal.Parse(line(6).Trim, nProvider)) * Decimal.Parse(line(5).Trim, nStyle, nProvider)).ToString("N2"))
                             If calcTot <> Math.Abs(Decimal.Parse(line(4).Trim, nStyle, nProvider)) Then
                                 'this branch for Fees
                                 rRow.Item("Fees") = Math.Abs(calcTot - Math.Abs(Decimal.Parse(line(4).Trim, nStyle, nProvider)))
@@ -175,7 +175,7 @@ Public Class Veldania
                             ' Capital gain reinvestments are always booked as long-term.
                             rRow.Item("Option") = "CGLONG"
 
-                            Dim calcTot As Decimal = CDec((Math.Abs(Decimal.Parse(line(6).Trim)) * Decimal.Parse(line(5).Trim, nStyle, nProvider)).ToString("N2"))
+                            Dim calcTot As Decimal = CDec((Math.Abs(Decimal.Parse(line(6).Trim, nProvider)) * Decimal.Parse(line(5).Trim, nStyle, nProvider)).ToString("N2"))
                             If calcTot <> Math.Abs(Decimal.Parse(line(4).Trim, nStyle, nProvider)) Then
                                 rRow.Item("Fees") = Math.Abs(calcTot - Math.Abs(Decimal.Parse(line(4).Trim, nStyle, nProvider)))
 
@@ -183,7 +183,7 @@ Public Class Veldania
                         ElseIf line(3).Trim.Equals("Dividend") Then
                             ' This fee keeps its sign. Gaps under 0.02 are treated as rounding.
                             ' For example, 50.00 - 4.1 × 12.19 = 0.021, so it is recorded.
-                            feeAmount = Decimal.Parse(line(4).Trim, nStyle, nProvider) - Decimal.Parse(line.ElementAt(6).Trim) * Decimal.Parse(line(5).Trim, nStyle, nProvider)
+                            feeAmount = Decimal.Parse(line(4).Trim, nStyle, nProvider) - Decimal.Parse(line.ElementAt(6).Trim, nProvider) * Decimal.Parse(line(5).Trim, nStyle, nProvider)
                             If Math.Abs(feeAmount) >= 0.02 Then
                                 rRow.Item("Fees") = feeAmount
                             End If
@@ -229,7 +229,7 @@ Public Class Veldania
                             rRow.Item("Memo") = line(3).Trim
 
 
-                            feeAmount = Decimal.Parse(line(4).Trim, nStyle, nProvider) - Decimal.Parse(line.ElementAt(6).Trim) * Decimal.Parse(line(5).Trim, nStyle, nProvider)
+                            feeAmount = Decimal.Parse(line(4).Trim, nStyle, nProvider) - Decimal.Parse(line.ElementAt(6).Trim, nProvider) * Decimal.Parse(line(5).Trim, nStyle, nProvider)
                             If Math.Abs(feeAmount) >= 0.02 Then
                                 rRow.Item("Fees") = feeAmount
                             End If
@@ -249,10 +249,11 @@ Public Class Veldania
         Next
 
         If retTable.Rows.Count = 0 Then
-            ' Logged errors are shown only when no row was produced.
+            ' Logged errors are shown in a message when no row was produced, else in the log.
             MessageBox.Show($"The following errors were logged:{vbCrLf}{vbCrLf}{elist}", "Error(s) loading Lightspeed CSV file", MessageBoxButtons.OK, MessageBoxIcon.Error)
             elist.Clear()
         Else
+            tBox.AppendText(elist.ToString)
             retTable = (From row As DataRow In retTable.AsEnumerable Order By CDate(row.Item("tDate")) Descending Select row).CopyToDataTable
             If rList.Count > 0 Then
                 UpdateStockTable(stockTable, rList.Distinct.ToList, tBox)

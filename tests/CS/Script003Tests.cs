@@ -16,6 +16,14 @@ namespace Tests.CS
         }
 
         [Fact]
+        public void AFileWithoutDescriptionsIsRead()
+        {
+            Assert.Empty(ScriptFile.Import("Scottrade", Harness.TempFile("scottrade.csv", Head.Replace(",Description", ""),
+                "AAPL,5,190.00,Sell,3/6/2024,3/8/2024,0,6.95,0,037833100,943.05")));
+            Assert.Equal(new[] { "Sell AAPL 943.05 FITID20240306001" }, ScriptFile.Rows);
+        }
+
+        [Fact]
         public void ARowOfZeroTotalIsLeftOut()
         {
             ScriptFile.Import("Scottrade", Harness.TempFile("scottrade.csv", Head,

@@ -21,6 +21,35 @@ Public Class Script006Tests
         Assert.Equal({"GRO|Growth Fund|CUSIPGRO|10.5"}, Securities())
     End Sub
 
+    ''' <summary>The file's US dates and numbers are read the same on a machine set to another culture.</summary>
+    <Fact>
+    Public Sub ReadsTheFileInAnotherCulture()
+        AddGrowthFund()
+        Dim fpath = TempFile("veldania.csv", "Plan,Fund,Date,Activity,Amount,Price,Units,Balance",
+                             "1,Growth Fund,1/5/2024,Contributions,$25.00,$10.00,2.5,2.5")
+        ' The program's calls from this thread carry its culture, so it is set here too.
+        Dim was = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
+        Try
+            InCulture("de-DE", Sub() ImportAnswering(LoadScript("Veldania"), Nothing, fpath))
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = was
+        End Try
+        Assert.Equal({"FITID20240105001|Mutual Fund - Buy|GRO|2.5|10|25"}, Grid())
+    End Sub
+
+    ''' <summary>A row that fails beside rows that load is reported in the log.</summary>
+    <Fact>
+    Public Sub ARowThatFailsIsLogged()
+        AddGrowthFund()
+        Dim fpath = TempFile("veldania.csv", "Plan,Fund,Date,Activity,Amount,Price,Units,Balance",
+                             "1,Growth Fund,1/5/2024,Contributions,$250.00,$10.00,25,125",
+                             "1,Growth Fund,1/8/2024,Contributions,$100.00,$10.00,ten,135")
+        ImportAnswering(LoadScript("Veldania"), Nothing, fpath)
+        Assert.Equal({"FITID20240105001|Mutual Fund - Buy|GRO|25|10|250"}, Grid())
+        Assert.Contains("1/8/2024, Contributions, $100.00, $10.00, ten", OnUI(Function() Program.TextBox1.Text))
+    End Sub
+
     <Fact>
     Public Sub AFundWithoutASymbolStopsTheImport()
         AddGrowthFund()
