@@ -125,10 +125,11 @@ Public Class BMOInvestorline
                         ' date.
                         If d = #12:00:00 AM# AndAlso Not String.IsNullOrEmpty(bmoline(4)) Then
                             stockList.Add(New StockID With {.xTicker = bmoline(4), .xName = bmoline(3), .xPriceDate = tDate, .xPrice = CDec(row("Price"))})
-                        ElseIf d.ToOADate > tDate.ToOADate Then
-                            Dim asx As StockID = (From x In stockList Where x.xTicker.Equals(bmoline(9))).Select(Function(x) x).FirstOrDefault
+                        ElseIf d <> #12:00:00 AM# AndAlso d.ToOADate < tDate.ToOADate AndAlso CDec(row("Price")) <> 0 Then
+                            Dim asx As StockID = (From x In stockList Where x.xTicker.Equals(bmoline(4))).Select(Function(x) x).FirstOrDefault
                             asx.xPrice = CDec(row("Price"))
                             asx.xPriceDate = tDate
+                            stockList(stockList.FindIndex(Function(x) x.xTicker.Equals(bmoline(4)))) = asx
                         End If
                         If Not String.IsNullOrEmpty(row("Total").ToString) Then
                             Try

@@ -111,7 +111,15 @@ namespace CityNationalBank
 
                             while (!MyReader.EndOfData)                                                        //   if we really found a transactions file header line...
                             {
-                                fields = MyReader.ReadFields();                                                  //   fetch next record
+                                try
+                                {
+                                    fields = MyReader.ReadFields();                                                  //   fetch next record
+                                }
+                                catch (MalformedLineException ex)
+                                {
+                                    errDetails.Add(ex.Message + " => " + MyReader.ErrorLine);
+                                    continue;
+                                }
                                 if (fields.Count() >= maxFieldCount && !string.IsNullOrEmpty(fields[0]))                                                   //   IOW, it isn't a short one with unequal numbers of columns
                                 {
                                     rowList.Add(fields);
@@ -145,7 +153,14 @@ namespace CityNationalBank
 
                                 while (!MyReader.EndOfData)
                                 {
-                                    fields = MyReader.ReadFields();
+                                    try
+                                    {
+                                        fields = MyReader.ReadFields();
+                                    }
+                                    catch (MalformedLineException)
+                                    {
+                                        continue;
+                                    }
                                     if (fields.Length == maxFieldCount && !string.IsNullOrEmpty(fields[0].Trim()))
                                     {
                                         // Holdings dates accept two- or four-digit years.
@@ -343,10 +358,9 @@ namespace CityNationalBank
                 }
             }
 
-            if (retTable.Rows.Count == 0)
+            if (retTable.Rows.Count == 0 || errDetails.Count > 0)
             {
-                // Logged errors are shown only when no row loaded at all. Partial failures are not
-                // reported.
+                // Logged errors are shown when no row loaded at all or when any line or row failed.
                 MessageBox.Show(string.Format("The following errors were logged:{0}{1}{2}", "\r\n", "\r\n", string.Join(",", errDetails)), "Error loading transactions", MessageBoxButtons.OK, MessageBoxIcon.Error);
             }
 

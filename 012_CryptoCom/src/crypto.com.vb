@@ -10,8 +10,8 @@ Imports System.Runtime.Serialization
 Public Class CryptoCom
     Implements IDynamic
 
-    Private Currencies As List(Of String)
-    Private AssetList As CryptoDictionary
+    Private Currencies As New List(Of String)
+    Private AssetList As New CryptoDictionary
 
     Public Function GetButton(ByVal btName As String) As ToolStripButton Implements IDynamic.GetButton
         Return New ToolStripButton With {.AutoSize = False,
@@ -48,7 +48,7 @@ Public Class CryptoCom
         Try
             ' ISO currency codes of every specific culture; a column 2 value in this list is
             ' treated as fiat rather than a coin ticker. If this or the asset load throws, the
-            ' error is swallowed and both fields keep their earlier values.
+            ' error is swallowed and both fields keep their earlier values (at first empty).
             Currencies = (From x In CultureInfo.GetCultures(CultureTypes.AllCultures) Where Not x.Equals(CultureInfo.InvariantCulture) And Not x.IsNeutralCulture Select New RegionInfo(x.Name).ISOCurrencySymbol).Distinct.ToList
 
             AssetList = DeserializeCryptos()

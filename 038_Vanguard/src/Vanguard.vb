@@ -270,7 +270,7 @@ othertable:
                                 drow("FITID") = $"FITID{dDate:yyyyMMdd}{dupDict(dDate):D3}"
                                 drow("Memo") = $"{CurrentFields(5).Trim} - {CurrentFields(4).Trim}".Trim.Trim("-"c).Trim
                                 drow("Ticker") = Abbr(CurrentFields(5).Trim)
-                                drow("Units") = Decimal.Parse(CurrentFields(7).Trim, NumberStyles.AllowDecimalPoint, ci)
+                                drow("Units") = Decimal.Parse(CurrentFields(7).Trim, NumberStyles.AllowLeadingSign Or NumberStyles.AllowDecimalPoint, ci)
                                 drow("Price") = Decimal.Parse(CurrentFields(6).Trim, NumberStyles.Currency, ci)
                                 ' Fees are the principal amount minus the net amount.
                                 drow("Fees") = Double.Parse(CurrentFields(8).Trim, NumberStyles.Currency, ci) - Double.Parse(CurrentFields(9).Trim, NumberStyles.Currency, ci)
@@ -384,8 +384,8 @@ othertable:
                             If String.IsNullOrEmpty(CurrentFields.First) Then
                                 Continue While
                             ElseIf Date.TryParseExact(CurrentFields(1).Trim, "M/d/yyyy", Nothing, DateTimeStyles.None, dDate) Then
-                                If Not DatesByName.ContainsKey(CurrentFields(6).Trim) Then
-                                    DatesByName.Add(CurrentFields(6).Trim, dDate)
+                                If Not DatesByName.ContainsKey(CurrentFields(5).Trim) Then
+                                    DatesByName.Add(CurrentFields(5).Trim, dDate)
                                 End If
                                 ' The last word of the description is dropped, so "A B C" becomes
                                 ' "A B".
@@ -445,8 +445,10 @@ othertable:
                         End Using
 
                     End If
-                    For Each TargetStock As StockID In tickers
+                    For i As Integer = 0 To tickers.Count - 1
+                        Dim TargetStock As StockID = tickers(i)
                         TargetStock.xPriceDate = DatesByName.Keys.Where(Function(x) TargetStock.xName = x).Select(Function(x) DatesByName(x)).FirstOrDefault
+                        tickers(i) = TargetStock
                     Next
 
                     UpdateStock(stockTable, tickers)

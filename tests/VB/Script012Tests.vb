@@ -13,6 +13,17 @@ Public Class Script012Tests
     End Sub
 
     <Fact>
+    Public Sub AnUnreadableAssetListLeavesTheCoinsNamedByTicker()
+        Clear()
+        Dim bt = LoadScript("Crypto.com")
+        Dim settings = AppDomain.CurrentDomain.GetAssemblies.Last(Function(a) a.GetName.Name = "Crypto.com").GetType("CryptoCom.My.MySettings").GetProperty("Default").GetValue(Nothing)
+        CType(settings, Configuration.ApplicationSettingsBase)("assets") = ""
+        Import(bt, DataFile("012", "crypto.csv"))
+        Assert.Equal(2, Rows.Count)
+        Assert.Equal({"BTC|BTC|iCreateOFX0001|45000", "ETH|ETH|iCreateOFX0002|2500"}, Securities())
+    End Sub
+
+    <Fact>
     Public Sub AnEmptyFileIsReported()
         EmptyFileIsReported("Crypto.com")
     End Sub

@@ -1,6 +1,6 @@
 ''' <summary>
 ''' 038 Vanguard: a holdings-and-transactions file whose new fund's ticker is typed in its Ticker
-''' dialog, a later price of a new security, and a file without transactions.
+''' dialog, a withdrawal of shares, a later price of a new security, and a file without transactions.
 ''' </summary>
 Public Class Script038Tests
     <Fact>
@@ -24,6 +24,22 @@ Public Class Script038Tests
         Dim stock = SerializedTables.StockTable.Rows.Cast(Of DataRow).Single
         Assert.Equal({"VFIFX", "Target Retirement 2050 Fund", "iCreateOFX0001"}, {stock("Ticker"), stock("Name"), stock("CUSIP")})
         Assert.Equal(52D, CDec(stock("Price")))
+    End Sub
+
+    <Fact>
+    Public Sub AWithdrawalOfSharesIsImported()
+        Clear()
+        Dim bt = LoadScript("Vanguard")
+        Answering(Answer({}, other:=Sub(f) Click(f, "OK")),
+                  Sub() Import(bt, TempFile("vanguard.csv",
+                           "Fund Account Number,Fund Name,Price,Shares,Total Value",
+                           "0123456,Target Retirement 2050 Fund,$52.00,10.5,$546.00",
+                           "Account Number,Trade Date,Process Date,Transaction Type,Transaction Description,Investment Name,Share Price,Shares,Gross Amount,Net Amount",
+                           "0123456,3/04/2024,3/04/2024,Contribution,Contribution,Target Retirement 2050 Fund,$50.00,12,$600.00,$600.00",
+                           "0123456,3/25/2024,3/25/2024,Withdrawal,Withdrawal,Target Retirement 2050 Fund,$52.00,-1.5,-$78.00,-$78.00")))
+        Assert.Equal({12D, -1.5D}, Column(Of Decimal)("Units"))
+        Assert.Equal({600D, -78D}, Column(Of Decimal)("Total"))
+        Assert.Equal("", OnUI(Function() Program.TextBox1.Text))
     End Sub
 
     <Fact>
