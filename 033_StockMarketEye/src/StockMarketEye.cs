@@ -210,9 +210,9 @@ namespace StockMarketEye
                         // stored price.
                         curStock["Price"] = ((curStock["Price"] is DBNull || Conversions.ToDecimal(curStock["Price"]).CompareTo(0M).Equals(0)) ? sList.xPrice : sList.xPriceDate.ToOADate() > Conversions.ToDate(curStock["PriceDate"]).ToOADate() ? sList.xPrice : curStock["Price"]);
                         curStock["PriceDate"] = (curStock["PriceDate"] is DBNull ? sList.xPriceDate : sList.xPriceDate.ToOADate() > Conversions.ToDate(curStock["PriceDate"]).ToOADate() ? sList.xPriceDate : curStock["PriceDate"]);
-                        // Alias is always overwritten, and this class never sets xAlias on any
-                        // entry it creates.
-                        curStock["Alias"] = sList.xAlias;
+                        // This class never sets xAlias on any entry it creates, so the stored
+                        // alias is kept unless one is given.
+                        curStock["Alias"] = sList.xAlias ?? curStock["Alias"];
                         curStock.EndEdit();
                     }
                 }

@@ -117,11 +117,11 @@ Public Class TDTrustCanada
                     While Not csvParser.EndOfData
                         currentline = csvParser.ReadFields
 
-                        ' No format provider is given, so month names follow the current culture.
+                        ' Month names are read in English on any machine culture.
                         ' Rows whose trade date does not parse are skipped without any message.
                         If Date.TryParseExact(currentline(headers("Trade Date")), {"d MMM yyyy",
                                                                    "dd MMM yyyy"},
-                                                  Nothing, Globalization.DateTimeStyles.None,
+                                                  Globalization.CultureInfo.InvariantCulture, Globalization.DateTimeStyles.None,
                                                   tDay) Then
                             If priceDate.ContainsKey(tDay) Then
                                 priceDate(tDay) = priceDate(tDay) + 1
@@ -135,7 +135,7 @@ Public Class TDTrustCanada
 
                                 If headers.ContainsKey("Settle Date") AndAlso Not String.IsNullOrEmpty(currentline(headers("Settle Date")).Trim) AndAlso Date.TryParseExact(currentline(headers("Settle Date")), {"d MMM yyyy",
                                                                    "dd MMM yyyy"},
-                                                  Nothing, Globalization.DateTimeStyles.None,
+                                                  Globalization.CultureInfo.InvariantCulture, Globalization.DateTimeStyles.None,
                                                   tDay2) Then
                                     drNew("sDate") = tDay2.ToShortDateString
                                 Else
@@ -155,12 +155,12 @@ Public Class TDTrustCanada
                                 ' OAction keeps the action text as read.
                                 drNew("OAction") = If(IsDBNull(drNew("Action")), String.Empty, CStr(drNew("Action")))
 
-                                If Not String.IsNullOrEmpty(currentline(headers("Quantity")).Trim) Then drNew("Units") = Double.Parse(currentline(headers("Quantity")).Trim())
+                                If Not String.IsNullOrEmpty(currentline(headers("Quantity")).Trim) Then drNew("Units") = Double.Parse(currentline(headers("Quantity")).Trim(), Globalization.CultureInfo.InvariantCulture)
                                 ' Price, fees and total are stored without sign. Units keep the
                                 ' sign from the file.
-                                If Not String.IsNullOrEmpty(currentline(headers("Price")).Trim) Then drNew("Price") = Math.Abs(Double.Parse(currentline(headers("Price")).Trim()))
-                                If Not String.IsNullOrEmpty(currentline(headers("Commission")).Trim) Then drNew("Fees") = Math.Abs(Double.Parse(currentline(headers("Commission")).Trim()))
-                                If Not String.IsNullOrEmpty(currentline(headers("Net Amount")).Trim) Then drNew("Total") = Math.Abs(Double.Parse(currentline(headers("Net Amount")).Trim()))
+                                If Not String.IsNullOrEmpty(currentline(headers("Price")).Trim) Then drNew("Price") = Math.Abs(Double.Parse(currentline(headers("Price")).Trim(), Globalization.CultureInfo.InvariantCulture))
+                                If Not String.IsNullOrEmpty(currentline(headers("Commission")).Trim) Then drNew("Fees") = Math.Abs(Double.Parse(currentline(headers("Commission")).Trim(), Globalization.CultureInfo.InvariantCulture))
+                                If Not String.IsNullOrEmpty(currentline(headers("Net Amount")).Trim) Then drNew("Total") = Math.Abs(Double.Parse(currentline(headers("Net Amount")).Trim(), Globalization.CultureInfo.InvariantCulture))
                                 stockout = currentline(headers("Description"))
 
                                 ' A security is matched by exact name first, then by a stored name
@@ -174,7 +174,7 @@ Public Class TDTrustCanada
                                                            stockout.StartsWith(x("Name"))
                                                            Select CStr(x("Ticker"))).FirstOrDefault
                                     Else
-                                        If Not String.IsNullOrEmpty(currentline(headers("Quantity")).Trim) AndAlso Double.Parse(currentline(headers("Quantity")).Trim()) <> 0 Then
+                                        If Not String.IsNullOrEmpty(currentline(headers("Quantity")).Trim) AndAlso Double.Parse(currentline(headers("Quantity")).Trim(), Globalization.CultureInfo.InvariantCulture) <> 0 Then
                                             stockList2Add.Add(New StockID With {.xTicker = GetTicker(stockout), .xName = stockout})
                                             drNew("Ticker") = stockList2Add.Last.xTicker
                                         End If
@@ -192,6 +192,7 @@ Public Class TDTrustCanada
                         End If
 
                     End While
+                    If msg.Length > 0 Then tBox.AppendText(msg.ToString)
                 ElseIf currentline.Intersect({"Symbol", "Market", "Description", "Quantity", "Average Cost", "Price", "Book Cost", "Market Value"}).Count = 8 Then
                     ' This clears any account tag set earlier in the same file.
                     tBox.Tag = String.Empty
@@ -260,12 +261,12 @@ Public Class TDTrustCanada
                     stockTable.Rows.Add(drNew)
                 Else
                     drU.BeginEdit()
-                    ' Name and CUSIP are kept when the incoming value is Nothing. Price and
-                    ' PriceDate are always overwritten.
+                    ' Name and CUSIP are kept when the incoming value is Nothing, Price and
+                    ' PriceDate when none was read (0 and Date.MinValue).
                     drU("Name") = If(IsNothing(item.xName), drU("Name"), item.xName)
                     drU("CUSIP") = If(IsNothing(item.xCUSIP), drU("CUSIP"), item.xCUSIP)
-                    drU("Price") = item.xPrice
-                    drU("PriceDate") = item.xPriceDate
+                    drU("Price") = If(item.xPrice = 0, drU("Price"), item.xPrice)
+                    drU("PriceDate") = If(item.xPriceDate = Date.MinValue, drU("PriceDate"), item.xPriceDate)
                     drU.EndEdit()
                 End If
             Catch ex As Exception

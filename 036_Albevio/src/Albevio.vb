@@ -72,8 +72,8 @@ Public Class Albevio
                         currentRecord = parser.ReadFields
                         ' Rows whose second field is not an M/d/yy date are skipped without
                         ' logging. This drops the header line, and "3/5/24" parses while
-                        ' "03/05/2024" does not.
-                        If DateTime.TryParseExact(currentRecord(1), "M/d/yy", Nothing, DateTimeStyles.None, recordDate) Then
+                        ' "03/05/2024" does not. The slash is read as a slash on any machine locale.
+                        If DateTime.TryParseExact(currentRecord(1), "M/d/yy", CultureInfo.InvariantCulture, DateTimeStyles.None, recordDate) Then
 
                             If dCount.ContainsKey(recordDate) Then
                                 dCount(recordDate) += 1
@@ -158,7 +158,7 @@ Public Class Albevio
 
                     Catch ex As Exception
                         ' A failing line, for example a number that does not parse, is logged and
-                        ' reading continues.
+                        ' reading continues; the log is shown in the text box at the end.
                         errorlog.Append(ex.Message & vbCrLf & If(newRecord Is Nothing, String.Empty, String.Join(", ", newRecord.ItemArray)) & vbCrLf & vbCrLf)
                     End Try
                 End While
@@ -207,30 +207,30 @@ Public Class Albevio
 
                     Next
                 End If
-            Else
-                ' Runs only when every fund was already known. It replaces each row's fund name
-                ' with the ticker stored for that Name.
-                If retTable.Rows.Count > 0 Then
-                    'Get possible tickers
-                    Dim possTicks = stockTable.Rows.Cast(Of Object).Select(Function(x) CType(x, DataRow)).Select(Function(x) CType(x("Name"), String)).Distinct.ToArray
-                    Dim availTicks = possTicks.Intersect(stockTable.Rows.Cast(Of Object).Select(Function(x) CType(x, DataRow)).Select(Function(x) CType(x("Name"), String)).Distinct.ToArray).ToArray
-                    'Parse transaction table verify tickers
-                    For Each t As DataRow In retTable.Rows
-                        If availTicks.Contains(CStr(t("Ticker"))) Then
+            End If
+            ' Runs after any unknown funds were added. It replaces each row's fund name
+            ' with the ticker stored for that Name.
+            If retTable.Rows.Count > 0 Then
+                'Get possible tickers
+                Dim possTicks = stockTable.Rows.Cast(Of Object).Select(Function(x) CType(x, DataRow)).Select(Function(x) CType(x("Name"), String)).Distinct.ToArray
+                Dim availTicks = possTicks.Intersect(stockTable.Rows.Cast(Of Object).Select(Function(x) CType(x, DataRow)).Select(Function(x) CType(x("Name"), String)).Distinct.ToArray).ToArray
+                'Parse transaction table verify tickers
+                For Each t As DataRow In retTable.Rows
+                    If availTicks.Contains(CStr(t("Ticker"))) Then
 
 
-                            t.BeginEdit()
-                            t("Ticker") = stockTable.Rows.Cast(Of Object).Select(Function(a) CType(a, DataRow)).Where(Function(a) CStr(a("Name")).Equals(CStr(t("Ticker")))).Select(Function(a) CStr(a("Ticker"))).FirstOrDefault
-                            t.EndEdit()
-                        End If
+                        t.BeginEdit()
+                        t("Ticker") = stockTable.Rows.Cast(Of Object).Select(Function(a) CType(a, DataRow)).Where(Function(a) CStr(a("Name")).Equals(CStr(t("Ticker")))).Select(Function(a) CStr(a("Ticker"))).FirstOrDefault
+                        t.EndEdit()
+                    End If
 
-                    Next
-                End If
+                Next
             End If
 
 
         End If
 
+        If errorlog.Length > 0 Then tBox.AppendText(errorlog.ToString)
         ' Returns True whether or not a file was chosen or rows failed.
         Return True
     End Function
@@ -321,8 +321,8 @@ Public Class Albevio
             Dim taRet As New List(Of SecurityDatum)
             ' The ticker is the first character of each space-separated word, so "Stable Value
             ' Fund" becomes "SVF". With seed 7 the ID is iCreateOFX0007. Consecutive spaces give
-            ' an empty word, s(0) throws, and an empty list is returned.
-            taRet.Add(New SecurityDatum With {.name = name, .ticker = String.Join(String.Empty, name.Split(" "c).Select(Function(s) s(0))), .uniqueID = String.Format("iCreateOFX{0}", seed.ToString("0000"))})
+            ' no empty word.
+            taRet.Add(New SecurityDatum With {.name = name, .ticker = String.Join(String.Empty, name.Split({" "c}, StringSplitOptions.RemoveEmptyEntries).Select(Function(s) s(0))), .uniqueID = String.Format("iCreateOFX{0}", seed.ToString("0000"))})
 
             Return taRet
         Catch ex As Exception

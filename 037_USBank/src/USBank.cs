@@ -48,7 +48,7 @@ namespace USBank
                     // A row is imported only if it has at least seven fields, an M/d/yyyy date in
                     // column 0, and a non-zero currency Total; header and blank lines fail these
                     // tests and are skipped silently.
-                    if (fields.Count() >= 7 && DateTime.TryParseExact(fields[0].Trim(), "M/d/yyyy", null, DateTimeStyles.None, out date1) && decimal.TryParse(fields[fieldDict["Total"]], NumberStyles.Currency, new CultureInfo("en-US"), out xAmount) && Convert.ToDouble(xAmount) != 0)
+                    if (fields.Count() >= 7 && DateTime.TryParseExact(fields[0].Trim(), "M/d/yyyy", CultureInfo.InvariantCulture, DateTimeStyles.None, out date1) && decimal.TryParse(fields[fieldDict["Total"]], NumberStyles.Currency, new CultureInfo("en-US"), out xAmount) && Convert.ToDouble(xAmount) != 0)
                     {
                         try
                         {
@@ -64,10 +64,9 @@ namespace USBank
                             }
                             xRow = retTable.NewRow();
                             xRow["tDate"] = date1.ToShortDateString();
-                            // Column 7 is read without a length check, so a row with exactly seven
-                            // fields throws here and is reported as a row error rather than
-                            // imported.
-                            xRow["sDate"] = (DateTime.TryParseExact(fields[7].Trim(), "M/d/yyyy", null, DateTimeStyles.None, out settleDate) ? settleDate : date1).ToShortDateString();
+                            // A row with exactly seven fields has no settlement date and takes
+                            // the trade date.
+                            xRow["sDate"] = (fields.Length > 7 && DateTime.TryParseExact(fields[7].Trim(), "M/d/yyyy", CultureInfo.InvariantCulture, DateTimeStyles.None, out settleDate) ? settleDate : date1).ToShortDateString();
                             // FITID is the trade date plus a per-date counter, e.g. the third row
                             // dated 3/5/2024 gets FITID20240305003. IDs depend on row order in the
                             // file.
@@ -88,8 +87,9 @@ namespace USBank
                             }
                             // Fees are the total minus price times units, without sign: a total of
                             // 1005 (a buy) or 995 (a sell) with a price of 10 and 100 units gives
-                            // fees of 5. When the product is zero, Fees is left unset.
-                            decimal resultAmount = decimal.Parse(fields[fieldDict["Price"]], NumberStyles.Currency, new CultureInfo("en-US")) * Microsoft.VisualBasic.CompilerServices.Conversions.ToDecimal(fields[fieldDict["Units"]]);
+                            // fees of 5. A cash row's price of 1 and units of the total give no
+                            // fees; when the product is zero, Fees is left unset.
+                            decimal resultAmount = Convert.ToDecimal(xRow["Price"]) * Convert.ToDecimal(xRow["Units"]);
                             if (decimal.Compare(resultAmount, 0) != 0)
                             {
                                 // resultAmount contains non-zero value
@@ -143,7 +143,8 @@ namespace USBank
                         //----------------------------
                         // Retrieve Security prices
                         //-----------------------------
-                        decimal xunitprice = decimal.Parse(fields[fieldDict["Price"]], NumberStyles.Currency, new CultureInfo("en-US"));
+                        decimal xunitprice;
+                        decimal.TryParse(fields[fieldDict["Price"]], NumberStyles.Currency, new CultureInfo("en-US"), out xunitprice);
                         // Only the first row for each ticker supplies the security's name, date
                         // and price.
                         if (!string.IsNullOrEmpty(fields[fieldDict["Ticker"]].Trim()) && !tickerList.Contains(fields[fieldDict["Ticker"]]))

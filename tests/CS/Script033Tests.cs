@@ -1,3 +1,6 @@
+using System.Data;
+using System.Linq;
+using Investment_OFX_Writer;
 using Xunit;
 
 namespace Tests.CS
@@ -25,6 +28,17 @@ namespace Tests.CS
         public void AFileWithoutTransactionsSaysSo()
         {
             Assert.Equal(new[] { "File empty error." }, BrokerCsv.Boxes("StockMarketEye", Head, "7 March 2023,Buy,AAPL,10,150.00,,1.00,1501.00,,Main,USD,1.2,Stock,Apple Inc,"));
+        }
+
+        [Fact]
+        public void ABuyOfAKnownSecurityKeepsItsAlias()
+        {
+            Harness.Clear();
+            Harness.OnUI(() => SerializedTables.StockTable.Rows.Add("AAPL", "Apple Inc", "037833100", 140m, new System.DateTime(2023, 3, 1), null, "Apple Computer"));
+            Harness.Import(Harness.LoadScript("StockMarketEye"), Harness.TempFile("sme.csv", Head,
+                "2023-03-07,Buy,AAPL,10,150.00,,1.00,1501.00,,Main,USD,1.2,Stock,Apple Inc,"));
+            var stock = Assert.Single(SerializedTables.StockTable.Rows.Cast<DataRow>());
+            Assert.Equal(new object[] { 150m, "Apple Computer" }, new[] { stock["Price"], stock["Alias"] });
         }
     }
 }

@@ -1,3 +1,4 @@
+using System;
 using Xunit;
 
 namespace Tests.CS
@@ -34,6 +35,18 @@ namespace Tests.CS
             Assert.Empty(ScriptFile.Import("U.SBank", ScriptFile.Data("037", "sell.csv")));
             Assert.Equal(new[] { 5m, 5m }, Harness.Rows.Col<decimal>("Fees"));
             Assert.Equal(new[] { 5005m, 2035m }, Harness.Rows.Col<decimal>("Total"));
+        }
+
+        [Fact]
+        public void ACashRowWithoutPriceOrUnitsOrSettlementDateIsKept()
+        {
+            var rows = BrokerCsv.Import("U.SBank", Head,
+                "3/6/2024,DEPOSIT,CASH,,,,$100.00,3/6/2024",
+                "3/7/2024,DEPOSIT,CASH,,0,$0.00,$50.00");
+            Assert.Equal(new[] { 100m, 50m }, rows.Col<decimal>("Units"));
+            Assert.Equal(new[] { 0m, 0m }, rows.Col<decimal>("Fees"));
+            Assert.Equal(new[] { new DateTime(2024, 3, 6), new DateTime(2024, 3, 7) }, rows.Col<DateTime>("sDate"));
+            Assert.Equal("", ScriptFile.Log);
         }
     }
 }

@@ -43,4 +43,46 @@ Public Class Script035Tests
         Assert.Equal({"RBOC", Nothing}, Column(Of String)("Ticker"))
         Assert.Equal({1314.99D, 2.15D}, Column(Of Decimal)("Total"))
     End Sub
+
+    <Fact>
+    Public Sub HoldingsKeepAKnownSecuritysPrice()
+        Clear()
+        OnUI(Sub() SerializedTables.StockTable.Rows.Add("RY", "ROYAL BANK OF CANADA", "780087102", 130D, #3/1/2024#))
+        Dim bt = LoadScript("TDTrustCanada")
+        Answering(Answer({}), Sub() Import(bt, TempFile("holdings.csv",
+                           "Symbol,Market,Description,Quantity,Average Cost,Price,Book Cost,Market Value",
+                           "RY,TSX,ROYAL BANK OF CANADA,10,120.00,135.00,1200.00,1350.00")))
+        Dim stock = SerializedTables.StockTable.Rows.Cast(Of DataRow).Single
+        Assert.Equal({"780087102", 130D, #3/1/2024#}, {stock("CUSIP"), stock("Price"), stock("PriceDate")})
+    End Sub
+
+    <Fact>
+    Public Sub ARowThatFailsIsReported()
+        Clear()
+        OnUI(Sub() Program.TextBox1.Clear())
+        Dim bt = LoadScript("TDTrustCanada")
+        Answering(Answer({}, "CAD"), Sub() Import(bt, TempFile("td.csv",
+                           "Trade Date,Settle Date,Description,Action,Quantity,Price,Commission,Net Amount",
+                           "5 Mar 2024,7 Mar 2024,ROYAL BANK OF CANADA,Buy,10,130.50,9.99,-1314.99",
+                           "6 Mar 2024,8 Mar 2024,ROYAL BANK OF CANADA,Sell,four,135.00,9.99,530.01")))
+        Assert.Equal({"FITID20240305001"}, Column(Of String)("FITID"))
+        Assert.Contains("FITID20240306001", OnUI(Function() Program.TextBox1.Text))
+    End Sub
+
+    <Fact>
+    Public Sub ReadsTransactionsOnAFrenchCanadianMachine()
+        Clear()
+        Dim bt = LoadScript("TDTrustCanada")
+        ' Control.Invoke runs the step in the caller's culture here, so the test's thread takes it.
+        Dim was = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("fr-CA")
+        Try
+            Answering(Answer({}, "CAD"), Sub() Import(bt, DataFile("035", "interest.csv")))
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = was
+        End Try
+        Assert.Equal({"FITID20240305001", "FITID20240329001"}, Column(Of String)("FITID"))
+        Assert.Equal({130.5D, 0D}, Column(Of Decimal)("Price"))
+        Assert.Equal({1314.99D, 2.15D}, Column(Of Decimal)("Total"))
+    End Sub
 End Class

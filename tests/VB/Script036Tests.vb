@@ -1,6 +1,6 @@
 ''' <summary>
 ''' 036 Albevio, which picks its file in its own dialog: contributions to a fund looked up at the
-''' OpenFIGI stand-in, and a row that does not parse.
+''' OpenFIGI stand-in, known and unknown funds in one file, and a row that does not parse.
 ''' </summary>
 Public Class Script036Tests
     Private Const Header As String = "Transaction Type,Date,Source,Fund Name,Unit Count,Unit Value,Transaction Amount"
@@ -23,8 +23,9 @@ Public Class Script036Tests
     End Sub
 
     <Fact>
-    Public Sub ARowThatDoesNotParseIsLeftOut()
+    Public Sub ARowThatDoesNotParseIsReportedAndLeftOut()
         Clear()
+        OnUI(Sub() Program.TextBox1.Clear())
         OnUI(Sub() SerializedTables.StockTable.Rows.Add("SVF", "Stable Value Fund", "iCreateOFX0001", 11D, #1/1/2024#))
         Dim bt = LoadScript("Albevio")
         Answering(Answer({TempFile("albevio.csv", Header,
@@ -32,6 +33,22 @@ Public Class Script036Tests
                                    "Contribution,3/19/24,ER,Stable Value Fund,ten,12.50,62.50")}), Sub() Import(bt, Nothing))
         Dim row = Assert.Single(Rows)
         Assert.Equal({"SVF", "FITID20240305001", "EE - Stable Value Fund"}, {row("Ticker"), row("FITID"), row("Memo")})
+        Assert.Contains("FITID20240319001", OnUI(Function() Program.TextBox1.Text))
+    End Sub
+
+    ''' <summary>A known fund's name, and an unknown fund's with a double space, both become tickers.</summary>
+    <Fact>
+    Public Sub KnownAndUnknownFundsAllGetTheirTickers()
+        StartServers()
+        Clear()
+        OnUI(Sub() SerializedTables.StockTable.Rows.Add("SVF", "Stable Value Fund", "iCreateOFX0001", 11D, #1/1/2024#))
+        Dim bt = LoadScript("Albevio")
+        Answering(Answer({TempFile("albevio.csv", Header,
+                                   "Contribution,3/5/24,EE,Stable Value Fund,10.5,12.00,126.00",
+                                   "Contribution,3/5/24,EE,Balanced Growth Fund C,10,12.00,120.00",
+                                   "Contribution,3/5/24,EE,Fixed  Income Fund,4,10.00,40.00")}), Sub() Import(bt, Nothing))
+        Assert.Equal({"SVF", "BGFC", "FIF"}, Column(Of String)("Ticker"))
+        Assert.Equal({"SVF", "BGFC", "FIF"}, Column(Of String)("Ticker", SerializedTables.StockTable))
     End Sub
 
     ''' <summary>The Transaction Type is the row's source code (OAction), which the script's Action Map learns.</summary>
