@@ -151,10 +151,10 @@ Public Class Pershing
 
                     ' Handle settlement date
                     If headerIndices.ContainsKey("Settlement Date") AndAlso Not String.IsNullOrEmpty(ro(headerIndices("Settlement Date"))) Then
-                        ' Only text in the "MMM d, yyyy" form matches, using the current culture's
-                        ' month names. A settlement cell that the reader already turned into a
-                        ' short date matches neither pattern, so the trade date is used instead.
-                        If Date.TryParseExact(ro(headerIndices("Settlement Date")), {"MMM d, yyyy", "MMM dd, yyyy"}, Nothing, DateTimeStyles.None, sDate) Then
+                        ' Only text in the "MMM d, yyyy" form matches, with en-US month names. A
+                        ' settlement cell that the reader already turned into a short date
+                        ' matches neither pattern, so the trade date is used instead.
+                        If Date.TryParseExact(ro(headerIndices("Settlement Date")), {"MMM d, yyyy", "MMM dd, yyyy"}, currentCulture, DateTimeStyles.None, sDate) Then
                             rowNew.Item("sDate") = sDate.ToShortDateString
                         Else
                             rowNew.Item("sDate") = tDate.ToShortDateString
@@ -263,7 +263,7 @@ Public Class Pershing
                                 dStockList.Add(New StockID With {
                                     .xTicker = tD,
                                     .xName = tD,
-                                    .xCUSIP = ro(If(headerIndices.ContainsKey("Cusip"), headerIndices("Cusip"), 17))
+                                    .xCUSIP = ro.ElementAtOrDefault(If(headerIndices.ContainsKey("Cusip"), headerIndices("Cusip"), 17))
                                 })
                             End If
                         End If
@@ -408,8 +408,8 @@ Public Class Pershing
                         If rowContent(0).StartsWith("Account") Then accid = rowContent(0).Split(":").Last.Trim
                         ' Column A is dropped from every row, so every cell position and every
                         ' "Date" or "Account" prefix check in the caller counts from column B. A
-                        ' row with cells only in column A becomes an empty array.
-                        result.Add(rowContent.Skip(1).ToArray)
+                        ' row with cells only in column A is left out.
+                        If rowContent.Count > 1 Then result.Add(rowContent.Skip(1).ToArray)
                     End If
                 Next
             End Using
@@ -771,7 +771,7 @@ Public Class Pershing
                 Dim oleRowI As Object() = oleRow.ItemArray
 
                 'WELTETIX-291 filter out unsettled transactions
-                If Date.TryParseExact(oleRowI(hIDX("Date")), {"MMM d, yyyy", "MMM dd, yyyy"}, Nothing, DateTimeStyles.None, tDate) Then
+                If Date.TryParseExact(Convert.ToString(oleRowI(hIDX("Date"))), {"MMM d, yyyy", "MMM dd, yyyy"}, currentCulture, DateTimeStyles.None, tDate) Then
                     If tDateDCount.ContainsKey(tDate) Then
                         tDateDCount(tDate) += 1
                     Else
@@ -781,7 +781,7 @@ Public Class Pershing
                     rowNew.Item("tDate") = tDate.ToShortDateString
                     If hIDX.ContainsKey("Settlement Date") AndAlso
                         Not IsDBNull(oleRowI(hIDX("Settlement Date"))) AndAlso
-                        Date.TryParseExact(oleRowI(hIDX("Settlement Date")), {"MMM d, yyyy", "MMM dd, yyyy"}, Nothing, DateTimeStyles.None, sDate) Then
+                        Date.TryParseExact(oleRowI(hIDX("Settlement Date")), {"MMM d, yyyy", "MMM dd, yyyy"}, currentCulture, DateTimeStyles.None, sDate) Then
                         rowNew.Item("sDate") = sDate.ToShortDateString()
                     Else
                         rowNew.Item("sDate") = tDate.ToShortDateString
@@ -812,7 +812,7 @@ Public Class Pershing
                     'WELTETIX-561 modified to avoid double FITIDs on same day transaction by appending a daily sequence based on tDate
                     rowNew.Item("FITID") = $"FITID{CDate(rowNew.Item("tDate")):yyyyMMdd}{tDateDCount(tDate):000}"
                     'WELTETIX-293 cleanup duplicated information
-                    rowNew.Item("Memo") = limit_32.Match(oleRowI(If(hIDX.ContainsKey("Details"), hIDX("Details"), If(hIDX.ContainsKey("Activity Description"), hIDX("Activity Description"), 4))))
+                    rowNew.Item("Memo") = limit_32.Match(Convert.ToString(oleRowI(If(hIDX.ContainsKey("Details"), hIDX("Details"), If(hIDX.ContainsKey("Activity Description"), hIDX("Activity Description"), 4)))))
                     'WELTETIX-218 indicate stock splits
                     If CStr(oleRowI(hIDX("Activity Description")).Trim).Equals("Stock Split Received") Then rowNew.Item("FundAcc") = "IN"
                     ' The sign is dropped here too. Position 8 is used when the header has no
@@ -853,7 +853,7 @@ Public Class Pershing
                                 dStockList.Add(New StockID With {
                                    .xTicker = secID,
                                    .xName = secID,
-                                   .xCUSIP = oleRowI(If(hIDX.ContainsKey("Cusip"), hIDX("Cusip"), 17))
+                                   .xCUSIP = Convert.ToString(oleRowI(If(hIDX.ContainsKey("Cusip"), hIDX("Cusip"), 17)))
                                 })
                             End If
                         End If
@@ -880,7 +880,7 @@ Public Class Pershing
         ErrorBuilder.Clear()
         currencyCulture.Clear()
         dStockList.Clear()
-        Return False
+        Return retTable.Rows.Count > 0
     End Function
 
     Private Function GetCurrencies() As String()
@@ -963,17 +963,17 @@ Public Class Pershing
                     stockNew.ItemArray = {
                         stock.xTicker,
                         stock.xName,
-                        If(IsNothing(stock.xCUSIP), "iCreateOFX" & previousTicker.ToString("0000"), stock.xCUSIP),
+                        If(String.IsNullOrEmpty(stock.xCUSIP), "iCreateOFX" & previousTicker.ToString("0000"), stock.xCUSIP),
                         stock.xPrice,
                         stock.xPriceDate
                     }
                     stockTable.Rows.Add(stockNew)
                 Else
                     relative.BeginEdit()
-                    ' An existing row keeps its value wherever the new one is Nothing. Price and
-                    ' PriceDate change only for a nonzero price.
+                    ' An existing row keeps its name where the new one is Nothing and its CUSIP
+                    ' where it is blank. Price and PriceDate change only for a nonzero price.
                     relative.Item("Name") = If(IsNothing(stock.xName), relative.Item("Name"), stock.xName)
-                    relative.Item("CUSIP") = If(IsNothing(stock.xCUSIP), relative.Item("CUSIP"), stock.xCUSIP)
+                    relative.Item("CUSIP") = If(String.IsNullOrEmpty(stock.xCUSIP), relative.Item("CUSIP"), stock.xCUSIP)
                     If stock.xPrice <> 0 Then
                         relative.Item("Price") = stock.xPrice
                         relative.Item("PriceDate") = stock.xPriceDate

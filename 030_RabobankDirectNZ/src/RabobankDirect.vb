@@ -55,9 +55,8 @@ Public Class RabobankDirect
         While Not qParse.EndOfData
             qline = qParse.ReadFields
             ' Only lines whose column 6 parses as a d/M/yyyy date are imported; headers and other
-            ' lines are skipped. With no provider the current culture applies, so "/" in the
-            ' format stands for its date separator.
-            If DateTime.TryParseExact(qline(6).Trim, "d/M/yyyy", Nothing, DateTimeStyles.None, rDate) Then
+            ' lines are skipped.
+            If DateTime.TryParseExact(qline(6).Trim, "d/M/yyyy", NZculture, DateTimeStyles.None, rDate) Then
                 qrow = retTable.NewRow
                 qrow.Item("tDate") = rDate.ToShortDateString
                 qrow.Item("sDate") = rDate.ToShortDateString
@@ -65,7 +64,7 @@ Public Class RabobankDirect
                 ' stays equal to tDate.
                 If qline.Count >= 8 Then
                     ' This is an updated csv file from Rabo Investment Direct
-                    If DateTime.TryParseExact(qline(7).Trim, "d/M/yyyy", Nothing, DateTimeStyles.None, rDate) Then
+                    If DateTime.TryParseExact(qline(7).Trim, "d/M/yyyy", NZculture, DateTimeStyles.None, rDate) Then
                         qrow.Item("sDate") = rDate.ToShortDateString
                     End If
                 End If
@@ -214,7 +213,7 @@ Public Class RabobankDirect
             End If
             Using ovForm As New transfers With {.StartPosition = FormStartPosition.CenterParent}
                 For Each qList As String() In qedList
-                    If DateTime.TryParseExact(qList(6).Trim, "d/M/yyyy", Nothing, DateTimeStyles.None, rDate) Then
+                    If DateTime.TryParseExact(qList(6).Trim, "d/M/yyyy", NZculture, DateTimeStyles.None, rDate) Then
                         ' Deferred trades are matched to movements by date alone, and both sides
                         ' use the current culture's short date text. Only a date with exactly one
                         ' movement is filled in automatically; anything else goes to the manual
@@ -225,7 +224,7 @@ Public Class RabobankDirect
                             qrow = retTable.NewRow
                             qMemo = If(qList(3).Contains("  "), qList(3).Substring(qList(3).IndexOf("  ")), qList(3)).Trim
                             qrow.Item("tDate") = rDate.ToShortDateString
-                            qrow.Item("sDate") = If(qList.Count >= 8 AndAlso Date.TryParseExact(qList(7).Trim, "d/M/yyyy", Nothing, DateTimeStyles.None, rDate), CDate(rDate.ToShortDateString), CDate(qrow.Item("tDate")))
+                            qrow.Item("sDate") = If(qList.Count >= 8 AndAlso Date.TryParseExact(qList(7).Trim, "d/M/yyyy", NZculture, DateTimeStyles.None, rDate), CDate(rDate.ToShortDateString), CDate(qrow.Item("tDate")))
                             qrow.Item("Ticker") = String.Join("",
                                 {
                                     New String(qMemo.Split(CChar(" ")).Where(Function(j) Not String.IsNullOrEmpty(j.Trim())).Select(Function(j) j.Trim()(0)).ToArray())})
@@ -323,7 +322,7 @@ Public Class RabobankDirect
                                 ' prefilled rows is the name taken from column 3.
                                 stockList.Add(New StockID With {.xTicker = qrow.Item("Ticker"), .xName = CStr(qrow.Item("Memo")).Split(CChar("+")).Last.Trim, .xPriceDate = qrow.Item("tDate"), .xPrice = qrow.Item("Price")})
                             Else
-                                If qStock.xPriceDate.ToOADate < rDate.ToOADate Then
+                                If qStock.xPriceDate.ToOADate < CDate(qrow.Item("tDate")).ToOADate Then
                                     Dim tStock = (stockList.Where(Function(xd) xd.xTicker.Equals(CStr(qrow.Item("Ticker")))).Select(Function(xd) xd)).FirstOrDefault
                                     If stockList.Count > 0 Then
                                         stockList.Remove(tStock)
@@ -418,7 +417,7 @@ Public Class RabobankDirect
             For Each qRow As DataRow In qtbl.Rows
                 ' Column 1 may arrive as a date value or as d/M/yyyy text; rows with neither are
                 ' skipped.
-                If IsDate(qRow(1)) OrElse Date.TryParseExact(qRow(1).ToString, "d/M/yyyy", Nothing, DateTimeStyles.None, rDate) Then
+                If IsDate(qRow(1)) OrElse Date.TryParseExact(qRow(1).ToString, "d/M/yyyy", NZCulture, DateTimeStyles.None, rDate) Then
                     If IsDate(qRow(1)) Then
                         rDate = qRow(1)
                     End If
@@ -446,7 +445,7 @@ Public Class RabobankDirect
                                 Using StockParser As New TextFieldParser(OFD.FileName) With {.HasFieldsEnclosedInQuotes = True, .Delimiters = New String() {",", ";"}}
                                     While Not StockParser.EndOfData
                                         fileReader = StockParser.ReadFields()
-                                        If Date.TryParseExact(fileReader(1).Trim, "d/M/yyyy", Nothing, System.Globalization.DateTimeStyles.None, rDate) Then
+                                        If Date.TryParseExact(fileReader(1).Trim, "d/M/yyyy", NZCulture, System.Globalization.DateTimeStyles.None, rDate) Then
                                             qList.Add({rDate.ToShortDateString, fileReader(2).Trim, Decimal.Parse(fileReader(3).Trim, NumberStyles.Any, NZCulture).ToString, (Decimal.Parse(fileReader(4).Trim, NumberStyles.Any, NZCulture)).ToString, (Decimal.Parse(fileReader(5).Trim, NumberStyles.Any, NZCulture)).ToString})
                                         End If
                                     End While

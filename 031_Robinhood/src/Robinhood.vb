@@ -46,9 +46,8 @@ Public Class Robinhood
                     For Each colhdr As String In columns
                         If Not String.IsNullOrEmpty(colhdr) Then
                             ' cols is shared by every header row in the file and is never cleared.
-                            ' A name already present makes Add throw outside any Try, which ends
-                            ' the import.
-                            cols.Add(colhdr, Array.IndexOf(columns, colhdr))
+                            ' A repeated name keeps its first column.
+                            cols(colhdr) = Array.IndexOf(columns, colhdr)
                         End If
 
                     Next
@@ -66,7 +65,7 @@ Public Class Robinhood
 
                     For Each colhdr As String In columns
                         If Not String.IsNullOrEmpty(colhdr) Then
-                            cols.Add(colhdr, Array.IndexOf(columns, colhdr))
+                            cols(colhdr) = Array.IndexOf(columns, colhdr)
                         End If
                     Next
 
@@ -79,7 +78,7 @@ Public Class Robinhood
                     header.Reverse()
                     Dim transactions As New List(Of DataRow)(header.Count)
                     For Each trow As String() In header
-                        If Date.TryParseExact(trow(cols("Activity Date")).Trim, {"M/d/yyyy", "M/dd/yyyy"}, Nothing, DateTimeStyles.None, tDate) Then
+                        If Date.TryParseExact(trow(cols("Activity Date")).Trim, {"M/d/yyyy", "M/dd/yyyy"}, CultureInfo.InvariantCulture, DateTimeStyles.None, tDate) Then
                             Try
                                 If dateCount.ContainsKey(tDate) Then
                                     dateCount(tDate) += 1
@@ -88,7 +87,7 @@ Public Class Robinhood
                                 End If
                                 thisRow = retTable.NewRow
                                 thisRow("tDate") = tDate
-                                thisRow("sDate") = If(Date.TryParseExact(trow(cols("Settle Date")).Trim, {"M/d/yyyy", "M/dd/yyyy"}, Nothing, DateTimeStyles.None, sDate), sDate, tDate)
+                                thisRow("sDate") = If(Date.TryParseExact(trow(cols("Settle Date")).Trim, {"M/d/yyyy", "M/dd/yyyy"}, CultureInfo.InvariantCulture, DateTimeStyles.None, sDate), sDate, tDate)
                                 ' The ID is the date plus a per-date counter. For example, the
                                 ' third row dated 2024-03-05 becomes "FITID20240305003". The ID
                                 ' depends on row position within the day, so reordering rows
@@ -174,7 +173,7 @@ Public Class Robinhood
 
                         If cols.ContainsKey("time") AndAlso Date.TryParseExact(String.Format("{0} {1}", columns(cols("date")).Trim, columns(cols("time")).Trim).Trim,
                                               {"M/d/yyyy h:mm:ss tt"},
-                                          Nothing, DateTimeStyles.None, lastDate) Then
+                                          CultureInfo.InvariantCulture, DateTimeStyles.None, lastDate) Then
 
                             Try
                                 Dim tickerSymbol As String
@@ -235,7 +234,7 @@ Public Class Robinhood
                             Dim tDate As Date = Nothing
                             If columns.Count >= maxcol AndAlso Not String.IsNullOrEmpty(columns(cols("settlement_date")).Trim) AndAlso Date.TryParse(columns(cols("created_at")).Trim, tDate) AndAlso
                                     Date.TryParseExact(columns(cols("settlement_date")).Trim, {"yyyy-M-d", "yyyy/M/d"},
-                                                   Nothing, DateTimeStyles.None, lastDate) Then
+                                                   CultureInfo.InvariantCulture, DateTimeStyles.None, lastDate) Then
                                 Try
                                     thisRow = retTable.NewRow
                                     thisRow("tDate") = tDate

@@ -6,6 +6,17 @@ Imports Microsoft.VisualBasic.FileIO
 ''' (HDR=Yes); a new account's currency is asked once and remembered.
 ''' </summary>
 Public Class Script028Tests
+    ''' <summary>Runs a step as on a machine set to culture (the caller's culture goes with the step to the program's thread).</summary>
+    Private Shared Sub OnMachineIn(culture As String, a As Action)
+        Dim was = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo(culture)
+        Try
+            InCulture(culture, a)
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = was
+        End Try
+    End Sub
+
     <Fact>
     Public Sub ImportsAnXlsxActivityFile()
         Clear()
@@ -66,6 +77,55 @@ Public Class Script028Tests
         Assert.Empty(Shown)
         Assert.Equal({"Buy", "YOUR ASSET TRANSFERRED-CASH", "Cash Interest Received"}, Column(Of String)("Action"))
         Assert.Equal({"AAPL"}, Column(Of String)("Ticker", SerializedTables.StockTable))
+    End Sub
+
+    ''' <summary>
+    ''' Through OleDb blank cells are DBNull: a first row without a Date (unsettled) is passed over,
+    ''' a row without Details comes in without a memo, a security without a Cusip gets its own id,
+    ''' and the import tells its caller that rows loaded.
+    ''' </summary>
+    <Fact>
+    Public Sub AnXlsWithBlankCellsLoads()
+        Clear()
+        Dim bt = LoadScript("Pershing")
+        Dim loaded As Boolean
+        Answering(Answer({DataFile("028", "blanks.xls")}), Sub() loaded = Import(bt, Nothing))
+        Assert.Empty(Shown)
+        Assert.True(loaded)
+        Assert.Equal({"FITID20240115001", "FITID20240320001"}, Column(Of String)("FITID"))
+        Assert.Equal({"", "Sold 2 XYZ"}, Column(Of String)("Memo"))
+        Dim stocks = SerializedTables.StockTable
+        Assert.Equal({"AAPL", "XYZ"}, Column(Of String)("Ticker", stocks))
+        Assert.Equal({"037833100", "iCreateOFX0001"}, Column(Of String)("CUSIP", stocks))
+    End Sub
+
+    ''' <summary>
+    ''' A row with a cell only in column A is passed over; securities without a Cusip (a blank cell,
+    ''' or none at the row's end) get their own ids.
+    ''' </summary>
+    <Fact>
+    Public Sub AnXlsxWithBlankCellsLoads()
+        Clear()
+        Dim bt = LoadScript("Pershing")
+        Answering(Answer({DataFile("028", "blanks.xlsx")}), Sub() Import(bt, Nothing))
+        Assert.Empty(Shown)
+        Assert.Equal({"Buy", "Sell", "Sell"}, Column(Of String)("Action"))
+        Dim stocks = SerializedTables.StockTable
+        Assert.Equal({"AAPL", "XYZ", "QQQ"}, Column(Of String)("Ticker", stocks))
+        Assert.Equal({"037833100", "iCreateOFX0001", "iCreateOFX0002"}, Column(Of String)("CUSIP", stocks))
+    End Sub
+
+    ''' <summary>On a machine with other month names (es-US: mar., dic.), the files' en-US dates still read.</summary>
+    <Fact>
+    Public Sub ReadsItsDatesOnAMachineWithOtherMonthNames()
+        Clear()
+        Dim bt = LoadScript("Pershing")
+        OnMachineIn("es-US", Sub() Answering(Answer({DataFile("028", "blanks.xls")}), Sub() Import(bt, Nothing)))
+        Assert.Equal({New Date(2024, 1, 15), New Date(2024, 3, 20)}, Column(Of Date)("tDate"))
+        Assert.Equal({New Date(2024, 1, 17), New Date(2024, 3, 22)}, Column(Of Date)("sDate"))
+        Clear()
+        OnMachineIn("es-US", Sub() Answering(Answer({DataFile("028", "blanks.xlsx")}), Sub() Import(bt, Nothing)))
+        Assert.Equal({New Date(2024, 1, 17), New Date(2024, 3, 22), New Date(2024, 12, 4)}, Column(Of Date)("sDate"))
     End Sub
 
     <Fact>

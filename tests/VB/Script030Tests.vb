@@ -36,6 +36,27 @@ Public Class Script030Tests
         Assert.Equal({"Alpha Beta Fund", "Gamma Income Fund"}, Column(Of String)("Name", stocks).OrderBy(Function(x) x))
     End Sub
 
+    ''' <summary>A trade completed in the transfers form that is older than the fund's price from the file leaves that price.</summary>
+    <Fact>
+    Public Sub AnOlderTradeCompletedByTheUserKeepsTheNewerPrice()
+        Clear()
+        Dim bt = LoadScript("RabobankDirect")
+        Answering(Answer({}, messageButton:="Cancel",
+                         other:=Sub(f)
+                                    For Each row As DataGridViewRow In f.Controls.OfType(Of DataGridView).Single.Rows
+                                        row.Cells(3).Value = 100D
+                                        row.Cells(4).Value = If(CStr(row.Cells(1).Value) = "ABF", 2D, 3D)
+                                    Next
+                                    Click(f, "OK")
+                                End Sub),
+                  Sub() Import(bt, DataFile("030", "manual.csv")))
+        Dim stocks = SerializedTables.StockTable
+        Assert.Equal({"ABF", "GIF"}, Column(Of String)("Ticker", stocks).OrderBy(Function(x) x))
+        Dim abf = stocks.Rows.Cast(Of DataRow).Single(Function(r) CStr(r("Ticker")) = "ABF")
+        Assert.Equal(2.5D, CDec(abf("Price")))
+        Assert.Equal(New Date(2024, 3, 7), CDate(abf("PriceDate")))
+    End Sub
+
     <Fact>
     Public Sub AnUnreadableMovementsFileLeavesTheTradesToTheUser()
         Clear()

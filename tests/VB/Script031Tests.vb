@@ -5,6 +5,17 @@
 Public Class Script031Tests
     Private Const Activity As String = """Activity Date"",""Process Date"",""Settle Date"",""Instrument"",""Description"",""Trans Code"",""Quantity"",""Price"",""Amount"""
 
+    ''' <summary>Runs a step as on a machine set to culture (the caller's culture goes with the step to the program's thread).</summary>
+    Private Shared Sub OnMachineIn(culture As String, a As Action)
+        Dim was = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo(culture)
+        Try
+            InCulture(culture, a)
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = was
+        End Try
+    End Sub
+
     <Fact>
     Public Sub ImportsTheActivityLayout()
         Clear()
@@ -44,6 +55,38 @@ Public Class Script031Tests
         Assert.Equal({"AAPL", "APPLE INC", "EQ0010169500001000"}, {stock("Ticker"), stock("Name"), stock("CUSIP")})
         ' The quote (3/1) is older than the sell, whose price stays.
         Assert.Equal(175D, CDec(stock("Price")))
+    End Sub
+
+    ''' <summary>On a machine whose dates are written otherwise (de-DE: 05.03.2024, no AM/PM), the files' dates still read.</summary>
+    <Fact>
+    Public Sub ReadsItsDatesOnAMachineWithAnotherDateFormat()
+        Dim bt = LoadScript("Robinhood")
+        Clear()
+        OnMachineIn("de-DE", Sub() Import(bt, TempFile("robinhood.csv", Activity,
+                                                  """3/5/2024"",""3/5/2024"",""3/7/2024"",""AAPL"",""Apple", "CUSIP: 037833100"",""Buy"",""10"",""$170.00"",""($1,700.00)""")))
+        Assert.Equal({New Date(2024, 3, 5)}, Column(Of Date)("tDate"))
+        Assert.Equal({New Date(2024, 3, 7)}, Column(Of Date)("sDate"))
+        Clear()
+        OnMachineIn("de-DE", Sub() Import(bt, TempFile("robinhood.csv", "date,time,symbol,price,quantity,fees,action,details",
+                                                  "3/5/2024,2:30:00 PM,AAPL,10.50,3,0.05,buy,Market buy")))
+        Assert.Equal({New Date(2024, 3, 5, 14, 30, 0)}, Column(Of Date)("tDate"))
+        Assert.Equal({31.55D}, Column(Of Decimal)("Total"))
+    End Sub
+
+    ''' <summary>A header that repeats a column name reads that column from its first place.</summary>
+    <Fact>
+    Public Sub AHeaderRepeatingAColumnName()
+        Dim instrument = StartServers() & "instruments/a1b2c3d4-0001-4000-8000-000000000001/"
+        Dim bt = LoadScript("Robinhood")
+        Clear()
+        Import(bt, TempFile("robinhood.csv", Activity & ",""Description""",
+                           """3/5/2024"",""3/5/2024"",""3/7/2024"",""AAPL"",""Apple", "CUSIP: 037833100"",""Buy"",""10"",""$170.00"",""($1,700.00)"",""Market buy"""))
+        Assert.Equal({"Apple CUSIP: 037833100"}, Column(Of String)("Memo"))
+        Clear()
+        Import(bt, TempFile("robinhood.csv", "account,created_at,fees,id,instrument,price,quantity,side,symbol,settlement_date,fees",
+                           $"https://api.robinhood.com/accounts/5RY00000/,2024-03-05T15:30:00,0.50,ord-1,{instrument},170.00,10,buy,AAPL,2024-03-07,0.50"))
+        Assert.Equal({"ord-1"}, Column(Of String)("FITID"))
+        Assert.Equal({1700.5D}, Column(Of Decimal)("Total"))
     End Sub
 
     <Fact>
