@@ -94,10 +94,17 @@ namespace Tests.CS
         /// <summary>Runs action with the program's UI thread in the given culture (as on a machine set to it).</summary>
         public static void InCulture(string name, Action action)
         {
-            var was = OnUI(() => Thread.CurrentThread.CurrentCulture);
-            OnUI(() => Thread.CurrentThread.CurrentCulture = new System.Globalization.CultureInfo(name));
+            // Mono's Invoke runs a call in the culture of the thread that invokes it: both are set.
+            var was = Thread.CurrentThread.CurrentCulture;
+            var culture = new System.Globalization.CultureInfo(name);
+            Thread.CurrentThread.CurrentCulture = culture;
+            OnUI(() => Thread.CurrentThread.CurrentCulture = culture);
             try { action(); }
-            finally { OnUI(() => Thread.CurrentThread.CurrentCulture = was); }
+            finally
+            {
+                Thread.CurrentThread.CurrentCulture = was;
+                OnUI(() => Thread.CurrentThread.CurrentCulture = was);
+            }
         }
 
         /// <summary>While action runs, each form that opens is handed to handler to answer.</summary>

@@ -110,11 +110,15 @@ Public Module Harness
 
     ''' <summary>Runs action with the program's UI thread in the given culture (as on a machine set to it).</summary>
     Public Sub InCulture(name As String, action As Action)
-        Dim was = OnUI(Function() Thread.CurrentThread.CurrentCulture)
-        OnUI(Sub() Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo(name))
+        ' Mono's Invoke runs a call in the culture of the thread that invokes it: both are set.
+        Dim was = Thread.CurrentThread.CurrentCulture
+        Dim culture As New Globalization.CultureInfo(name)
+        Thread.CurrentThread.CurrentCulture = culture
+        OnUI(Sub() Thread.CurrentThread.CurrentCulture = culture)
         Try
             action()
         Finally
+            Thread.CurrentThread.CurrentCulture = was
             OnUI(Sub() Thread.CurrentThread.CurrentCulture = was)
         End Try
     End Sub
