@@ -150,7 +150,7 @@ Public Class Alpaca
                     End If
                     ' PayloadTable was cleared when the file was picked, so the row count reflects
                     ' only this file. Unsupported or failed items make the counts differ.
-                    If AC.Transactions?.Any Then
+                    If AC?.Transactions?.Any Then
                         If AC.Transactions.Count <> PayloadTable.Rows.Count Then
                             MessageBox.Show($"In file = {AC.Transactions.Count}{vbCrLf}Loaded: {PayloadTable.Rows.Count}", "Transaction Count Discrepancy", MessageBoxButtons.OK, MessageBoxIcon.Warning)
                         End If
@@ -189,7 +189,7 @@ Public Class Alpaca
                     End If
                     ' This compares the file's activity count with the rows loaded, the same check
                     ' as for the custom format.
-                    If GA?.Any AndAlso GA.Count <> PayloadTable.Rows.Count Then
+                    If GA?.Any AndAlso GA?.Count <> PayloadTable.Rows.Count Then
                         MessageBox.Show($"In file = {GA.Count}{vbCrLf}Loaded: {PayloadTable.Rows.Count}", "Transaction Count Discrepancy", MessageBoxButtons.OK, MessageBoxIcon.Warning)
                     End If
                 End If
@@ -198,11 +198,13 @@ Public Class Alpaca
             erStr.Append($"Error parsing payload: {ex.Message}{vbCrLf}{ex.StackTrace} => {ex.Source}")
         End Try
         ' When nothing loaded, the logged errors and unsupported types go into one error box.
-        ' Otherwise unsupported types are only a warning.
+        ' Otherwise the logged errors and unsupported types are warnings.
         If PayloadTable.Rows.Count = 0 Then
             MessageBox.Show($"The following errors were logged:{vbCrLf}{vbCrLf}{erStr}{If(unsupported.Count > 0, $"The following activities are not supported:{vbCrLf}{String.Join(", ", unsupported)}", String.Empty)}", "Error(s) loading Alpaca json file", MessageBoxButtons.OK, MessageBoxIcon.Error)
             erStr.Clear()
         Else
+            If erStr.Length > 0 Then MessageBox.Show($"The following errors were logged:{vbCrLf}{vbCrLf}{erStr}", "Error(s) loading Alpaca json file", MessageBoxButtons.OK, MessageBoxIcon.Warning)
+            erStr.Clear()
             If unsupported.Count > 0 Then
                 MessageBox.Show($"The following activities are not supported:{vbCrLf}{String.Join(vbCrLf, unsupported)}", "Unsupported Activities", MessageBoxButtons.OK, MessageBoxIcon.Warning)
             End If
@@ -226,9 +228,11 @@ Public Class Alpaca
             ofd.Title = "Select Alpaca json File"
             If DialogResult.OK = ofd.ShowDialog() Then
                 fpath = ofd.FileName
-                ' Rows are cleared only after a file is chosen, so cancelling leaves the table as
-                ' it was.
+                ' Rows, and the fill counts and securities of an earlier file, are cleared only
+                ' after a file is chosen, so cancelling leaves the table as it was.
                 PayloadTable.Rows.Clear()
+                txids.Clear()
+                sList.Clear()
                 Return True
             End If
         End Using
@@ -305,7 +309,7 @@ Public Class Alpaca
             Dim cnt As Integer
             ' The same OrderId can appear on several fills. The first fill keeps the bare id and
             ' later ones get a numbered suffix, so the third fill of "abc" gets "abc_002". The
-            ' counts in txids last for the instance's lifetime.
+            ' counts in txids last for one file.
             If txids.TryGetValue(item.OrderId.Trim, cnt) Then
                 txids(item.OrderId.Trim) = cnt + 1 ' Increment count for this txid
             Else

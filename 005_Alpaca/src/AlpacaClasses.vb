@@ -222,15 +222,15 @@ Public Class GenericAlpaca
             Dim value As Object = pi.GetValue(Me)
             ' Null properties are skipped, so a null value and an unset value hash the same.
             If Not value Is Nothing Then
-                hash = hash * 23 + value.GetHashCode()
+                hash = CInt((hash * 23L + value.GetHashCode()) Mod Integer.MaxValue)
             End If
         Next
         ' The runtime type is mixed in, so a derived type holding the same values gets a
         ' different hash.
-        hash = hash * 19 + Me.GetType().GetHashCode()
+        hash = CInt((hash * 19L + Me.GetType().GetHashCode()) Mod Integer.MaxValue)
         ' Every public instance property goes into the hash, so changing any property value
         ' changes the hash code.
-        hash = CInt(Math.Pow(hash, (hash >> 15)))
+        hash = hash Xor (hash >> 15)
         Return hash
     End Function
 

@@ -58,7 +58,7 @@ namespace BNYMellon
                     var fields = MyReader.ReadFields();
                     // Only lines whose second field is a day/month/year date are imported; headers
                     // and summary lines are skipped without any error.
-                    if (DateTime.TryParseExact(fields[1].Trim(), new string[] { "dd/M/yyyy", "d/M/yyyy"}, null, System.Globalization.DateTimeStyles.None, out dvalue))
+                    if (fields.Length > 1 && DateTime.TryParseExact(fields[1].Trim(), new string[] { "dd/M/yyyy", "d/M/yyyy"}, UKculture, System.Globalization.DateTimeStyles.None, out dvalue))
                     {
                         try
                         {

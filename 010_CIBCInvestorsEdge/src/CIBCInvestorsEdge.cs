@@ -48,7 +48,7 @@ namespace CIBCInvestorsEdge
                 while (!fParser.EndOfData)
                 {
                     var fields = fParser.ReadFields();
-                    if (fields.Count() >= 10 && !string.IsNullOrEmpty(fields[0]) && !string.IsNullOrEmpty(fields[12]) && fields[0].Trim().Equals("Transaction Date"))
+                    if (fields.Count() >= 13 && !string.IsNullOrEmpty(fields[0]) && !string.IsNullOrEmpty(fields[12]) && fields[0].Trim().Equals("Transaction Date"))
                     {
                         var searchMap = new Dictionary<string, string>() { { "Transaction Date", "tDate" }, { "Settlement Date", "sDate" }, { "Currency of Sub-account Held In", "Currency" }, { "Transaction Type", "Action" }, { "Symbol", "Ticker" }, { "Description", "Memo" }, { "Quantity", "Units" }, { "Price", "Price" }, { "Commission", "Fees" }, { "Amount", "Total" } };
                         headColumns.Clear();

@@ -62,6 +62,7 @@ Public Class Custom1
 
         ' tempdate, time added to the date to make it unique. Can have multiple itemsat different price for the same date.
         Dim tempDates As New Dictionary(Of DateTime, Integer)
+        Dim usCulture As New Globalization.CultureInfo("en-US")
 
         ' The file is read as Windows-1252 text.
         Using MyReader As New TextFieldParser(fpath, System.Text.Encoding.GetEncoding(1252))
@@ -74,8 +75,8 @@ Public Class Custom1
             While Not MyReader.EndOfData
                 cols = MyReader.ReadFields()
                 ' "Date","Action","Ticker","Units","Price","Total"
-                If DateTime.TryParseExact(cols(0).Trim(), New String() {"M/d/yyyy", "MM/dd/yyyy"}, Nothing, Globalization.DateTimeStyles.None, theDate) AndAlso Not String.IsNullOrEmpty(cols(1).Trim()) Then
-                    ' A row that fails, for example from CDbl on a blank or non-numeric field,
+                If DateTime.TryParseExact(cols(0).Trim(), New String() {"M/d/yyyy", "MM/dd/yyyy"}, usCulture, Globalization.DateTimeStyles.None, theDate) AndAlso Not String.IsNullOrEmpty(cols(1).Trim()) Then
+                    ' A row that fails, for example parsing a blank or non-numeric field,
                     ' is reported in tBox and the import goes on. Rows already added for that
                     ' line stay in retTable.
                     Try
@@ -104,9 +105,9 @@ Public Class Custom1
                                     .Item("Action") = "Cash Deposit"
                                     ' The deposit uses Math.Abs, but the buy row below keeps
                                     ' Total with its sign as given.
-                                    .Item("Units") = Math.Abs(CDbl(cols(5).Trim()))
+                                    .Item("Units") = Math.Abs(Double.Parse(cols(5).Trim(), Globalization.NumberStyles.Any, usCulture))
                                     .Item("Price") = 1
-                                    .Item("Total") = Math.Abs(CDbl(cols(5).Trim()))
+                                    .Item("Total") = Math.Abs(Double.Parse(cols(5).Trim(), Globalization.NumberStyles.Any, usCulture))
                                     retTable.Rows.Add(row1)
 
                                     row1 = retTable.NewRow()
@@ -122,9 +123,9 @@ Public Class Custom1
                                         .Item("FITID") = String.Format("FITID{0}{1}", theDate.ToString("yyyyMMdd"), tempDates(theDate).ToString("000"))
                                         .Item("Action") = "Mutual Fund - Buy"
                                         .Item("Ticker") = cols(2).Trim()
-                                        .Item("Units") = CDbl(cols(3).Trim())
-                                        .Item("Price") = CDbl(cols(4).Trim())
-                                        .Item("Total") = CDbl(cols(5).Trim())
+                                        .Item("Units") = Double.Parse(cols(3).Trim(), Globalization.NumberStyles.Any, usCulture)
+                                        .Item("Price") = Double.Parse(cols(4).Trim(), Globalization.NumberStyles.Any, usCulture)
+                                        .Item("Total") = Double.Parse(cols(5).Trim(), Globalization.NumberStyles.Any, usCulture)
                                         Dim astock As New StockID
                                         With astock
                                             .xTicker = row1.Item("Ticker").ToString
@@ -146,9 +147,9 @@ Public Class Custom1
                                     .Item("FITID") = String.Format("FITID{0}{1}", theDate.ToString("yyyyMMdd"), tempDates(theDate).ToString("000"))
                                     .Item("Action") = "Mutual Fund - Sell"
                                     .Item("Ticker") = cols(2).Trim()
-                                    .Item("Units") = CDbl(cols(3).Trim())
-                                    .Item("Price") = CDbl(cols(4).Trim())
-                                    .Item("Total") = CDbl(cols(5).Trim())
+                                    .Item("Units") = Double.Parse(cols(3).Trim(), Globalization.NumberStyles.Any, usCulture)
+                                    .Item("Price") = Double.Parse(cols(4).Trim(), Globalization.NumberStyles.Any, usCulture)
+                                    .Item("Total") = Double.Parse(cols(5).Trim(), Globalization.NumberStyles.Any, usCulture)
                                     Dim astock As New StockID
                                     With astock
                                         .xTicker = row1.Item("Ticker").ToString
@@ -170,9 +171,9 @@ Public Class Custom1
                                         .Item("Action") = "Cash Withdrawal"
                                         ' The withdrawal takes Total as it stands, with no
                                         ' Math.Abs as in BYD.
-                                        .Item("Units") = CDbl(cols(5).Trim())
+                                        .Item("Units") = Double.Parse(cols(5).Trim(), Globalization.NumberStyles.Any, usCulture)
                                         .Item("Price") = 1
-                                        .Item("Total") = CDbl(cols(5).Trim())
+                                        .Item("Total") = Double.Parse(cols(5).Trim(), Globalization.NumberStyles.Any, usCulture)
 
                                     End With
                                     retTable.Rows.Add(row1)
@@ -181,9 +182,9 @@ Public Class Custom1
                                     .Item("FITID") = String.Format("FITID{0}{1}", theDate.ToString("yyyyMMdd"), tempDates(theDate).ToString("000"))
                                     .Item("Action") = "Mutual Fund - Buy"
                                     .Item("Ticker") = cols(2).Trim()
-                                    .Item("Units") = CDbl(cols(3).Trim())
-                                    .Item("Price") = CDbl(cols(4).Trim())
-                                    .Item("Total") = CDbl(cols(5).Trim())
+                                    .Item("Units") = Double.Parse(cols(3).Trim(), Globalization.NumberStyles.Any, usCulture)
+                                    .Item("Price") = Double.Parse(cols(4).Trim(), Globalization.NumberStyles.Any, usCulture)
+                                    .Item("Total") = Double.Parse(cols(5).Trim(), Globalization.NumberStyles.Any, usCulture)
                                     Dim astock As New StockID
                                     With astock
                                         .xTicker = row1.Item("Ticker").ToString
@@ -198,9 +199,9 @@ Public Class Custom1
                                     .Item("FITID") = String.Format("FITID{0}{1}", theDate.ToString("yyyyMMdd"), tempDates(theDate).ToString("000"))
                                     .Item("Action") = "Mutual Fund - Re Invest"
                                     .Item("Ticker") = cols(2).Trim()
-                                    .Item("Units") = CDbl(cols(3).Trim())
-                                    .Item("Price") = CDbl(cols(4).Trim())
-                                    .Item("Total") = CDbl(cols(5).Trim())
+                                    .Item("Units") = Double.Parse(cols(3).Trim(), Globalization.NumberStyles.Any, usCulture)
+                                    .Item("Price") = Double.Parse(cols(4).Trim(), Globalization.NumberStyles.Any, usCulture)
+                                    .Item("Total") = Double.Parse(cols(5).Trim(), Globalization.NumberStyles.Any, usCulture)
                                     ' CGR maps to CGLONG, SGR to CGSHORT, and DRI to DIV.
                                     .Item("option") = If(cols(1).Trim().Equals("CGR"), "CGLONG", If(cols(1).Trim().Equals("SGR"), "CGSHORT", "DIV"))
                                     Dim astock As New StockID
@@ -218,17 +219,17 @@ Public Class Custom1
                                     .Item("Action") = "Mutual Fund - DIV Income"
                                     .Item("Ticker") = cols(2).Trim()
                                     ' A cash dividend is booked as Total units at price 1, so
-                                    ' Units equals Total.
-                                    .Item("Units") = CDbl(cols(5).Trim())
+                                    ' Units equals Total; that 1 is no price of the fund.
+                                    .Item("Units") = Double.Parse(cols(5).Trim(), Globalization.NumberStyles.Any, usCulture)
                                     .Item("Price") = 1
-                                    .Item("Total") = CDbl(cols(5).Trim())
+                                    .Item("Total") = Double.Parse(cols(5).Trim(), Globalization.NumberStyles.Any, usCulture)
                                     .Item("option") = "DIV"
                                     Dim astock As New StockID
                                     With astock
                                         .xTicker = row1.Item("Ticker").ToString
                                         .xName = row1.Item("Ticker").ToString
                                         .xPriceDate = CDate(row1.Item("tDate"))
-                                        .xPrice = CDec(If(IsDBNull(row1("Price")), Nothing, row1("Price")))
+                                        .xPrice = 0D
                                     End With
                                     stockList.Add(astock)
                                     retTable.Rows.Add(row1)
@@ -237,9 +238,9 @@ Public Class Custom1
                                     .Item("FITID") = String.Format("FITID{0}{1}", theDate.ToString("yyyyMMdd"), tempDates(theDate).ToString("000"))
                                     .Item("Action") = String.Format("Mutual Fund - {0}", If(cols(1).Trim().Equals("CGD"), "CG Long", "CG Short"))
                                     .Item("Ticker") = cols(2).Trim()
-                                    .Item("Units") = CDbl(cols(3).Trim())
-                                    .Item("Price") = CDbl(cols(4).Trim())
-                                    .Item("Total") = CDbl(cols(5).Trim())
+                                    .Item("Units") = Double.Parse(cols(3).Trim(), Globalization.NumberStyles.Any, usCulture)
+                                    .Item("Price") = Double.Parse(cols(4).Trim(), Globalization.NumberStyles.Any, usCulture)
+                                    .Item("Total") = Double.Parse(cols(5).Trim(), Globalization.NumberStyles.Any, usCulture)
                                     ' CGD maps to CGLONG and SGD to CGSHORT, in step with the
                                     ' CG Long / CG Short action text.
                                     .Item("option") = If(cols(1).Trim().Equals("CGD"), "CGLONG", "CGSHORT")
@@ -255,15 +256,15 @@ Public Class Custom1
                                     retTable.Rows.Add(row1)
                                 ' Unknown codes pass through unchanged as the Action, and
                                 ' every column after Action is optional. Blank fields stay
-                                ' DBNull instead of failing CDbl.
+                                ' DBNull instead of failing to parse.
                                 Case Else
                                     .Item("OAction") = cols(1).Trim()
                                     .Item("FITID") = String.Format("FITID{0}{1}", theDate.ToString("yyyyMMdd"), tempDates(theDate).ToString("000"))
                                     .Item("Action") = cols(1).Trim()
                                     If Not String.IsNullOrEmpty(cols(2).Trim()) Then .Item("Ticker") = cols(2).Trim()
-                                    If Not String.IsNullOrEmpty(cols(3).Trim()) Then .Item("Units") = CDbl(cols(3).Trim())
-                                    If Not String.IsNullOrEmpty(cols(4).Trim()) Then .Item("Price") = CDbl(cols(4).Trim())
-                                    If Not String.IsNullOrEmpty(cols(5).Trim()) Then .Item("Total") = CDbl(cols(5).Trim())
+                                    If Not String.IsNullOrEmpty(cols(3).Trim()) Then .Item("Units") = Double.Parse(cols(3).Trim(), Globalization.NumberStyles.Any, usCulture)
+                                    If Not String.IsNullOrEmpty(cols(4).Trim()) Then .Item("Price") = Double.Parse(cols(4).Trim(), Globalization.NumberStyles.Any, usCulture)
+                                    If Not String.IsNullOrEmpty(cols(5).Trim()) Then .Item("Total") = Double.Parse(cols(5).Trim(), Globalization.NumberStyles.Any, usCulture)
                                     Dim astock As New StockID
                                     With astock
                                         ' A row without a ticker still adds an entry, with

@@ -68,19 +68,19 @@ namespace DodgeAndCox
                     {
                         try
                         {
-                            DateTime d = DateTime.ParseExact(fields[7].Trim(), "M/d/yyyy", null);
+                            DateTime d = DateTime.ParseExact(fields[7].Trim(), "M/d/yyyy", CultureInfo.InvariantCulture);
                             if (Information.IsDate(d))
                             {
                                 dr = retTable.NewRow();
-                                dr["tDate"] = DateTime.ParseExact(fields[0].Trim(), "M/d/yyyy", null);
+                                dr["tDate"] = DateTime.ParseExact(fields[0].Trim(), "M/d/yyyy", CultureInfo.InvariantCulture);
                                 dr["sDate"] = d;
                                 dr["Memo"] = fields[2];
                                 // Substring(1) drops the first character before parsing. An empty
                                 // or malformed amount throws, and the inner catch skips the whole
                                 // row.
-                                dr["Total"] = Strings.FormatNumber(decimal.Parse(fields[3].Trim().Substring(1), NumberStyles.Any), 2, TriState.UseDefault, TriState.UseDefault, TriState.UseDefault);
-                                dr["Price"] = decimal.Parse(fields[4].Trim().Substring(1), NumberStyles.Any);
-                                dr["Units"] = decimal.Parse(fields[5].Trim(), NumberStyles.Any);
+                                dr["Total"] = Strings.FormatNumber(decimal.Parse(fields[3].Trim().Substring(1), NumberStyles.Any, CultureInfo.InvariantCulture), 2, TriState.UseDefault, TriState.UseDefault, TriState.UseDefault);
+                                dr["Price"] = decimal.Parse(fields[4].Trim().Substring(1), NumberStyles.Any, CultureInfo.InvariantCulture);
+                                dr["Units"] = decimal.Parse(fields[5].Trim(), NumberStyles.Any, CultureInfo.InvariantCulture);
 
                                 // Rows are counted per trade date. The ID is the trade date as
                                 // yyyyMMdd followed by that count in three digits, so a third row
@@ -146,6 +146,7 @@ namespace DodgeAndCox
                 {
                     MessageBox.Show("No transactions found." + "\r\n" + "Make sure you have selected a Dodge & Cox CSV file.", "File empty error.", MessageBoxButtons.OK, MessageBoxIcon.Warning);
                 }
+                return true;
             }
             catch (Exception)
             {

@@ -5,6 +5,7 @@ using System;
 using System.Collections.Generic;
 using System.Data;
 using System.Drawing;
+using System.Globalization;
 using System.Linq;
 using System.Text;
 using System.Windows.Forms;
@@ -81,9 +82,9 @@ namespace FreeTrade
             })
             {
                 tFields = tFile.ReadFields();
-                // Fields may come in any order and extra columns are tolerated, because only set
-                // membership is checked; field indexes below still assume the expected order.
-                if (tFields.Intersect(ttFields).Count() == ttFields.Count())
+                // The expected fields must lead in the expected order, as the field indexes below
+                // assume; extra columns after them are tolerated.
+                if (tFields.Take(ttFields.Count()).SequenceEqual(ttFields))
                 {
                     tBox.Tag = "AC:0123456789";
 
@@ -135,18 +136,18 @@ namespace FreeTrade
                                             : $"{tFields[6].Trim()} {tFields[1].Trim()}")
                                             : $"{tFields[5].Trim()} {tFields[6].Trim()} @ {tFields[8].Trim()}";
 
-                                // double.Parse uses the current culture and throws on a blank
-                                // Total Amount; the catch below then drops the row.
-                                dataRow["Total"] = double.Parse(tFields[4].Trim());
+                                // double.Parse reads a point decimal and throws on a blank Total
+                                // Amount; the catch below then drops the row.
+                                dataRow["Total"] = double.Parse(tFields[4].Trim(), CultureInfo.InvariantCulture);
                                 if (!string.IsNullOrEmpty(tFields[10].Trim()))
-                                    dataRow["Units"] = double.Parse(tFields[10].Trim());
+                                    dataRow["Units"] = double.Parse(tFields[10].Trim(), CultureInfo.InvariantCulture);
                                 // T-Bill prices are scaled by 100, e.g. 0.99 becomes 99.
                                 if (!string.IsNullOrEmpty(tFields[8].Trim()))
-                                    dataRow["Price"] = double.Parse(tFields[8].Trim()) * (tFields[0].Trim().StartsWith("UK T-Bill") ? 100 : 1);
+                                    dataRow["Price"] = double.Parse(tFields[8].Trim(), CultureInfo.InvariantCulture) * (tFields[0].Trim().StartsWith("UK T-Bill") ? 100 : 1);
                                 // Fees combine Stamp Duty (9) and FX Fee Amount (20); blanks count
                                 // as zero and a zero total leaves Fees unset.
-                                double fees = string.IsNullOrEmpty(tFields[9].Trim()) ? 0 : double.Parse(tFields[9].Trim());
-                                fees += string.IsNullOrEmpty(tFields[20].Trim()) ? 0 : double.Parse(tFields[20].Trim());
+                                double fees = string.IsNullOrEmpty(tFields[9].Trim()) ? 0 : double.Parse(tFields[9].Trim(), CultureInfo.InvariantCulture);
+                                fees += string.IsNullOrEmpty(tFields[20].Trim()) ? 0 : double.Parse(tFields[20].Trim(), CultureInfo.InvariantCulture);
                                 if (fees > 0)
                                     dataRow["Fees"] = fees;
 
@@ -187,7 +188,7 @@ namespace FreeTrade
                 }
             }
 
-            // Errors are shown only when no row was imported; otherwise they are dropped.
+            // With no row imported the errors are shown as an error; otherwise as a warning.
             if (retTable.Rows.Count == 0)
             {
                 MessageBox.Show($"The following errors were logged:{"\r\n"}{"\r\n"}" + $"{sb}",
@@ -196,6 +197,9 @@ namespace FreeTrade
             }
             else
             {
+                if (sb.Length > 0)
+                    MessageBox.Show($"The following errors were logged:{"\r\n"}{"\r\n"}" + $"{sb}",
+                        "Error loading transactions", MessageBoxButtons.OK, MessageBoxIcon.Warning);
                 if (stocks.Count > 0)
                     UpdateStockTable(stockTable, stocks.Distinct().ToList(), tBox);
             }

@@ -15,6 +15,14 @@ namespace Tests.CS
         }
 
         [Fact]
+        public void ATitleLineOfOneFieldIsSkipped()
+        {
+            Assert.Empty(ScriptFile.Import("BNYMellon", Harness.TempFile("bny.csv", "BNY Mellon Fund Dealings",
+                "ISA001,05/03/2024,Fund,REF1001,Regular Investment,Global Equity Fund,GBP,2.50,40.00,1,0.00,100.00")));
+            Assert.Equal(new[] { "Buy GEF 100.00 REF1001" }, ScriptFile.Rows);
+        }
+
+        [Fact]
         public void AFileWithoutDealingsSaysSo()
         {
             ScriptFile.Rejects("BNYMellon", Harness.TempFile("bny.csv",

@@ -15,6 +15,14 @@ namespace Tests.CS
         }
 
         [Fact]
+        public void ALineOfTenToTwelveFieldsBeforeTheHeaderIsSkipped()
+        {
+            var cibc = System.IO.File.ReadAllLines(ScriptFile.Data("010", "cibc.csv"));
+            Assert.Empty(ScriptFile.Import("CIBCInvestorsEdge", Harness.TempFile("cibc.csv", "Account,12345678,,,,,,,,,", cibc[1], cibc[2])));
+            Assert.Equal(new[] { "Stock - Buy RY 1306.95 FITID20240305001" }, ScriptFile.Rows);
+        }
+
+        [Fact]
         public void AFileWithoutTheHeaderSaysSo()
         {
             ScriptFile.Rejects("CIBCInvestorsEdge", Harness.TempFile("cibc.csv",

@@ -32,6 +32,20 @@ namespace Tests.CS
         }
 
         [Fact]
+        public void AFileReadReportsSuccess()
+        {
+            Harness.Clear();
+            Assert.True(Harness.Import(Harness.LoadScript("DodgeAndCox"), Harness.TempFile("dc.csv", Head, "1/5/2024,1234,Purchase - DODGX,$1000.00,$250.00,4,4,1/8/2024")));
+        }
+
+        [Fact]
+        public void ReadsPricesOnAMachineOfAnotherCulture()
+        {
+            Harness.InCulture("de-DE", () => BrokerCsv.Import("DodgeAndCox", Head, "1/5/2024,1234,Purchase - DODGX,$500.00,$250.00,2,2,1/8/2024"));
+            Assert.Equal(new[] { 250m }, Harness.Rows.Col<decimal>("Price"));
+        }
+
+        [Fact]
         public void AFileWithoutTransactionsSaysSo()
         {
             Assert.Equal(new[] { "File empty error." }, BrokerCsv.Boxes("DodgeAndCox", Head, "1/5/2024,1234,Purchase - DODGX,,$250.00,4,4,1/8/2024"));

@@ -72,6 +72,55 @@ Public Class Script005Tests
         Assert.Empty(Grid())
     End Sub
 
+    ''' <summary>A JSON null is read as a file of no activities, and said so.</summary>
+    <Fact>
+    Public Sub ANullFileHasNoActivities()
+        Clear()
+        Answering(Answer({TempFile("null.json", "null")}), Sub() Program.ImportFile(LoadScript("Alpaca"), Nothing))
+        Assert.Equal({$"Error(s) loading Alpaca json file: The following errors were logged:{vbCrLf}{vbCrLf}No activities found in the json file{vbCrLf}"}, Shown)
+    End Sub
+
+    ''' <summary>A daily report's row that fails is shown beside the rows read, and not again with the next file.</summary>
+    <Fact>
+    Public Sub ARowThatFailsIsShownOnceBesideTheRowsRead()
+        Clear()
+        Dim bt = LoadScript("Alpaca")
+        Dim trade = "{{""symbol"":""{0}"",""side"":""buy"",""qty"":""{1}"",""price"":""185.50"",""gross_amount"":""-1855.00"",""net_amount"":""-1855.00"",""trade_date"":""2024-01-03"",""settle_date"":""2024-01-05"",""asset_type"":""E"",""order_id"":""{2}""}}"
+        Dim daily = TempFile("daily.json", $"{{""account_no"":""12345"",""trade_activities"":[{String.Format(trade, "AAPL", "10", "o1")},{String.Format(trade, "MSFT", "x", "o2")}]}}")
+        Assert.Equal({"Select Alpaca json File", "Error(s) loading Alpaca json file"}, ImportAnswering(bt, Nothing, daily))
+        Assert.Equal({"o1"}, Column("FITID"))
+        Assert.Equal({"Select Alpaca json File"}, ImportAnswering(bt, Nothing, DataFile("005", "alpaca.json")))
+    End Sub
+
+    ''' <summary>The same file read again gives the same FITIDs, and no security of an earlier file comes back.</summary>
+    <Fact>
+    Public Sub AFileReadAgainKeepsItsIds()
+        Clear()
+        Dim bt = LoadScript("Alpaca")
+        ImportAnswering(bt, Nothing, DataFile("005", "alpaca.json"))
+        OnUI(Sub() SerializedTables.StockTable.Clear())
+        ImportAnswering(bt, Nothing, DataFile("005", "generic.json"))
+        Assert.Equal({"ord-2", "c2"}, Column("FITID"))
+        Assert.Equal({"AAPL|AAPL|iCreateOFX0001|190"}, Securities())
+        ImportAnswering(bt, Nothing, DataFile("005", "alpaca.json"))
+        Assert.Equal({"ord-1", "d1", "c1"}, Column("FITID"))
+    End Sub
+
+    ''' <summary>An activity's hash, of all its values, as a dictionary key takes it.</summary>
+    <Fact>
+    Public Sub AnActivityHashesItsValues()
+        Dim kind = Reflection.Assembly.LoadFrom(IO.Path.Combine(Downloads, "Alpaca.dll")).GetType("Alpaca.GenericAlpaca")
+        Dim hashes = {"t1", "t2", "t1"}.Select(Function(id)
+                                                   Dim a As Object = Activator.CreateInstance(kind)
+                                                   a.Id = id
+                                                   a.Symbol = "AAPL"
+                                                   a.Side = "buy"
+                                                   Return CInt(a.GetHashCode())
+                                               End Function).ToArray
+        Assert.NotEqual(hashes(0), hashes(1))
+        Assert.Equal(hashes(0), hashes(2))
+    End Sub
+
     ''' <summary>The generic layout, a bare array of activities, with a fractional fill beside a deposit.</summary>
     <Fact>
     Public Sub ImportsTheGenericArrayWithAFractionalFill()
