@@ -125,7 +125,7 @@ Public Class LandaVik
                                                         Globalization.NumberStyles.AllowCurrencySymbol
             Dim culInfo As New Globalization.CultureInfo("en-GB")
             'hdict = header columns dictionary
-            Dim hdict As Dictionary(Of String, Integer) = (From x In xTable.Rows(0).ItemArray
+            Dim hdict As Dictionary(Of String, Integer) = (From x In If(xTable.Rows.Count > 0, xTable.Rows(0).ItemArray, {})
                                                            Where Not IsDBNull(x)
                                                            ).
                 ToDictionary(Of String, Integer)(Function(p) CStr(p).Replace(ChrW(10), String.Empty), Function(p) Array.IndexOf(xTable.Rows(0).ItemArray, CObj(p)))
@@ -201,7 +201,7 @@ Public Class LandaVik
                                 ' Any other currency gets 0.
                                 If Not IsDBNull(iRow(hdict("DealingPrice"))) AndAlso
                                         iRow(hdict("DealingPrice")).ToString.IndexOf("GBP") > -1 Then
-                                    nRow("Price") = Decimal.Parse(iRow(hdict("DealingPrice")).ToString.Replace("GBP", String.Empty)).ToString("N5")
+                                    nRow("Price") = Decimal.Parse(iRow(hdict("DealingPrice")).ToString.Replace("GBP", String.Empty), culInfo).ToString("N5")
                                 Else
                                     nRow("Price") = 0.0
                                 End If
@@ -229,7 +229,7 @@ Public Class LandaVik
                             newTRow("Action") = tAction
                             ' Units are always positive, and the direction is carried by Action.
                             ' Text quantities are parsed as en-GB.
-                            newTRow("Units") = Abs(If(IsNumeric(iRow(hdict("Quantity"))), iRow(hdict("Quantity")), Decimal.Parse(CStr(iRow(hdict("Quantity"))), noStyle, culInfo)))
+                            newTRow("Units") = Abs(If(Not TypeOf iRow(hdict("Quantity")) Is String, iRow(hdict("Quantity")), Decimal.Parse(CStr(iRow(hdict("Quantity"))), noStyle, culInfo)))
 
                             ' With no Consideration the row is treated as a movement priced at 1.
                             If IsDBNull(iRow(hdict("Consideration"))) Then
@@ -241,20 +241,20 @@ Public Class LandaVik
                                     newTRow("Price") = 0.0
                                     ' This branch keeps the signed quantity, and FundAcc records
                                     ' IN for positive and OUT otherwise.
-                                    newTRow("Units") = If(IsNumeric(iRow(hdict("Quantity"))), iRow(hdict("Quantity")), Decimal.Parse(CStr(iRow(hdict("Quantity"))), noStyle, culInfo))
+                                    newTRow("Units") = If(Not TypeOf iRow(hdict("Quantity")) Is String, iRow(hdict("Quantity")), Decimal.Parse(CStr(iRow(hdict("Quantity"))), noStyle, culInfo))
                                     newTRow("FundAcc") = If(CDec(iRow(hdict("Quantity"))) > 0, "IN", "OUT")
                                 End If
                             Else
                                 'handle other currencies! 
-                                Dim xRate As Decimal = If(IsDBNull(iRow(hdict("ExchangeRates"))), Decimal.One, Decimal.Parse(CStr(iRow(hdict("ExchangeRates"))), noStyle, culInfo))
+                                Dim xRate As Decimal = If(IsDBNull(iRow(hdict("ExchangeRates"))), Decimal.One, Decimal.Parse(Convert.ToString(iRow(hdict("ExchangeRates")), culInfo), noStyle, culInfo))
                                 'Is the exchange rate correct? 
                                 Dim secCurr As String = If(IsDBNull(iRow(hdict("DealingPrice"))), "GBP", CStr(iRow(hdict("DealingPrice"))).Substring(0, 3))
-                                newTRow("Price") = (Decimal.Parse(iRow(hdict("DealingPrice")).ToString.Replace(secCurr, String.Empty).Trim) * xRate).ToString("N5")
-                                Dim TotalIS As Object = If(IsNumeric(iRow(hdict("Consideration"))),
+                                newTRow("Price") = (If(IsDBNull(iRow(hdict("DealingPrice"))), Decimal.Zero, Decimal.Parse(iRow(hdict("DealingPrice")).ToString.Replace(secCurr, String.Empty).Trim, culInfo)) * xRate).ToString("N5")
+                                Dim TotalIS As Object = If(Not TypeOf iRow(hdict("Consideration")) Is String,
                                                            iRow(hdict("Consideration")),
                                                            Decimal.Parse(iRow(hdict("Consideration")).ToString.Trim, noStyle, culInfo))
                                 If Not IsDBNull(iRow(hdict("AccruedIncome"))) Then
-                                    Dim accrued As Decimal = Decimal.Parse(CStr(iRow(hdict("AccruedIncome"))), noStyle, culInfo)
+                                    Dim accrued As Decimal = Decimal.Parse(Convert.ToString(iRow(hdict("AccruedIncome")), culInfo), noStyle, culInfo)
                                     ' Negative accrued income is recorded as a fee against the
                                     ' full consideration.
                                     If accrued < 0 Then
@@ -275,7 +275,7 @@ Public Class LandaVik
                                 ' Charges are assigned after the accrued step, so when both are
                                 ' present Fees holds only the charges.
                                 If Not IsDBNull(iRow(hdict("Charges"))) Then 'Need to check in sample files if it can overwrite the accrued figure.
-                                    newTRow("Fees") = Abs(Decimal.Parse(CStr(iRow(hdict("Charges"))), noStyle, culInfo))
+                                    newTRow("Fees") = Abs(Decimal.Parse(Convert.ToString(iRow(hdict("Charges")), culInfo), noStyle, culInfo))
                                 End If
 
                             End If
@@ -292,7 +292,7 @@ Public Class LandaVik
                             retTable.Rows.Add(newTRow)
                             'do we have accrued income? Write a record to capture it.
                             If (Not IsDBNull(iRow(hdict("AccruedIncome"))) AndAlso
-                                        Decimal.Parse(CStr(iRow(hdict("AccruedIncome"))), noStyle, culInfo) > 0) Then
+                                        Decimal.Parse(Convert.ToString(iRow(hdict("AccruedIncome")), culInfo), noStyle, culInfo) > 0) Then
                                 tDictP(CDate(tDate.ToShortDateString)) += 1
                                 newTRow = retTable.NewRow
                                 newTRow("tDate") = tDate
@@ -304,12 +304,11 @@ Public Class LandaVik
                                 newTRow("FITID") = String.Format("FITID{0}{1:000}", Format(tDate, "yyyyMMdd"), tDictP(CDate(tDate.ToShortDateString)))
                                 newTRow("OAction") = String.Format("{0}_AccruedIncome", tAction)
                                 newTRow("Action") = "Accrued Income"
-                                ' Units times a Price of 1 equals Total. These two parses use the
-                                ' current culture rather than en-GB.
-                                newTRow("Units") = Decimal.Parse(CStr(iRow(hdict("AccruedIncome"))))
+                                ' Units times a Price of 1 equals Total.
+                                newTRow("Units") = Decimal.Parse(Convert.ToString(iRow(hdict("AccruedIncome")), culInfo), noStyle, culInfo)
                                 newTRow("Price") = 1
                                 newTRow("Option") = "INTEREST"
-                                newTRow("Total") = Decimal.Parse(CStr(iRow(hdict("AccruedIncome"))))
+                                newTRow("Total") = Decimal.Parse(Convert.ToString(iRow(hdict("AccruedIncome")), culInfo), noStyle, culInfo)
                                 newTRow("Memo") = String.Format("{0} Accrued Income {1} {2}",
                                                                 iRow(hdict("TradeType")),
                                                                 iRow(hdict("Security Name")),
@@ -328,8 +327,8 @@ Public Class LandaVik
                         End If
                     End Try
                 Next iRow
-                ' Errors are shown only when no row was produced, and at most five of them.
-                If retTable.Rows.Count = 0 Then
+                ' Errors are shown when any row failed or no row was produced, at most five of them.
+                If retTable.Rows.Count = 0 OrElse errorList.Count > 0 Then
                     MessageBox.Show(String.Format("The following errors were logged (max 5 items):{0}{1}{2}", vbCrLf, vbCrLf, String.Join(vbCrLf, errorList.Take(5))),
                                     "Error(s) loading Lightspeed CSV file",
                                     MessageBoxButtons.OK, MessageBoxIcon.Error)
@@ -391,7 +390,7 @@ Public Class LandaVik
                 Dim sVer As String = (From x In sProviders
                                       Let sProvider = x
                                       Where x.StartsWith("Microsoft.ACE.OLEDB")
-                                      Select sProvider).FirstOrDefault.Replace("Microsoft.ACE.OLEDB", String.Empty).Trim
+                                      Select sProvider).FirstOrDefault.Replace("Microsoft.ACE.OLEDB.", String.Empty).Trim
                 Return New OleDb.OleDbConnection(String.Format("Provider={0};Data Source={1};Extended Properties={2}{3}{4};",
                                                                 (From x In sProviders
                                                                  Let sProvider = x
@@ -399,7 +398,7 @@ Public Class LandaVik
                                                                  Select sProvider).FirstOrDefault.Trim,
                                                                 filePath, Chr(34), If(ishtml, "HTML Import;HDR=No;IMEX=1", String.Format("Excel {0};HDR=No", sVer)), Chr(34)))
             ElseIf sProviders.Contains("Microsoft.Jet.OLEDB.4.0") Then
-                Return New OleDb.OleDbConnection(String.Format("Provider=Microsoft.Jet.OLEDB.4.0;Data Source={0};Extended Properties={1}Excel 8.0;HDR=YES;IMEX=1{2}",
+                Return New OleDb.OleDbConnection(String.Format("Provider=Microsoft.Jet.OLEDB.4.0;Data Source={0};Extended Properties={1}Excel 8.0;HDR=No;IMEX=1{2}",
                                                                filePath, Chr(34), Chr(34)))
             ElseIf Not IsNothing((From x In sProviders
                                   Let sProvider = x
@@ -409,7 +408,7 @@ Public Class LandaVik
                                       Let sProvider = x
                                       Where x.StartsWith("Microsoft.Jet.OLEDB")
                                       Select sProvider).FirstOrDefault.Replace("Microsoft.Jet.OLEDB", String.Empty).Trim
-                Return New OleDb.OleDbConnection(String.Format("Provider={0};Data Source={1};Extended Properties={2}Excel 8.0;HDR=YES;IMEX=1{3}",
+                Return New OleDb.OleDbConnection(String.Format("Provider={0};Data Source={1};Extended Properties={2}Excel 8.0;HDR=No;IMEX=1{3}",
                                                                 (From x In sProviders
                                                                  Let sProvider = x
                                                                  Where x.StartsWith("Microsoft.Jet.OLEDB")

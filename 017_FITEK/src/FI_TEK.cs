@@ -132,7 +132,7 @@ namespace FI_TEK
 				fields = sr.ReadFields();
 				// Non-date rows such as totals, blanks or repeated headers are skipped without an
 				// error.
-				if (!DateTime.TryParseExact(fields[0], "M/d/yyyy", null, DateTimeStyles.None, out result))
+				if (!DateTime.TryParseExact(fields[0], "M/d/yyyy", CultureInfo.InvariantCulture, DateTimeStyles.None, out result))
 				{
 					continue;
 				}
@@ -155,9 +155,10 @@ namespace FI_TEK
 					dataRow["FITID"] = "FITID" + Strings.Format(Conversions.ToDate(dataRow["tDate"].ToString()), "yyyyMMdd") + fiDict[result].ToString("N3");
 					// Unknown types map to "Not Applicable" rather than failing the row.
 					dataRow["Action"] = (actionDic.ContainsKey(fields[2].Trim()) ? actionDic[fields[2].Trim()] : "Not Applicable");
-					// Only the income column feeds Total; a blank or non-numeric value throws and
-					// the row is reported in the error text instead of being added.
-					dataRow["Total"] = double.Parse(fields[4].Trim());
+					// The income column feeds Total, or the principal column when income is blank;
+					// a non-numeric value throws and the row is reported in the error text instead
+					// of being added.
+					dataRow["Total"] = double.Parse((string.IsNullOrWhiteSpace(fields[4]) ? fields[5] : fields[4]).Trim(), CultureInfo.InvariantCulture);
 					if (!string.IsNullOrEmpty(fields[1]) && !string.IsNullOrEmpty(fields[3]))
 					{
 						// A security description is expected as "ticker: name"; without a colon,

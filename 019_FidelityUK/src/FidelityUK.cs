@@ -66,13 +66,11 @@ namespace FidelityUK
                 };
                 textFieldParser.HasFieldsEnclosedInQuotes = true;
                 rows = new List<string[]>();
-                // Do-while reads one record even when the file is empty, so a zero-length file
-                // yields a single entry rather than none.
-                do
+                // A zero-length file yields no entry.
+                while (!textFieldParser.EndOfData)
                 {
                     rows.Add(textFieldParser.ReadFields());
                 }
-                while (!textFieldParser.EndOfData);
             }
             string[] wordsToFind = "Order date,Completion date,Transaction type,Investments,Product Wrapper,Account Number,Source investment,Amount,Quantity,Price per unit,Reference Number,Status".Split(new char[]
             {
@@ -107,7 +105,7 @@ namespace FidelityUK
                             {
                                 "d MMM yyyy",
                                 "d-MMM-yyyy"
-                            }, null, DateTimeStyles.None, out orderDate))
+                            }, cultureInfo, DateTimeStyles.None, out orderDate))
                             {
                                 dataRow = retTable.NewRow();
                                 dataRow["tDate"] = orderDate;
@@ -117,7 +115,7 @@ namespace FidelityUK
                                 {
                                     "d MMM yyyy",
                                     "d-MMM-yyyy"
-                                }, null, DateTimeStyles.None, out settleDate) ? settleDate : orderDate);
+                                }, cultureInfo, DateTimeStyles.None, out settleDate) ? settleDate : orderDate);
                                 // Prefixing the reference keeps the identifier non-numeric, e.g.
                                 // reference 123 becomes "FITID123".
                                 dataRow["FITID"] = string.Format("FITID{0}", fields[columns["Reference Number"]]);
@@ -155,6 +153,7 @@ namespace FidelityUK
                     catch (Exception ex)
                     {
                         ProjectData.SetProjectError(ex);
+                        errorCount = checked(errorCount + 1);
                         ProjectData.ClearProjectError();
                     }
                 }
@@ -173,7 +172,7 @@ namespace FidelityUK
                             {
                                 if (!string.IsNullOrEmpty(header))
                                 {
-                                    columns.Add(header, Array.IndexOf<string>(fields, header));
+                                    columns[header] = Array.IndexOf<string>(fields, header);
                                 }
                             }
                             Dictionary<string, int>.ValueCollection values = columns.Values;
@@ -192,7 +191,7 @@ namespace FidelityUK
                         {
                             "d/M/yy",
                             "d-M-yy"
-                        }, null, DateTimeStyles.None, out dealDate))
+                        }, cultureInfo, DateTimeStyles.None, out dealDate))
                         {
                             try
                             {
@@ -247,9 +246,8 @@ namespace FidelityUK
             {
                 MessageBox.Show(string.Format("Could not resolve {0} stocks (references listed below).{1}{2}", unresolved.Count, "\r\n\r\n", string.Join(", ", unresolved.Distinct<string>().ToArray<string>())), "Error resolving stocks", MessageBoxButtons.OK, MessageBoxIcon.Hand);
             }
-            // The parse-error message appears only when nothing at all was imported, so partial
-            // failures stay silent.
-            if (errorCount > 0 && retTable.Rows.Count == 0)
+            // The parse-error message appears whenever a row could not be read.
+            if (errorCount > 0)
             {
                 MessageBox.Show(string.Format("Error parsing {0} transaction rows.{1}The file format may have changed from the expected one, please send new format to support via website.", errorCount, "\r\n"), "Error loading", MessageBoxButtons.OK, MessageBoxIcon.Hand);
             }

@@ -105,7 +105,7 @@ Public Class FidelityUS
                     ' counted as errors.
                     If headerPositions.Keys.Count <> 0 AndAlso line.Count >= headerLength AndAlso
                         Not String.IsNullOrEmpty(line(headerPositions("Run Date")).Trim) AndAlso
-                        Date.TryParseExact(line(headerPositions("Run Date")).Trim, {"M/d/yyyy", "MM/dd/yyyy"}, Nothing, DateTimeStyles.None, dtTradeDate) Then
+                        Date.TryParseExact(line(headerPositions("Run Date")).Trim, {"M/d/yyyy", "MM/dd/yyyy"}, cultureEnUS, DateTimeStyles.None, dtTradeDate) Then
 
                         ' Any exception here, including a missing column name, skips the row
                         ' and adds to err_count.
@@ -125,7 +125,7 @@ Public Class FidelityUS
                             ' date UpdateStock later receives as the price date.
                             newTrade("sDate") = If(headerPositions.ContainsKey("Settlement Date") AndAlso
                                            Not String.IsNullOrEmpty(line(headerPositions("Settlement Date")).Trim) AndAlso
-                                           Date.TryParseExact(line(headerPositions("Settlement Date")).Trim, {"M/d/yyyy", "MM/dd/yyyy"}, Nothing, DateTimeStyles.None, dtTradeDate),
+                                           Date.TryParseExact(line(headerPositions("Settlement Date")).Trim, {"M/d/yyyy", "MM/dd/yyyy"}, cultureEnUS, DateTimeStyles.None, dtTradeDate),
                                            dtTradeDate, newTrade("tDate"))
 
                             ' FITID is "ID", the trade date and a three-digit counter. For
@@ -134,12 +134,12 @@ Public Class FidelityUS
                             ' which ID each row gets.
                             newTrade("FITID") = "ID" & Format(CType(newTrade("tDate").ToString, Date), "yyyyMMdd") & dictDateCounter(dtransDate).ToString("000")
 
-                            newTrade("Units") = If(Double.TryParse(line(headerPositions("Quantity")).Trim, dquantity), dquantity, 0.0)
-                            newTrade("Price") = If(Double.TryParse(line(headerPositions("Price")).Trim, dprice), dprice, 0.0)
-                            newTrade("Fees") = If(Double.TryParse(line(headerPositions("Fees")).Trim, dFees), dFees, 0.0) + If(Double.TryParse(line(headerPositions("Commission")).Trim, dComms), dComms, 0.0)
+                            newTrade("Units") = If(Double.TryParse(line(headerPositions("Quantity")).Trim, NumberStyles.Float Or NumberStyles.AllowThousands, cultureEnUS, dquantity), dquantity, 0.0)
+                            newTrade("Price") = If(Double.TryParse(line(headerPositions("Price")).Trim, NumberStyles.Float Or NumberStyles.AllowThousands, cultureEnUS, dprice), dprice, 0.0)
+                            newTrade("Fees") = If(Double.TryParse(line(headerPositions("Fees")).Trim, NumberStyles.Float Or NumberStyles.AllowThousands, cultureEnUS, dFees), dFees, 0.0) + If(Double.TryParse(line(headerPositions("Commission")).Trim, NumberStyles.Float Or NumberStyles.AllowThousands, cultureEnUS, dComms), dComms, 0.0)
                             ' An unparsable Amount becomes 1.0, so the sign tests below treat
                             ' it as positive.
-                            newTrade("Total") = If(Double.TryParse(line(headerPositions("Amount")).Trim, dValue), dValue, 1.0)
+                            newTrade("Total") = If(Double.TryParse(line(headerPositions("Amount")).Trim, NumberStyles.Float Or NumberStyles.AllowThousands, cultureEnUS, dValue), dValue, 1.0)
                             newTrade("Ticker") = line(headerPositions("Symbol")).Trim("-"c).Trim
                             newTrade("Memo") = line(headerPositions("Action")).Trim
 
@@ -184,7 +184,7 @@ Public Class FidelityUS
                                 newTrade("Option3") = If(line(headerPositions("Security Description")).StartsWith("PUT "), "PUT", "CALL")
                                 ' Here an unparsable quantity counts as 1, not 0 as in the
                                 ' general Units parse.
-                                newTrade("Units") = Math.Abs(If(Double.TryParse(line(headerPositions("Quantity")).Trim, dquantity), dquantity, 1.0))
+                                newTrade("Units") = Math.Abs(If(Double.TryParse(line(headerPositions("Quantity")).Trim, NumberStyles.Float Or NumberStyles.AllowThousands, cultureEnUS, dquantity), dquantity, 1.0))
 
                                 ' The split letter follows the description: 'P' for a "PUT "
                                 ' description, 'C' otherwise.
@@ -242,7 +242,7 @@ Public Class FidelityUS
                                     ' The strike is the text after the split letter, stored as
                                     ' a five-decimal string, so "150" becomes "150.00000".
                                     ' Unparsable text gives 0.0.
-                                    newTrade("Option2") = If(Double.TryParse(optionDetails.Last().Trim, doptStr), doptStr.ToString("N5"), 0.0)
+                                    newTrade("Option2") = If(Double.TryParse(optionDetails.Last().Trim, NumberStyles.Float Or NumberStyles.AllowThousands, cultureEnUS, doptStr), doptStr.ToString("N5", cultureEnUS), 0.0)
                                     newTrade("Option3") = If(line(headerPositions("Security Description")).StartsWith("PUT "), "PUT", "CALL")
                                 End If
 
@@ -300,9 +300,8 @@ Public Class FidelityUS
             MessageBox.Show("Could not resolve " & listOfMissingStocks.Count & " stocks (references listed below)." & vbCrLf & vbCrLf & String.Join(", ", listOfMissingStocks.Distinct.ToArray), "Error resolving stocks", MessageBoxButtons.OK, MessageBoxIcon.Error)
         End If
 
-        ' The message appears only when no row was loaded, so errors in a partly loaded file
-        ' are not reported.
-        If err_count > 0 AndAlso retTable.Rows.Count = 0 Then
+        ' The message appears whenever a row or line could not be read.
+        If err_count > 0 Then
             MessageBox.Show("Error parsing " & err_count & " transaction rows." & vbCrLf &
                             "The file format may have changed from the expected one, please send new format to support via website.", "Error loading", MessageBoxButtons.OK, MessageBoxIcon.Error)
         End If

@@ -35,5 +35,23 @@ namespace Tests.CS
             Assert.Equal(new[] { "FITID202405081.000" }, rows.Col<string>("FITID"));
             Assert.Contains("Input string was not in a correct format", Harness.OnUI(() => Harness.Program.TextBox1.Text));
         }
+
+        [Fact]
+        public void AnAmountInThePrincipalColumnIsReadWhenIncomeIsBlank()
+        {
+            var rows = BrokerCsv.Import("FITEK", Head,
+                "5/9/2024,912828XX1,Buy,A-100,J,ABC: Alpha Bond Corp Buy,,-1000.00",
+                "5/10/2024,,Cash Disbursement,A-100,J,Monthly payment,,-100.00");
+            Assert.Equal(new[] { "Stock - Buy", "Cash Withdrawal" }, rows.Col<string>("Action"));
+            Assert.Equal(new[] { -1000m, -100m }, rows.Col<decimal>("Total"));
+        }
+
+        [Fact]
+        public void ReadsDatesAndAmountsOnAMachineOfAnotherCulture()
+        {
+            Harness.InCulture("de-DE", () => BrokerCsv.Import("FITEK", Head, "5/7/2024,,Interest,A-100,J,Interest paid,\"1,234.50\",0.00"));
+            Assert.Equal(new[] { new System.DateTime(2024, 5, 7) }, Harness.Rows.Col<System.DateTime>("tDate"));
+            Assert.Equal(new[] { 1234.5m }, Harness.Rows.Col<decimal>("Total"));
+        }
     }
 }

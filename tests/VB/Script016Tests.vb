@@ -30,4 +30,73 @@ Public Class Script016Tests
         Assert.Equal({"LandaVik Excel Error: The Selected file does not contain the required columns for processing."}, Shown)
         Assert.Empty(Rows)
     End Sub
+
+    <Fact>
+    Public Sub AWorkbookWhoseSheetsAreAllNarrowIsRefused()
+        Clear()
+        Dim bt = LoadScript("LandaVik")
+        Answering(Answer({DataFile("016", "narrow.xls")}), Sub() Import(bt, Nothing))
+        Assert.Equal({"LandaVik Excel Error: The Selected file does not contain the required columns for processing."}, Shown)
+        Assert.Empty(Rows)
+    End Sub
+
+    <Fact>
+    Public Sub ATradeWithoutADealingPriceIsKept()
+        Clear()
+        Dim bt = LoadScript("LandaVik")
+        Answering(Answer({DataFile("016", "noprice.xls")}), Sub() Import(bt, Nothing))
+        Assert.Equal(New String() {}, Shown)
+        Assert.Equal({"Buy"}, Column(Of String)("Action"))
+        Assert.Equal({100D}, Column(Of Decimal)("Units"))
+        Assert.Equal({0D}, Column(Of Decimal)("Price"))
+        Assert.Equal({-1250D}, Column(Of Decimal)("Total"))
+    End Sub
+
+    <Fact>
+    Public Sub AccruedIncomeTextWithThePoundSignGetsItsRow()
+        Clear()
+        Dim bt = LoadScript("LandaVik")
+        Answering(Answer({DataFile("016", "accrued.xls")}), Sub() Import(bt, Nothing))
+        Assert.Equal(New String() {}, Shown)
+        Assert.Equal({"Sell", "Accrued Income"}, Column(Of String)("Action"))
+        Assert.Equal({50D, 12.5D}, Column(Of Decimal)("Units"))
+        Assert.Equal({5050D, 12.5D}, Column(Of Decimal)("Total"))
+    End Sub
+
+    <Fact>
+    Public Sub ARowThatFailsIsShownBesideTheRowsRead()
+        Clear()
+        Dim bt = LoadScript("LandaVik")
+        Answering(Answer({DataFile("016", "partial.xls")}), Sub() Import(bt, Nothing))
+        Assert.Equal({"EXF"}, Column(Of String)("Ticker"))
+        Assert.Equal("Error(s) loading Lightspeed CSV file: The following errors were logged (max 5 items):", Assert.Single(Shown).Split({vbCrLf}, StringSplitOptions.None).First)
+    End Sub
+
+    <Fact>
+    Public Sub ReadsNumbersAndTextOnAMachineOfAnotherCulture()
+        Clear()
+        Dim bt = LoadScript("LandaVik")
+        ' As on such a machine, whose tables are made in its culture.
+        Dim tables = {SerializedTables.PayLoad, SerializedTables.StockTable}
+        Dim locales = tables.Select(Function(t) t.Locale).ToList
+        InCulture("de-DE", Sub()
+                               OnUI(Sub() Array.ForEach(tables, Sub(t) t.Locale = Globalization.CultureInfo.CurrentCulture))
+                               Try
+                                   Answering(Answer({DataFile("016", "culture.xls")}), Sub() Import(bt, Nothing))
+                               Finally
+                                   OnUI(Sub()
+                                            For i = 0 To tables.Length - 1
+                                                tables(i).Locale = locales(i)
+                                            Next
+                                        End Sub)
+                               End Try
+                           End Sub)
+        Assert.Equal(New String() {}, Shown)
+        Assert.Equal({"Sell", "Accrued Income", "Buy"}, Column(Of String)("Action"))
+        Assert.Equal({50D, 12.5D, 12.5D}, Column(Of Decimal)("Units"))
+        Assert.Equal({101D, 1D, 100D}, Column(Of Decimal)("Price"))
+        Assert.Equal({2.5D, 0D, 5D}, Column(Of Decimal)("Fees"))
+        Assert.Equal({5050D, 12.5D, -1255D}, Column(Of Decimal)("Total"))
+        Assert.Equal({101D, 100D}, Column(Of Decimal)("Price", SerializedTables.StockTable))
+    End Sub
 End Class
