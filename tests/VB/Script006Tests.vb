@@ -27,14 +27,7 @@ Public Class Script006Tests
         AddGrowthFund()
         Dim fpath = TempFile("veldania.csv", "Plan,Fund,Date,Activity,Amount,Price,Units,Balance",
                              "1,Growth Fund,1/5/2024,Contributions,$25.00,$10.00,2.5,2.5")
-        ' The program's calls from this thread carry its culture, so it is set here too.
-        Dim was = Threading.Thread.CurrentThread.CurrentCulture
-        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
-        Try
-            InCulture("de-DE", Sub() ImportAnswering(LoadScript("Veldania"), Nothing, fpath))
-        Finally
-            Threading.Thread.CurrentThread.CurrentCulture = was
-        End Try
+        InCulture("de-DE", Sub() ImportAnswering(LoadScript("Veldania"), Nothing, fpath))
         Assert.Equal({"FITID20240105001|Mutual Fund - Buy|GRO|2.5|10|25"}, Grid())
     End Sub
 

@@ -6,17 +6,6 @@ Imports Microsoft.VisualBasic.FileIO
 ''' (HDR=Yes); a new account's currency is asked once and remembered.
 ''' </summary>
 Public Class Script028Tests
-    ''' <summary>Runs a step as on a machine set to culture (the caller's culture goes with the step to the program's thread).</summary>
-    Private Shared Sub OnMachineIn(culture As String, a As Action)
-        Dim was = Threading.Thread.CurrentThread.CurrentCulture
-        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo(culture)
-        Try
-            InCulture(culture, a)
-        Finally
-            Threading.Thread.CurrentThread.CurrentCulture = was
-        End Try
-    End Sub
-
     <Fact>
     Public Sub ImportsAnXlsxActivityFile()
         Clear()
@@ -120,11 +109,11 @@ Public Class Script028Tests
     Public Sub ReadsItsDatesOnAMachineWithOtherMonthNames()
         Clear()
         Dim bt = LoadScript("Pershing")
-        OnMachineIn("es-US", Sub() Answering(Answer({DataFile("028", "blanks.xls")}), Sub() Import(bt, Nothing)))
+        InCulture("es-US", Sub() Answering(Answer({DataFile("028", "blanks.xls")}), Sub() Import(bt, Nothing)))
         Assert.Equal({New Date(2024, 1, 15), New Date(2024, 3, 20)}, Column(Of Date)("tDate"))
         Assert.Equal({New Date(2024, 1, 17), New Date(2024, 3, 22)}, Column(Of Date)("sDate"))
         Clear()
-        OnMachineIn("es-US", Sub() Answering(Answer({DataFile("028", "blanks.xlsx")}), Sub() Import(bt, Nothing)))
+        InCulture("es-US", Sub() Answering(Answer({DataFile("028", "blanks.xlsx")}), Sub() Import(bt, Nothing)))
         Assert.Equal({New Date(2024, 1, 17), New Date(2024, 3, 22), New Date(2024, 12, 4)}, Column(Of Date)("sDate"))
     End Sub
 

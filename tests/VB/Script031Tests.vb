@@ -5,17 +5,6 @@
 Public Class Script031Tests
     Private Const Activity As String = """Activity Date"",""Process Date"",""Settle Date"",""Instrument"",""Description"",""Trans Code"",""Quantity"",""Price"",""Amount"""
 
-    ''' <summary>Runs a step as on a machine set to culture (the caller's culture goes with the step to the program's thread).</summary>
-    Private Shared Sub OnMachineIn(culture As String, a As Action)
-        Dim was = Threading.Thread.CurrentThread.CurrentCulture
-        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo(culture)
-        Try
-            InCulture(culture, a)
-        Finally
-            Threading.Thread.CurrentThread.CurrentCulture = was
-        End Try
-    End Sub
-
     <Fact>
     Public Sub ImportsTheActivityLayout()
         Clear()
@@ -62,12 +51,12 @@ Public Class Script031Tests
     Public Sub ReadsItsDatesOnAMachineWithAnotherDateFormat()
         Dim bt = LoadScript("Robinhood")
         Clear()
-        OnMachineIn("de-DE", Sub() Import(bt, TempFile("robinhood.csv", Activity,
+        InCulture("de-DE", Sub() Import(bt, TempFile("robinhood.csv", Activity,
                                                   """3/5/2024"",""3/5/2024"",""3/7/2024"",""AAPL"",""Apple", "CUSIP: 037833100"",""Buy"",""10"",""$170.00"",""($1,700.00)""")))
         Assert.Equal({New Date(2024, 3, 5)}, Column(Of Date)("tDate"))
         Assert.Equal({New Date(2024, 3, 7)}, Column(Of Date)("sDate"))
         Clear()
-        OnMachineIn("de-DE", Sub() Import(bt, TempFile("robinhood.csv", "date,time,symbol,price,quantity,fees,action,details",
+        InCulture("de-DE", Sub() Import(bt, TempFile("robinhood.csv", "date,time,symbol,price,quantity,fees,action,details",
                                                   "3/5/2024,2:30:00 PM,AAPL,10.50,3,0.05,buy,Market buy")))
         Assert.Equal({New Date(2024, 3, 5, 14, 30, 0)}, Column(Of Date)("tDate"))
         Assert.Equal({31.55D}, Column(Of Decimal)("Total"))

@@ -73,14 +73,7 @@ Public Class Script035Tests
     Public Sub ReadsTransactionsOnAFrenchCanadianMachine()
         Clear()
         Dim bt = LoadScript("TDTrustCanada")
-        ' Control.Invoke runs the step in the caller's culture here, so the test's thread takes it.
-        Dim was = Threading.Thread.CurrentThread.CurrentCulture
-        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("fr-CA")
-        Try
-            Answering(Answer({}, "CAD"), Sub() Import(bt, DataFile("035", "interest.csv")))
-        Finally
-            Threading.Thread.CurrentThread.CurrentCulture = was
-        End Try
+        InCulture("fr-CA", Sub() Answering(Answer({}, "CAD"), Sub() Import(bt, DataFile("035", "interest.csv"))))
         Assert.Equal({"FITID20240305001", "FITID20240329001"}, Column(Of String)("FITID"))
         Assert.Equal({130.5D, 0D}, Column(Of Decimal)("Price"))
         Assert.Equal({1314.99D, 2.15D}, Column(Of Decimal)("Total"))
