@@ -118,12 +118,12 @@ namespace Frandcl
                     else
                     {
 
-                        if (rfs.Count() < numCols) continue;
+                        if (!columns.ContainsKey("Date") || rfs.Count() < numCols) continue;
                         if (string.IsNullOrEmpty(rfs[columns["Date"]].Trim())) continue;
                         // Dates are day-first, for example "5/3/2021" is 5 March 2021; rows with
                         // other dates, such as footers, are skipped.
                         if (!DateTime.TryParseExact(rfs[columns["Date"]].Trim(),
-   new[] { "d/M/yyyy", "d-M-yyyy" }, null,
+   new[] { "d/M/yyyy", "d-M-yyyy" }, ci,
    DateTimeStyles.None, out dt)) continue;
                         try
                         {
@@ -142,7 +142,7 @@ namespace Frandcl
                             row["OAction"] = row["Action"];
 
                             // The charge is 0.8% of Total, so 250 x 0.008 = 2.
-                            dCharge = decimal.Parse(row["Total"].ToString(),ci) *
+                            dCharge = Conversions.ToDecimal(row["Total"]) *
                                       decimal.Parse("0.008",ci);
                             // For a sale the charge is added back before dividing by units; for
                             // other actions it is subtracted, for example (250 - 2) / 100 =
@@ -237,7 +237,7 @@ namespace Frandcl
         : security;
 
                 char[] delimiterChars = {' '};
-                string[] words = securityName.Split(delimiterChars);
+                string[] words = securityName.Split(delimiterChars, StringSplitOptions.RemoveEmptyEntries);
                 // Initials of the capitalised words before the last, plus the first three letters
                 // of the last word: "Alpha Beta Fund" gives "ABFun". A last word under three
                 // letters adds nothing. A repeated word matches its first position, so a copy of

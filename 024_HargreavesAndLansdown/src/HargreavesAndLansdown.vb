@@ -156,8 +156,8 @@ Public Class HargreavesAndLansdown
                             'New Company/Fund
                             If Not String.IsNullOrEmpty(Fields(0)) Then
                                 ' Trade and settle dates are read day first, as d/M/yyyy.
-                                Dim tDate As Date = Date.ParseExact(Fields(0), "d/M/yyyy", Nothing)
-                                If IsDate(tDate) Then
+                                Dim tDate As Date
+                                If Date.TryParseExact(Fields(0), "d/M/yyyy", Nothing, Globalization.DateTimeStyles.None, tDate) Then
                                     CurrentRow = retTable.NewRow()
                                     CurrentRow("tDate") = tDate.ToShortDateString
                                     CurrentRow("sDate") = Date.ParseExact(Fields(1).Trim, "d/M/yyyy", Nothing).ToShortDateString
@@ -456,7 +456,8 @@ Public Class HargreavesAndLansdown
                         ' A file with no valuation row leaves sTime unset, and the current time is
                         ' used instead.
                         If sTime = noDate Then sTime = Date.Now
-                        If lBal IsNot Nothing Then Date.TryParseExact(lBal, "dd-M-yyyy HH:mm", Nothing, Globalization.DateTimeStyles.None, sTime)
+                        Dim created As Date
+                        If lBal IsNot Nothing AndAlso Date.TryParseExact(lBal, "dd-M-yyyy HH:mm", Nothing, Globalization.DateTimeStyles.None, created) Then sTime = created
                         Dim floating As New List(Of String)
                         Dim stockAry As String() = stockTable.Rows.Cast(Of DataRow).Select(Function(o) CStr(o("Name"))).ToArray
                         While Not (csvReader.EndOfData)
@@ -673,9 +674,9 @@ Public Class HargreavesAndLansdown
                     retDic.Add(request, CType(jser.ReadObject(New MemoryStream(Encoding.Unicode.GetBytes(responseReader.ReadToEnd))), OpenFIGIResponse))
                 End Using
 
-                ' A search with no results gets a generated security, so the caller's data.First
-                ' finds an element.
-                If retDic(retDic.Keys.Last).data.Count = 0 Then
+                ' A search with no results (or an error in their place) gets a generated security,
+                ' so the caller's data.First finds an element.
+                If retDic(retDic.Keys.Last).data Is Nothing OrElse retDic(retDic.Keys.Last).data.Count = 0 Then
                     iSeed += 1
                     retDic(retDic.Keys.Last).data = GenerateSec(request, iSeed)
                 Else

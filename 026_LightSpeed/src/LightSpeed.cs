@@ -268,8 +268,8 @@ namespace  LightSpeed
                 }
             }
 
-            // Errors are shown only when no row was loaded; if any row loaded, collected row
-            // errors are discarded without display.
+            // Errors are shown in a box when no row was loaded; if any row loaded, the collected
+            // row errors are written to the text box.
             if (retTable.Rows.Count == 0)
             {
                 MessageBox.Show(string.Format("The following errors were logged:{0}{0}{1}", "\r\n", errorMsgs), "Error(s) loading Lightspeed CSV file", MessageBoxButtons.OK, MessageBoxIcon.Error);
@@ -279,6 +279,7 @@ namespace  LightSpeed
             {
                 UpdateStockTable(stockTable, stockItems.Distinct().ToList(), tBox);
             }
+            tBox.AppendText(errorMsgs.ToString());
 
             Gettrans = false;
             return Gettrans;

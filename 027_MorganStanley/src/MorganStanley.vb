@@ -399,7 +399,7 @@ Public Class MorganStanley
       UpdateStockTable(stockTable, dStocks, tBox)
     End If
 
-    Return False
+    Return True
   End Function
 
   ''' <summary>

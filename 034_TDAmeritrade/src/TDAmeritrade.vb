@@ -67,7 +67,7 @@ Public Class TDAmeritrade : Implements IDynamic
 
                 ' defDate is both the row date and the key for the per-day id counter, so it must
                 ' stay unchanged until the FITID is built.
-                If Date.TryParseExact(rowData(0).Trim, dateFmts, Nothing,
+                If Date.TryParseExact(rowData(0).Trim, dateFmts, Globalization.CultureInfo.InvariantCulture,
                            Globalization.DateTimeStyles.None, defDate) = True Then
 
                     rRow = retTable.NewRow

@@ -36,6 +36,17 @@ namespace Tests.CS
         }
 
         [Fact]
+        public void ARowThatFailsBesideRowsThatLoadIsLogged()
+        {
+            var rows = BrokerCsv.Import("LightSpeed", Head,
+                "Margin,B,AAPL,037833100,USD,equity,Buy,3/5/2024,3/7/2024,3/5/2024,150.00,10,T1001,1500.00,1504.95" + Rest,
+                "Margin,B,MSFT,594918104,USD,equity,Buy,3/6/2024,3/8/2024,3/6/2024,400.00,2,T1002,800.00," + Rest);
+            Assert.Equal(new[] { "T1001" }, rows.Col<string>("FITID"));
+            Assert.StartsWith("Add row: ", ScriptFile.Log);
+            Assert.Contains("T1002", ScriptFile.Log);
+        }
+
+        [Fact]
         public void OptionsWithoutCUSIPEachGetAnIdOfTheirOwn()
         {
             Assert.Empty(ScriptFile.Import("LightSpeed", ScriptFile.Data("026", "options.csv")));

@@ -29,8 +29,10 @@ Public Class Script027Tests
     Public Sub ActivitiesAreMappedToTheProgramsActions()
         Clear()
         Dim bt = LoadScript("MorganStanley")
-        Answering(Answer({DataFile("027", "morganstanley.xls")}), Sub() Import(bt, Nothing))
+        Dim loaded As Boolean
+        Answering(Answer({DataFile("027", "morganstanley.xls")}), Sub() loaded = Import(bt, Nothing))
         Assert.Empty(Shown)
+        Assert.True(loaded)
         ' The OleDb path walks the sheet from the bottom.
         Assert.Equal({"FITID20240131001", "FITID20240120001", "FITID20240115001"}, Column(Of String)("FITID"))
         Assert.Equal({"Stock - DIV Income", "Debt - Sell", "Stock - Buy"}, Column(Of String)("Action"))

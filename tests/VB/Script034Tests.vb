@@ -36,6 +36,14 @@ Public Class Script034Tests
         Assert.Equal({"1005|Cash Deposit|MMDA1|100|1|100"}, Grid())
     End Sub
 
+    ''' <summary>On a machine set to Thai (its own calendar) the file's dates are read as written.</summary>
+    <Fact>
+    Public Sub TheDatesAreReadAsWrittenInAnotherCulture()
+        Clear()
+        InCulture("th-TH", Sub() Import(LoadScript("TDAmeritrade"), DataFile("034", "tdameritrade.csv")))
+        Assert.Equal({#1/2/2024#, #1/3/2024#, #1/15/2024#}, Rows.Select(Function(r) CDate(r("tDate"))))
+    End Sub
+
     <Fact>
     Public Sub AnEmptyFileIsReported()
         EmptyFileIsReported("TDAmeritrade")
