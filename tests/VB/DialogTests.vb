@@ -52,10 +52,8 @@ Public Class DialogTests
         Assert.Equal({"Cash Interest Received", "Stock - DIV Income"}, Rows.Select(Function(r) CStr(r("Action"))))
     End Sub
 
-    <Fact>
-    Public Sub ASecuritiesCsvAddsAndUpdatesRows()
-        ImportABC()
-        Dim csv = TempFile("stocks.csv", """Ticker"",""Name"",""CUSIP""", "ABC,ABC Corp,000000ABC,12.5", "NEW,New Co,000000NEW,3")
+    ''' <summary>Security Details' Import Stocks with csv chosen in its file dialog; the title of the box it shows.</summary>
+    Private Function ImportSecuritiesCsv(csv As String) As String
         Dim result As String = Nothing
         Answering(Sub(f)
                       If TypeOf f Is Stocks Then
@@ -68,7 +66,14 @@ Public Class DialogTests
                           Click(f, "OK")
                       End If
                   End Sub, Sub() Program.SecurityDetailsToolStripMenuItem.PerformClick())
-        Assert.Equal("Imported Stocks result.", result)
+        Return result
+    End Function
+
+    <Fact>
+    Public Sub ASecuritiesCsvAddsAndUpdatesRows()
+        ImportABC()
+        Dim csv = TempFile("stocks.csv", """Ticker"",""Name"",""CUSIP""", "ABC,ABC Corp,000000ABC,12.5", "NEW,New Co,000000NEW,3")
+        Assert.Equal("Imported Stocks result.", ImportSecuritiesCsv(csv))
         Dim abc = SerializedTables.StockTable.Select("Ticker = 'ABC'").Single
         Assert.Equal("ABC Corp", abc("Name"))
         Assert.Equal(12.5D, CDec(abc("Price")))
@@ -79,16 +84,7 @@ Public Class DialogTests
     Public Sub AMalformedLineOfASecuritiesCsvIsLoggedAsReadAndTheRestImported()
         Clear()
         Dim csv = TempFile("stocks.csv", """BAD""x,Bad Co,000000BAD", "GOOD,Good Co,000000GOOD,2", """WORSE""y,Worse Co,000000WRS")
-        Answering(Sub(f)
-                      If TypeOf f Is Stocks Then
-                          Click(f, "Import Stocks")
-                          Click(f, "OK")
-                      ElseIf f.Text.Contains("Stocks' CSV") Then
-                          ChooseFile(f, csv)
-                      Else
-                          Click(f, "OK")
-                      End If
-                  End Sub, Sub() Program.SecurityDetailsToolStripMenuItem.PerformClick())
+        ImportSecuritiesCsv(csv)
         Dim log = OnUI(Function() Program.TextBox1.Text)
         Assert.Contains("""BAD""x,Bad Co,000000BAD", log)
         Assert.Contains("""WORSE""y,Worse Co,000000WRS", log)
