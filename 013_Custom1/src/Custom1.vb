@@ -63,6 +63,8 @@ Public Class Custom1
         ' tempdate, time added to the date to make it unique. Can have multiple itemsat different price for the same date.
         Dim tempDates As New Dictionary(Of DateTime, Integer)
         Dim usCulture As New Globalization.CultureInfo("en-US")
+        ' Numbers are read in en-US, with CDbl's currency signs, separators and brackets.
+        Dim usDbl As Func(Of String, Double) = Function(s) Double.Parse(s, Globalization.NumberStyles.Any, usCulture)
 
         ' The file is read as Windows-1252 text.
         Using MyReader As New TextFieldParser(fpath, System.Text.Encoding.GetEncoding(1252))
@@ -105,9 +107,9 @@ Public Class Custom1
                                     .Item("Action") = "Cash Deposit"
                                     ' The deposit uses Math.Abs, but the buy row below keeps
                                     ' Total with its sign as given.
-                                    .Item("Units") = Math.Abs(Double.Parse(cols(5).Trim(), Globalization.NumberStyles.Any, usCulture))
+                                    .Item("Units") = Math.Abs(usDbl(cols(5).Trim()))
                                     .Item("Price") = 1
-                                    .Item("Total") = Math.Abs(Double.Parse(cols(5).Trim(), Globalization.NumberStyles.Any, usCulture))
+                                    .Item("Total") = Math.Abs(usDbl(cols(5).Trim()))
                                     retTable.Rows.Add(row1)
 
                                     row1 = retTable.NewRow()
@@ -123,9 +125,9 @@ Public Class Custom1
                                         .Item("FITID") = String.Format("FITID{0}{1}", theDate.ToString("yyyyMMdd"), tempDates(theDate).ToString("000"))
                                         .Item("Action") = "Mutual Fund - Buy"
                                         .Item("Ticker") = cols(2).Trim()
-                                        .Item("Units") = Double.Parse(cols(3).Trim(), Globalization.NumberStyles.Any, usCulture)
-                                        .Item("Price") = Double.Parse(cols(4).Trim(), Globalization.NumberStyles.Any, usCulture)
-                                        .Item("Total") = Double.Parse(cols(5).Trim(), Globalization.NumberStyles.Any, usCulture)
+                                        .Item("Units") = usDbl(cols(3).Trim())
+                                        .Item("Price") = usDbl(cols(4).Trim())
+                                        .Item("Total") = usDbl(cols(5).Trim())
                                         Dim astock As New StockID
                                         With astock
                                             .xTicker = row1.Item("Ticker").ToString
@@ -147,9 +149,9 @@ Public Class Custom1
                                     .Item("FITID") = String.Format("FITID{0}{1}", theDate.ToString("yyyyMMdd"), tempDates(theDate).ToString("000"))
                                     .Item("Action") = "Mutual Fund - Sell"
                                     .Item("Ticker") = cols(2).Trim()
-                                    .Item("Units") = Double.Parse(cols(3).Trim(), Globalization.NumberStyles.Any, usCulture)
-                                    .Item("Price") = Double.Parse(cols(4).Trim(), Globalization.NumberStyles.Any, usCulture)
-                                    .Item("Total") = Double.Parse(cols(5).Trim(), Globalization.NumberStyles.Any, usCulture)
+                                    .Item("Units") = usDbl(cols(3).Trim())
+                                    .Item("Price") = usDbl(cols(4).Trim())
+                                    .Item("Total") = usDbl(cols(5).Trim())
                                     Dim astock As New StockID
                                     With astock
                                         .xTicker = row1.Item("Ticker").ToString
@@ -171,9 +173,9 @@ Public Class Custom1
                                         .Item("Action") = "Cash Withdrawal"
                                         ' The withdrawal takes Total as it stands, with no
                                         ' Math.Abs as in BYD.
-                                        .Item("Units") = Double.Parse(cols(5).Trim(), Globalization.NumberStyles.Any, usCulture)
+                                        .Item("Units") = usDbl(cols(5).Trim())
                                         .Item("Price") = 1
-                                        .Item("Total") = Double.Parse(cols(5).Trim(), Globalization.NumberStyles.Any, usCulture)
+                                        .Item("Total") = usDbl(cols(5).Trim())
 
                                     End With
                                     retTable.Rows.Add(row1)
@@ -182,9 +184,9 @@ Public Class Custom1
                                     .Item("FITID") = String.Format("FITID{0}{1}", theDate.ToString("yyyyMMdd"), tempDates(theDate).ToString("000"))
                                     .Item("Action") = "Mutual Fund - Buy"
                                     .Item("Ticker") = cols(2).Trim()
-                                    .Item("Units") = Double.Parse(cols(3).Trim(), Globalization.NumberStyles.Any, usCulture)
-                                    .Item("Price") = Double.Parse(cols(4).Trim(), Globalization.NumberStyles.Any, usCulture)
-                                    .Item("Total") = Double.Parse(cols(5).Trim(), Globalization.NumberStyles.Any, usCulture)
+                                    .Item("Units") = usDbl(cols(3).Trim())
+                                    .Item("Price") = usDbl(cols(4).Trim())
+                                    .Item("Total") = usDbl(cols(5).Trim())
                                     Dim astock As New StockID
                                     With astock
                                         .xTicker = row1.Item("Ticker").ToString
@@ -199,9 +201,9 @@ Public Class Custom1
                                     .Item("FITID") = String.Format("FITID{0}{1}", theDate.ToString("yyyyMMdd"), tempDates(theDate).ToString("000"))
                                     .Item("Action") = "Mutual Fund - Re Invest"
                                     .Item("Ticker") = cols(2).Trim()
-                                    .Item("Units") = Double.Parse(cols(3).Trim(), Globalization.NumberStyles.Any, usCulture)
-                                    .Item("Price") = Double.Parse(cols(4).Trim(), Globalization.NumberStyles.Any, usCulture)
-                                    .Item("Total") = Double.Parse(cols(5).Trim(), Globalization.NumberStyles.Any, usCulture)
+                                    .Item("Units") = usDbl(cols(3).Trim())
+                                    .Item("Price") = usDbl(cols(4).Trim())
+                                    .Item("Total") = usDbl(cols(5).Trim())
                                     ' CGR maps to CGLONG, SGR to CGSHORT, and DRI to DIV.
                                     .Item("option") = If(cols(1).Trim().Equals("CGR"), "CGLONG", If(cols(1).Trim().Equals("SGR"), "CGSHORT", "DIV"))
                                     Dim astock As New StockID
@@ -220,9 +222,9 @@ Public Class Custom1
                                     .Item("Ticker") = cols(2).Trim()
                                     ' A cash dividend is booked as Total units at price 1, so
                                     ' Units equals Total; that 1 is no price of the fund.
-                                    .Item("Units") = Double.Parse(cols(5).Trim(), Globalization.NumberStyles.Any, usCulture)
+                                    .Item("Units") = usDbl(cols(5).Trim())
                                     .Item("Price") = 1
-                                    .Item("Total") = Double.Parse(cols(5).Trim(), Globalization.NumberStyles.Any, usCulture)
+                                    .Item("Total") = usDbl(cols(5).Trim())
                                     .Item("option") = "DIV"
                                     Dim astock As New StockID
                                     With astock
@@ -238,9 +240,9 @@ Public Class Custom1
                                     .Item("FITID") = String.Format("FITID{0}{1}", theDate.ToString("yyyyMMdd"), tempDates(theDate).ToString("000"))
                                     .Item("Action") = String.Format("Mutual Fund - {0}", If(cols(1).Trim().Equals("CGD"), "CG Long", "CG Short"))
                                     .Item("Ticker") = cols(2).Trim()
-                                    .Item("Units") = Double.Parse(cols(3).Trim(), Globalization.NumberStyles.Any, usCulture)
-                                    .Item("Price") = Double.Parse(cols(4).Trim(), Globalization.NumberStyles.Any, usCulture)
-                                    .Item("Total") = Double.Parse(cols(5).Trim(), Globalization.NumberStyles.Any, usCulture)
+                                    .Item("Units") = usDbl(cols(3).Trim())
+                                    .Item("Price") = usDbl(cols(4).Trim())
+                                    .Item("Total") = usDbl(cols(5).Trim())
                                     ' CGD maps to CGLONG and SGD to CGSHORT, in step with the
                                     ' CG Long / CG Short action text.
                                     .Item("option") = If(cols(1).Trim().Equals("CGD"), "CGLONG", "CGSHORT")
@@ -262,9 +264,9 @@ Public Class Custom1
                                     .Item("FITID") = String.Format("FITID{0}{1}", theDate.ToString("yyyyMMdd"), tempDates(theDate).ToString("000"))
                                     .Item("Action") = cols(1).Trim()
                                     If Not String.IsNullOrEmpty(cols(2).Trim()) Then .Item("Ticker") = cols(2).Trim()
-                                    If Not String.IsNullOrEmpty(cols(3).Trim()) Then .Item("Units") = Double.Parse(cols(3).Trim(), Globalization.NumberStyles.Any, usCulture)
-                                    If Not String.IsNullOrEmpty(cols(4).Trim()) Then .Item("Price") = Double.Parse(cols(4).Trim(), Globalization.NumberStyles.Any, usCulture)
-                                    If Not String.IsNullOrEmpty(cols(5).Trim()) Then .Item("Total") = Double.Parse(cols(5).Trim(), Globalization.NumberStyles.Any, usCulture)
+                                    If Not String.IsNullOrEmpty(cols(3).Trim()) Then .Item("Units") = usDbl(cols(3).Trim())
+                                    If Not String.IsNullOrEmpty(cols(4).Trim()) Then .Item("Price") = usDbl(cols(4).Trim())
+                                    If Not String.IsNullOrEmpty(cols(5).Trim()) Then .Item("Total") = usDbl(cols(5).Trim())
                                     Dim astock As New StockID
                                     With astock
                                         ' A row without a ticker still adds an entry, with

@@ -34,6 +34,8 @@ Public Class FidelityUS
         Dim dtransDate As Date = Nothing, dtTradeDate As Date = Nothing
         Dim headerLength As Integer = 0
         Dim cultureEnUS As New Globalization.CultureInfo("en-US")
+        ' Numbers are read as Double.TryParse reads them by default, in en-US.
+        Dim numStyle As NumberStyles = NumberStyles.Float Or NumberStyles.AllowThousands
         Dim fields As String() = Nothing
         Dim listOfMissingStocks As New List(Of String)
         Dim dictDateCounter As New Dictionary(Of Date, Integer)
@@ -134,12 +136,12 @@ Public Class FidelityUS
                             ' which ID each row gets.
                             newTrade("FITID") = "ID" & Format(CType(newTrade("tDate").ToString, Date), "yyyyMMdd") & dictDateCounter(dtransDate).ToString("000")
 
-                            newTrade("Units") = If(Double.TryParse(line(headerPositions("Quantity")).Trim, NumberStyles.Float Or NumberStyles.AllowThousands, cultureEnUS, dquantity), dquantity, 0.0)
-                            newTrade("Price") = If(Double.TryParse(line(headerPositions("Price")).Trim, NumberStyles.Float Or NumberStyles.AllowThousands, cultureEnUS, dprice), dprice, 0.0)
-                            newTrade("Fees") = If(Double.TryParse(line(headerPositions("Fees")).Trim, NumberStyles.Float Or NumberStyles.AllowThousands, cultureEnUS, dFees), dFees, 0.0) + If(Double.TryParse(line(headerPositions("Commission")).Trim, NumberStyles.Float Or NumberStyles.AllowThousands, cultureEnUS, dComms), dComms, 0.0)
+                            newTrade("Units") = If(Double.TryParse(line(headerPositions("Quantity")).Trim, numStyle, cultureEnUS, dquantity), dquantity, 0.0)
+                            newTrade("Price") = If(Double.TryParse(line(headerPositions("Price")).Trim, numStyle, cultureEnUS, dprice), dprice, 0.0)
+                            newTrade("Fees") = If(Double.TryParse(line(headerPositions("Fees")).Trim, numStyle, cultureEnUS, dFees), dFees, 0.0) + If(Double.TryParse(line(headerPositions("Commission")).Trim, numStyle, cultureEnUS, dComms), dComms, 0.0)
                             ' An unparsable Amount becomes 1.0, so the sign tests below treat
                             ' it as positive.
-                            newTrade("Total") = If(Double.TryParse(line(headerPositions("Amount")).Trim, NumberStyles.Float Or NumberStyles.AllowThousands, cultureEnUS, dValue), dValue, 1.0)
+                            newTrade("Total") = If(Double.TryParse(line(headerPositions("Amount")).Trim, numStyle, cultureEnUS, dValue), dValue, 1.0)
                             newTrade("Ticker") = line(headerPositions("Symbol")).Trim("-"c).Trim
                             newTrade("Memo") = line(headerPositions("Action")).Trim
 
@@ -184,7 +186,7 @@ Public Class FidelityUS
                                 newTrade("Option3") = If(line(headerPositions("Security Description")).StartsWith("PUT "), "PUT", "CALL")
                                 ' Here an unparsable quantity counts as 1, not 0 as in the
                                 ' general Units parse.
-                                newTrade("Units") = Math.Abs(If(Double.TryParse(line(headerPositions("Quantity")).Trim, NumberStyles.Float Or NumberStyles.AllowThousands, cultureEnUS, dquantity), dquantity, 1.0))
+                                newTrade("Units") = Math.Abs(If(Double.TryParse(line(headerPositions("Quantity")).Trim, numStyle, cultureEnUS, dquantity), dquantity, 1.0))
 
                                 ' The split letter follows the description: 'P' for a "PUT "
                                 ' description, 'C' otherwise.
@@ -242,7 +244,7 @@ Public Class FidelityUS
                                     ' The strike is the text after the split letter, stored as
                                     ' a five-decimal string, so "150" becomes "150.00000".
                                     ' Unparsable text gives 0.0.
-                                    newTrade("Option2") = If(Double.TryParse(optionDetails.Last().Trim, NumberStyles.Float Or NumberStyles.AllowThousands, cultureEnUS, doptStr), doptStr.ToString("N5", cultureEnUS), 0.0)
+                                    newTrade("Option2") = If(Double.TryParse(optionDetails.Last().Trim, numStyle, cultureEnUS, doptStr), doptStr.ToString("N5", cultureEnUS), 0.0)
                                     newTrade("Option3") = If(line(headerPositions("Security Description")).StartsWith("PUT "), "PUT", "CALL")
                                 End If
 
