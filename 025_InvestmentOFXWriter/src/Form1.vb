@@ -151,8 +151,8 @@ Public Class Form1
                 For Each old In ToolStrip1.Items.OfType(Of ToolStripButton).Where(Function(b) CStr(b.Tag) = tag).ToList
                     ToolStrip1.Items.Remove(old)
                 Next
-                If isNew AndAlso Not SerializedTables.DiplayedDictionary.ContainsKey(tag) Then SerializedTables.DiplayedDictionary.Add(tag, bt.Text)
-                bt.Visible = SerializedTables.DiplayedDictionary.ContainsKey(tag) OrElse {"Generic", "QIF File", "OFX File"}.Contains(tag)
+                If isNew AndAlso Not SerializedTables.DisplayedDictionary.ContainsKey(tag) Then SerializedTables.DisplayedDictionary.Add(tag, bt.Text)
+                bt.Visible = SerializedTables.DisplayedDictionary.ContainsKey(tag) OrElse {"Generic", "QIF File", "OFX File"}.Contains(tag)
                 ScriptObjects(tag) = script
                 AddHandler bt.Click, AddressOf ScriptButton_Click
                 ToolStrip1.Items.Add(bt)

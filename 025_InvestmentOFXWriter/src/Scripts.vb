@@ -63,7 +63,7 @@ Public Class Scripts
                                    tob.Text.Split(","c)(1).Replace("Version=", "").Trim(),
                                    "Not Available",
                                    False,
-                                   If(SerializedTables.DiplayedDictionary.ContainsKey(CStr(tob.Tag)) OrElse {"Generic", "QIF File", "OFX File"}.Contains(CStr(tob.Tag)), "Hide", "Show"))
+                                   If(SerializedTables.DisplayedDictionary.ContainsKey(CStr(tob.Tag)) OrElse {"Generic", "QIF File", "OFX File"}.Contains(CStr(tob.Tag)), "Hide", "Show"))
         Next
 
 
@@ -96,11 +96,11 @@ Public Class Scripts
                     buttonVal = CStr(.Item(e.ColumnIndex, e.RowIndex).Value)
                     tob.Visible = (buttonVal = "Hide")
                     If buttonVal = "Show" Then
-                        If SerializedTables.DiplayedDictionary.ContainsKey(CStr(DirectCast(sender, DataGridView).Item(1, e.RowIndex).Value)) Then
-                            SerializedTables.DiplayedDictionary.Remove(CStr(DirectCast(sender, DataGridView).Item(1, e.RowIndex).Value))
+                        If SerializedTables.DisplayedDictionary.ContainsKey(CStr(DirectCast(sender, DataGridView).Item(1, e.RowIndex).Value)) Then
+                            SerializedTables.DisplayedDictionary.Remove(CStr(DirectCast(sender, DataGridView).Item(1, e.RowIndex).Value))
                         End If
                     Else
-                        SerializedTables.DiplayedDictionary.Add(CStr(DirectCast(sender, DataGridView).Item(1, e.RowIndex).Value), CStr(tob.Text))
+                        SerializedTables.DisplayedDictionary.Add(CStr(DirectCast(sender, DataGridView).Item(1, e.RowIndex).Value), CStr(tob.Text))
                     End If
 
                 End With
@@ -187,7 +187,7 @@ Public Class Scripts
                     Try
                         newScriptFound = False
                         For Each row As DataGridViewRow In DataGridView1.Rows
-                            CType(row.Cells(5), DataGridViewButtonCell).Value = If({"Generic", "QIF File", "OFX File"}.Contains(CStr(row.Cells(1).Value)) OrElse SerializedTables.DiplayedDictionary.ContainsKey(CStr(row.Cells(1).Value)), "Hide", "Show")
+                            CType(row.Cells(5), DataGridViewButtonCell).Value = If({"Generic", "QIF File", "OFX File"}.Contains(CStr(row.Cells(1).Value)) OrElse SerializedTables.DisplayedDictionary.ContainsKey(CStr(row.Cells(1).Value)), "Hide", "Show")
 
                             If li.Split(","c)(0).Trim().ToString() = CStr(row.Cells(1).Value) Then
                                 row.Cells(3).Value = li.Split(","c)(1).Trim()

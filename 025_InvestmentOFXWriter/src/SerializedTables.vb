@@ -62,7 +62,7 @@ Public Class SerializedTables
             Return _mpayTable
         End Get
     End Property
-    Public Shared ReadOnly Property DiplayedDictionary As Dictionary(Of String, String)
+    Public Shared ReadOnly Property DisplayedDictionary As Dictionary(Of String, String)
         Get
             If _displayedSCs Is Nothing Then InitializeDictionary()
             Return _displayedSCs
