@@ -43,7 +43,7 @@ Public Class Actions
         ComboBox1.DataSource = Form1.MapsTables.Keys.ToArray
         DataGridView1.AutoSizeColumnsMode = DataGridViewAutoSizeColumnsMode.Fill
         'Get current selected Script Map from toolstrip
-        Dim CurrentScriptMap = (From x In Form1.ToolStrip1.Items.Cast(Of Object) Where TypeOf x Is ToolStripButton AndAlso DirectCast(x, ToolStripButton).Checked Select DirectCast(x, ToolStripButton).Tag).FirstOrDefault
+        Dim CurrentScriptMap = (From x In Form1.ToolStrip1.Items.OfType(Of ToolStripButton) Where x.Checked Select x.Tag).FirstOrDefault
         ' Preselects the script checked in the toolstrip. IndexOf gives -1 when there is no match,
         ' which leaves nothing selected.
         ComboBox1.SelectedIndex = If(CurrentScriptMap Is Nothing, -1, ComboBox1.Items.IndexOf(CurrentScriptMap))
@@ -56,8 +56,7 @@ Public Class Actions
         If Not String.IsNullOrEmpty(ComboBox1.Text) Then
             ' DBNull actions are stored as Nothing here. Cancel turns Nothing into "Not
             ' Applicable".
-            Dim val = (From x In Form1.MapsTables(ComboBox1.Text).Rows.Cast(Of Object) Select New KeyValuePair(Of String, String)(CStr(DirectCast(x, DataRow)(0)), CStr(If(IsDBNull(DirectCast(x, DataRow)(1)), Nothing, DirectCast(x, DataRow)(1))))).ToList
-            origAction.Add(ComboBox1.Text, val)
+            origAction.Add(ComboBox1.Text, (From x In Form1.MapsTables(ComboBox1.Text).Rows.Cast(Of DataRow) Select New KeyValuePair(Of String, String)(CStr(x(0)), CStr(If(IsDBNull(x(1)), Nothing, x(1))))).ToList)
         End If
         Label2.Text = Nothing
         DataGridView1.DefaultCellStyle.BackColor = Color.White
@@ -109,8 +108,7 @@ Public Class Actions
         DataGridView1.Columns(0).ReadOnly = True
         If origAction IsNot Nothing AndAlso Not origAction.ContainsKey(ComboBox1.Text) Then
             ' Unlike the Load snapshot, DBNull is stored here directly as "Not Applicable".
-            Dim val = (From x In DirectCast(DataGridView1.DataSource, DataTable).Rows.Cast(Of Object) Select New KeyValuePair(Of String, String)(CStr(DirectCast(x, DataRow)(0)), CStr(If(IsDBNull(DirectCast(x, DataRow)(1)), "Not Applicable", DirectCast(x, DataRow)(1))))).ToList
-            origAction.Add(ComboBox1.Text, val)
+            origAction.Add(ComboBox1.Text, (From x In DirectCast(DataGridView1.DataSource, DataTable).Rows.Cast(Of DataRow) Select New KeyValuePair(Of String, String)(CStr(x(0)), CStr(If(IsDBNull(x(1)), "Not Applicable", x(1))))).ToList)
         End If
     End Sub
     Private Sub DataGridView1_CurrentCellDirtyStateChanged(sender As Object, e As EventArgs) Handles DataGridView1.CurrentCellDirtyStateChanged
@@ -126,7 +124,7 @@ Public Class Actions
         ' re-enabled.
         Me.Enabled = False
         If DataGridView1.Rows.Count > 0 Then
-            Dim CurrentScriptMap = (From x In Form1.ToolStrip1.Items.Cast(Of Object) Where TypeOf x Is ToolStripButton AndAlso DirectCast(x, ToolStripButton).Checked Select DirectCast(x, ToolStripButton)).FirstOrDefault
+            Dim CurrentScriptMap = (From x In Form1.ToolStrip1.Items.OfType(Of ToolStripButton) Where x.Checked Select x).FirstOrDefault
             Try 'don't like trys, but a quick fix
                 Dim ActionList = New Dictionary(Of String, String)
                 For Each mRow As DataGridViewRow In DataGridView1.Rows
@@ -142,28 +140,28 @@ Public Class Actions
                 ' Transactions are only changed when the chosen script is the one checked in the
                 ' toolstrip.
                 If Not IsNothing(CurrentScriptMap) AndAlso Not String.IsNullOrEmpty(ComboBox1.Text) AndAlso CStr(CurrentScriptMap.Tag).Equals(ComboBox1.Text) Then
-                    Dim dataGrid As DataTable = SerializedTables.PayLoad
+                    Dim payLoad As DataTable = SerializedTables.PayLoad
                     Dim ActionIndexTable As New Dictionary(Of String, List(Of Integer))
                     For Each action In ActionList.Keys
                         ' A transaction matches on an exact OAction or on one that starts with the
                         ' source code. For example, code "DIV" also matches "DIVX", unless the map
                         ' holds a longer code that it starts with ("DIVX" itself).
-                        Dim irow = (From x In dataGrid.Rows.Cast(Of Object) Select dRow = CType(x, DataRow) Where Not IsDBNull(dRow("OAction")) AndAlso
+                        Dim matches = (From dRow In payLoad.Rows.Cast(Of DataRow) Where Not IsDBNull(dRow("OAction")) AndAlso
                                       (CStr(dRow("OAction")).Equals(action) OrElse CStr(dRow("OAction")).StartsWith(action) AndAlso
                                       Not ActionList.Keys.Any(Function(k) k.Length > action.Length AndAlso CStr(dRow("OAction")).StartsWith(k))) Select dRow).ToArray
                         ' A list is created for every target action. The empty lists are dropped
                         ' below.
                         If Not ActionIndexTable.ContainsKey(ActionList(action)) Then ActionIndexTable.Add(ActionList(action), New List(Of Integer))
-                        For Each item In irow
+                        For Each item In matches
                             ' Rows with a DBNull Action, and rows already holding the target
                             ' action, are skipped.
                             If Not IsDBNull(item("Action")) AndAlso Not CStr(item("Action")).Equals(ActionList(action)) Then
                                 item.BeginEdit()
                                 item("Action") = If(String.IsNullOrEmpty(ActionList(action).Trim), "Not Applicable", ActionList(action))
                                 item.EndEdit()
-                                ActionIndexTable(ActionList(action)).Add(dataGrid.Rows.IndexOf(item))
+                                ActionIndexTable(ActionList(action)).Add(payLoad.Rows.IndexOf(item))
                                 ' Totals are rechecked for each changed row by its index.
-                                Form1.Checktotals(dataGrid.Rows.IndexOf(item))
+                                Form1.Checktotals(payLoad.Rows.IndexOf(item))
                             End If
                         Next
                     Next
@@ -195,20 +193,20 @@ Public Class Actions
         Next
     End Sub
     Private Sub Cancel_Button_Click(sender As Object, e As EventArgs) Handles Cancel_Button.Click
-        Dim CurrentScriptMap = (From x In Form1.ToolStrip1.Items.Cast(Of Object) Where TypeOf x Is ToolStripButton AndAlso DirectCast(x, ToolStripButton).Checked Select x).FirstOrDefault
-        For Each td In origAction.Keys
-            Dim dataGrid As DataTable = Form1.MapsTables(td)
-            For Each irow As DataRow In dataGrid.Rows
+        Dim CurrentScriptMap = (From x In Form1.ToolStrip1.Items.OfType(Of ToolStripButton) Where x.Checked Select x).FirstOrDefault
+        For Each script In origAction.Keys
+            Dim mapTable As DataTable = Form1.MapsTables(script)
+            For Each irow As DataRow In mapTable.Rows
                 irow.BeginEdit()
                 ' Restores each row's action from the snapshot by matching on column 0. Rows not
                 ' in the snapshot keep their current value.
-                Array.ForEach(origAction(td).ToArray, Sub(w) If w.Key.Equals(CStr(irow(0))) Then irow(1) = If(IsNothing(w.Value), "Not Applicable", w.Value))
+                Array.ForEach(origAction(script).ToArray, Sub(w) If w.Key.Equals(CStr(irow(0))) Then irow(1) = If(IsNothing(w.Value), "Not Applicable", w.Value))
                 irow.EndEdit()
                 Dim cAction = If(IsDBNull(irow(1)), "Not Applicable", irow(1))
                 ' The main grid is only updated when the dialog's script is the one checked in the
                 ' toolstrip.
-                If Not CurrentScriptMap Is Nothing AndAlso CStr(DirectCast(CurrentScriptMap, ToolStripButton).Tag).Equals(ComboBox1.Text) Then
-                    Dim res = (From x In Form1.DataGridView1.Rows.Cast(Of Object) Where CStr(x.Cells("Action").Value).Equals(CStr(irow(0))) Select CType(x, DataGridViewRow))
+                If Not CurrentScriptMap Is Nothing AndAlso CStr(CurrentScriptMap.Tag).Equals(ComboBox1.Text) Then
+                    Dim res = (From x In Form1.DataGridView1.Rows.Cast(Of DataGridViewRow) Where CStr(x.Cells("Action").Value).Equals(CStr(irow(0))) Select x)
                     If res.Count > 0 Then Array.ForEach(res.ToArray, Sub(x) x.Cells("Action").Value = cAction)
                 End If
             Next irow
@@ -232,7 +230,7 @@ Public Class Actions
                                                        String.Join(vbTab & "=>" & vbTab, DataGridView1.CurrentCell.Value, DataGridView1(1, DataGridView1.CurrentCell.RowIndex).Value)),
                                        "Delete Stock item", MessageBoxButtons.YesNo, MessageBoxIcon.Exclamation) = Windows.Forms.DialogResult.Yes Then
                             Dim mapTable = Form1.MapsTables(ComboBox1.Text)
-                            Dim foundRow = (From x In mapTable.Rows.Cast(Of Object) Where CType(x, DataRow)(0).Equals(DataGridView1.CurrentCell.Value) Select CType(x, DataRow)).FirstOrDefault
+                            Dim foundRow = (From x In mapTable.Rows.Cast(Of DataRow) Where x(0).Equals(DataGridView1.CurrentCell.Value) Select x).FirstOrDefault
                             If IsNothing(foundRow) Then Exit Sub
                             mapTable.Rows.Remove(foundRow)
                             ' Commits the removal, so the row is gone from the table and not left
@@ -245,7 +243,7 @@ Public Class Actions
                         Dim mapTable = Form1.MapsTables(ComboBox1.Text)
                         If mapTable.Rows.Count > 0 Then
                             If MessageBox.Show(String.Format("All actions associated with {0} will be cleared.{1}Do you wish to continue?",
-                                                             CStr(ComboBox1.Text.Trim), vbCrLf),
+                                                             ComboBox1.Text.Trim, vbCrLf),
                                              "Clear all actions", MessageBoxButtons.YesNo, MessageBoxIcon.Exclamation) = DialogResult.Yes Then
                                 ' Empties the script's map, commits, rebinds, and clears the
                                 ' script selection.
