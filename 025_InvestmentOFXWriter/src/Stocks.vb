@@ -61,8 +61,8 @@ Public Class Stocks
                             If .Rows.Count > 0 Then
                                 ' Purging is refused when any ticker in StockTable also appears in
                                 ' PayLoad. Null tickers in PayLoad are ignored.
-                                Dim tickers() As Object = .Rows.Cast(Of Object).Where(Function(x) Not IsDBNull(DirectCast(x, DataRow).Item("Ticker"))).Select(Function(x) DirectCast(x, DataRow).Item("Ticker")).Distinct.ToArray
-                                cnt = StockTable.Rows.Cast(Of Object).Where(Function(x) tickers.Contains(DirectCast(x, DataRow).Item("Ticker"))).Select(Of DataRow)(Function(x) x).Count()
+                                Dim tickers() As Object = .Rows.Cast(Of DataRow).Where(Function(x) Not IsDBNull(x.Item("Ticker"))).Select(Function(x) x.Item("Ticker")).Distinct.ToArray
+                                cnt = StockTable.Rows.Cast(Of DataRow).Where(Function(x) tickers.Contains(x.Item("Ticker"))).Count()
                             End If
                         End With
                         If cnt > 0 Then
@@ -76,13 +76,13 @@ Public Class Stocks
                     ' Delete only acts when the current cell is in column 0, the Ticker column.
                     ' The ticker is then checked against PayLoad before removal.
                     If DataGridView1.Rows.Count > 0 AndAlso DataGridView1.CurrentCell.ColumnIndex.Equals(0) Then
-                        cnt = PayLoad.Rows.Cast(Of Object).Where(Function(x) DirectCast(x, DataRow).Item("Ticker").Equals(DataGridView1.CurrentCell.Value)).Select(Of DataRow)(Function(x) x).Count()
+                        cnt = PayLoad.Rows.Cast(Of DataRow).Where(Function(x) x.Item("Ticker").Equals(DataGridView1.CurrentCell.Value)).Count()
                         If cnt > 0 Then
                             MessageBox.Show("Cannot delete selected security while it's being used in the main grid. Close the Securities details' dialog and clear the main grid, then reopen this dialog to delete the security.", "Error deleting security.", MessageBoxButtons.OK, MessageBoxIcon.Error)
                         ElseIf MessageBox.Show($"Are you sure you want to delete the security:{vbCr}{String.Join(vbTab, {DataGridView1.CurrentCell.Value, DataGridView1.Item(1, DataGridView1.CurrentCell.RowIndex).Value})}", "Delete Stock item", MessageBoxButtons.YesNo, MessageBoxIcon.Warning) = System.Windows.Forms.DialogResult.Yes Then
                             ' The row is found in StockTable by ticker, not by grid index, because
                             ' the sorted view can order the grid differently from the table.
-                            StockTable.Rows.Remove(StockTable.Rows.Cast(Of Object).Where(Function(x) DirectCast(x, DataRow).Item("Ticker").Equals(DataGridView1.CurrentCell.Value)).Select(Of DataRow)(Function(x) x).FirstOrDefault)
+                            StockTable.Rows.Remove(StockTable.Rows.Cast(Of DataRow).Where(Function(x) x.Item("Ticker").Equals(DataGridView1.CurrentCell.Value)).FirstOrDefault)
                             Resizegrid()
                         End If
                     End If
@@ -110,7 +110,7 @@ Public Class Stocks
         DirectCast(DataGridView1.DataSource, DataTable).DefaultView.Sort = "Ticker,Name ASC"
         With DataGridView1
             ' The Alias column is shown only if at least one row has a non-null alias.
-            .Columns("Alias").Visible = CType(StockTable.Rows.Cast(Of Object).Where(Function(x) Not IsDBNull(DirectCast(x, DataRow).Item("Alias"))).Select(Of Object)(Function(x) DirectCast(x, DataRow).Item("Alias")).ToArray, Object()).Count > 0
+            .Columns("Alias").Visible = StockTable.Rows.Cast(Of DataRow).Where(Function(x) Not IsDBNull(x.Item("Alias"))).Count > 0
             .Columns("Ticker").ReadOnly = True
             .Columns("Index").Visible = False
             ' A null price displays as zero with two decimals.
@@ -192,28 +192,27 @@ Public Class Stocks
         End Try
     End Sub
     Private Sub Button1_Click(sender As Object, e As EventArgs) Handles Button1.Click
-        Dim SaveCSV As New System.Windows.Forms.OpenFileDialog
-        SaveCSV.Filter = "Stocks' CSV File (*.csv)|*.csv"
-        SaveCSV.Title = "iCreateOFX - Select Stocks' CSV File"
+        Dim OpenCSV As New System.Windows.Forms.OpenFileDialog
+        OpenCSV.Filter = "Stocks' CSV File (*.csv)|*.csv"
+        OpenCSV.Title = "iCreateOFX - Select Stocks' CSV File"
 
-        Using xSaveCSV As OpenFileDialog = SaveCSV
-            If xSaveCSV.ShowDialog = System.Windows.Forms.DialogResult.OK Then
+        Using xOpenCSV As OpenFileDialog = OpenCSV
+            If xOpenCSV.ShowDialog = System.Windows.Forms.DialogResult.OK Then
                 Dim import() As String = Nothing
                 Dim xStockRow As DataRow = Nothing
                 Dim xStockList As New List(Of StockID)
                 Dim CSVitems As Integer = 0
-                Dim xBadRows As New List(Of String)
-                Using sr2 As New Microsoft.VisualBasic.FileIO.TextFieldParser(xSaveCSV.FileName)
-                    With sr2
+                Using parser As New Microsoft.VisualBasic.FileIO.TextFieldParser(xOpenCSV.FileName)
+                    With parser
                         ' Fields may be separated by commas, semicolons or tabs, and quoted fields
                         ' may contain those characters.
                         .Delimiters = New String() {",", ";", vbTab}
                         .HasFieldsEnclosedInQuotes = True
                     End With
 
-                    While Not sr2.EndOfData
+                    While Not parser.EndOfData
                         Try
-                            import = sr2.ReadFields()
+                            import = parser.ReadFields()
                             ' Rows with fewer than 3 fields are skipped, and so is any row holding
                             ' the text "Ticker", which drops a header line such as the one F3
                             ' writes.
@@ -222,7 +221,7 @@ Public Class Stocks
                             ElseIf Not String.IsNullOrEmpty(import(0)) Then
                                 ' The imported ticker is trimmed before comparing, so " ABC"
                                 ' updates the stored "ABC" instead of adding a new row.
-                                xStockRow = StockTable.Rows.Cast(Of Object).Where(Function(x) CStr(DirectCast(x, DataRow).Item("Ticker")) = import(0).Trim).Select(Of DataRow)(Function(x) x).FirstOrDefault
+                                xStockRow = StockTable.Rows.Cast(Of DataRow).Where(Function(x) CStr(x.Item("Ticker")) = import(0).Trim).FirstOrDefault
                                 If IsNothing(xStockRow) Then
                                     'Create new Stock from imported value
                                     xStockList.Add(New StockID With {
@@ -249,7 +248,7 @@ Public Class Stocks
                         Catch ex As Exception
                             ' A line that fails to parse is logged as read, one that fails to update
                             ' with its fields, and reading continues with the next line.
-                            Form1.TextBox1.AppendText($"importStock1: {ex.Message}" & vbCrLf & String.Join(", ", If(TypeOf ex Is Microsoft.VisualBasic.FileIO.MalformedLineException, {sr2.ErrorLine}, import)) & vbCrLf & vbCrLf)
+                            Form1.TextBox1.AppendText($"importStock1: {ex.Message}" & vbCrLf & String.Join(", ", If(TypeOf ex Is Microsoft.VisualBasic.FileIO.MalformedLineException, {parser.ErrorLine}, import)) & vbCrLf & vbCrLf)
                         End Try
                     End While
                 End Using
@@ -282,7 +281,7 @@ Public Class Stocks
             ' The next generated CUSIP number is the highest existing "iCreateOFX" suffix plus
             ' one, so iCreateOFX000007 gives 8. When no row carries that prefix, Max throws on the
             ' empty sequence and the counter starts at 1.
-            UpdateStockTable = stockTable.Rows.Cast(Of Object).Where(Function(x) DirectCast(x, DataRow).Item("CUSIP").ToString.StartsWith("iCreateOFX")).Select(Function(x) CInt(DirectCast(x, DataRow).Item("CUSIP").ToString.Replace("iCreateOFX", Nothing))).Max + 1
+            UpdateStockTable = stockTable.Rows.Cast(Of DataRow).Where(Function(x) x.Item("CUSIP").ToString.StartsWith("iCreateOFX")).Select(Function(x) CInt(x.Item("CUSIP").ToString.Replace("iCreateOFX", Nothing))).Max + 1
         Catch ex As Exception
             UpdateStockTable = 1
         End Try
@@ -317,7 +316,6 @@ Public Class Stocks
         Label2.Text = If(e.ColumnIndex = 0, "Press 'Del' to delete stock, 'F4' to purge all stocks.", "Press 'F4' to purge all stocks.")
     End Sub
 
-    Private isScaled As Boolean = False
     Private Sub Stocks_Shown(sender As Object, e As EventArgs) Handles Me.Shown
         ' Resizegrid may have set Name to size by content. This puts it back to Fill once the form
         ' is shown.
