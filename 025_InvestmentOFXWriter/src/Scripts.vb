@@ -2,7 +2,6 @@ Imports System.Net, System.Net.WebClient, System.ComponentModel, System.IO, Syst
 
 Public Class Scripts
 
-    Private isScaled As Boolean = False
     Private WithEvents DataGridView1 As New MyDataGridView()
 
     Public Sub New()
@@ -52,12 +51,7 @@ Public Class Scripts
 
         DataGridView1.Rows.Clear()
 
-        Dim toolb = From x In Form1.ToolStrip1.Items _
-                    Where TypeOf x Is ToolStripButton _
-                    Select CType(x, ToolStripButton)
-        Dim tobList As List(Of ToolStripButton) = toolb.ToList()
-
-        For Each tob As ToolStripButton In tobList
+        For Each tob As ToolStripButton In Form1.ToolStrip1.Items.OfType(Of ToolStripButton).ToList()
             DataGridView1.Rows.Add(tob.Image,
                                    tob.Tag,
                                    tob.Text.Split(","c)(1).Replace("Version=", "").Trim(),
@@ -71,7 +65,7 @@ Public Class Scripts
 
         If Not scriptList.IsBusy Then scriptList.RunWorkerAsync()
 
-        scListRT.Clear()
+        installList.Clear()
 
     End Sub
 
@@ -83,24 +77,17 @@ Public Class Scripts
                 With CType(sender, DataGridView)
                     Dim buttonVal As String = CStr(.Item(e.ColumnIndex, e.RowIndex).Value)
                     .Item(e.ColumnIndex, e.RowIndex).Value = If(buttonVal = "Hide", "Show", "Hide")
-                    Dim itemStr As String = CStr(DirectCast(sender, DataGridView).Item(1, e.RowIndex).Value)
+                    Dim scriptTag As String = CStr(.Item(1, e.RowIndex).Value)
 
-                    Dim toolb = From x In Form1.ToolStrip1.Items _
-                                Where TypeOf x Is ToolStripButton _
-                                Select CType(x, ToolStripButton).Text
-                    Dim tobList As List(Of String) = toolb.ToList()
-
-                    Dim tob As ToolStripButton = (From x In Form1.ToolStrip1.Items
-                                                    Where TypeOf x Is ToolStripButton AndAlso CStr(CType(x, ToolStripButton).Tag) = CStr(DirectCast(sender, DataGridView).Item(1, e.RowIndex).Value)
-                                                    Select CType(x, ToolStripButton)).FirstOrDefault()
+                    Dim tob As ToolStripButton = Form1.ToolStrip1.Items.OfType(Of ToolStripButton).FirstOrDefault(Function(x) CStr(x.Tag) = scriptTag)
                     buttonVal = CStr(.Item(e.ColumnIndex, e.RowIndex).Value)
                     tob.Visible = (buttonVal = "Hide")
                     If buttonVal = "Show" Then
-                        If SerializedTables.DisplayedDictionary.ContainsKey(CStr(DirectCast(sender, DataGridView).Item(1, e.RowIndex).Value)) Then
-                            SerializedTables.DisplayedDictionary.Remove(CStr(DirectCast(sender, DataGridView).Item(1, e.RowIndex).Value))
+                        If SerializedTables.DisplayedDictionary.ContainsKey(scriptTag) Then
+                            SerializedTables.DisplayedDictionary.Remove(scriptTag)
                         End If
                     Else
-                        SerializedTables.DisplayedDictionary.Add(CStr(DirectCast(sender, DataGridView).Item(1, e.RowIndex).Value), CStr(tob.Text))
+                        SerializedTables.DisplayedDictionary.Add(scriptTag, tob.Text)
                     End If
 
                 End With
@@ -172,7 +159,7 @@ Public Class Scripts
         If e.ProgressPercentage = 0 Then
             Label2.Text = CStr(e.UserState)
         Else
-            Form1.TextBox1.AppendText((CStr(e.UserState)))
+            Form1.TextBox1.AppendText(CStr(e.UserState))
         End If
     End Sub
 
@@ -189,7 +176,7 @@ Public Class Scripts
                         For Each row As DataGridViewRow In DataGridView1.Rows
                             CType(row.Cells(5), DataGridViewButtonCell).Value = If({"Generic", "QIF File", "OFX File"}.Contains(CStr(row.Cells(1).Value)) OrElse SerializedTables.DisplayedDictionary.ContainsKey(CStr(row.Cells(1).Value)), "Hide", "Show")
 
-                            If li.Split(","c)(0).Trim().ToString() = CStr(row.Cells(1).Value) Then
+                            If li.Split(","c)(0).Trim() = CStr(row.Cells(1).Value) Then
                                 row.Cells(3).Value = li.Split(","c)(1).Trim()
                                 newScriptFound = True
                                 Exit For
@@ -197,9 +184,9 @@ Public Class Scripts
                         Next
                         If Not newScriptFound Then
                             DataGridView1.Rows.Add(Global.Investment_OFX_Writer.My.Resources.Resources.ResourceManager.GetObject("_Default"), _
-                                                   li.Split(","c)(0).Trim().ToString(), _
+                                                   li.Split(","c)(0).Trim(), _
                                                    "Not Installed.", _
-                                                   li.Split(","c)(1).Trim().ToString(), _
+                                                   li.Split(","c)(1).Trim(), _
                                                    False)
                         End If
                     Catch ex As Exception
@@ -245,7 +232,7 @@ Public Class Scripts
 
     End Sub
 
-    Private scListRT As New List(Of String)
+    Private installList As New List(Of String)
 
     Private Sub ScriptInstall_DoWork(ByVal sender As Object,
                             ByVal e As DoWorkEventArgs) Handles scriptInstall.DoWork
@@ -259,7 +246,7 @@ Public Class Scripts
         RemoveHandler myWebClient.DownloadProgressChanged, AddressOf DownloadProgressCallback
         AddHandler myWebClient.DownloadProgressChanged, AddressOf DownloadProgressCallback
 
-        For Each sc As String In scListRT
+        For Each sc As String In installList
             Dim scStrip As String = System.Text.RegularExpressions.Regex.Replace(sc, "\s", String.Empty)
             Try
                 dllFile = System.IO.Path.Combine(thePath, scStrip + ".dll")
@@ -293,7 +280,7 @@ Public Class Scripts
         Try
             Label2.Text = String.Empty
             Dim thePath As String = System.IO.Path.Combine(My.Application.Info.DirectoryPath, "downloads")
-            For Each sc As String In scListRT
+            For Each sc As String In installList
                 Form1.LoadPlugins(System.IO.Path.Combine(thePath, System.Text.RegularExpressions.Regex.Replace(sc, "\s", String.Empty) + ".dll"), True)
             Next
             If TypeOf e.Result Is Boolean AndAlso CBool(e.Result) = True Then Me.Close()
@@ -303,10 +290,10 @@ Public Class Scripts
     End Sub
 
     Private Sub OK_Button_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles OK_Button.Click
-        scListRT.AddRange((From x In DataGridView1.Rows _
-                            Where CBool(DirectCast(x, DataGridViewRow).Cells(4).Value) _
-                            Select CStr(DirectCast(x, DataGridViewRow).Cells(1).Value)).ToList())
-        If scListRT.Count > 0 Then
+        installList.AddRange((From x As DataGridViewRow In DataGridView1.Rows _
+                            Where CBool(x.Cells(4).Value) _
+                            Select CStr(x.Cells(1).Value)).ToList())
+        If installList.Count > 0 Then
             Me.Enabled = False
             scriptInstall.RunWorkerAsync()
         Else
@@ -330,7 +317,4 @@ Public Class Scripts
         End Try
     End Sub
 
-    Private Sub DataGridView1_CellPainting(sender As Object, e As DataGridViewCellPaintingEventArgs) Handles DataGridView1.CellPainting
-
-    End Sub
 End Class
