@@ -56,20 +56,20 @@ Public Class OFXClass
     Private Function SecID(ByVal rowIndex As Integer) As XElement
         Dim myDataGridViewRow As DataGridViewRow = Nothing
         Try
-            Dim nRow = New XElement("SECID")
+            Dim result = New XElement("SECID")
             myDataGridViewRow = Form1.DataGridView1.Rows(rowIndex)
 
             ' The stock table is searched on column 0 equal to the ticker, and column 2 is
             ' returned. With no match, UniqueId is Nothing, the next line throws, and the catch
             ' reports the ticker and row.
-            Dim UniqueId = (From x In Form1.StocksTable.Rows Where DirectCast(x, DataRow)(0).ToString = CStr(myDataGridViewRow.Cells("Ticker").Value) Select CStr(DirectCast(x, DataRow)(2))).FirstOrDefault
+            Dim UniqueId = (From x As DataRow In Form1.StocksTable.Rows Where x(0).ToString = CStr(myDataGridViewRow.Cells("Ticker").Value) Select CStr(x(2))).FirstOrDefault
             ' A stored id beginning with "iCreate" is replaced by the ticker itself. Keep this
             ' test identical to the one on the next line, or UNIQUEID and UNIQUEIDTYPE will
             ' disagree.
-            nRow.Add(New XElement("UNIQUEID", If(UniqueId.StartsWith("iCreate"), myDataGridViewRow.Cells("Ticker").Value, UniqueId)))
+            result.Add(New XElement("UNIQUEID", If(UniqueId.StartsWith("iCreate"), myDataGridViewRow.Cells("Ticker").Value, UniqueId)))
             ' Any id not beginning with "iCreate" is labelled as a CUSIP.
-            nRow.Add(New XElement("UNIQUEIDTYPE", If(UniqueId.StartsWith("iCreate"), "TICKER", "CUSIP")))
-            Return nRow
+            result.Add(New XElement("UNIQUEIDTYPE", If(UniqueId.StartsWith("iCreate"), "TICKER", "CUSIP")))
+            Return result
         Catch exception As Exception
             Throw New ArgumentException(
                 $"Error adding SECID for: {If(IsDBNull(myDataGridViewRow.Cells("Ticker").Value), "Null Ticker", CStr(myDataGridViewRow.Cells("Ticker").Value))}, line No: {rowIndex}, MSG: {If(exception.Message.Length > 2, ", MSG: " & exception.Message, "")}" & vbCrLf)
@@ -87,7 +87,6 @@ Public Class OFXClass
             result.Add(InvTran(rowIndex))
             result.Add(SecID(rowIndex))
             Dim Row = Form1.DataGridView1.Rows(rowIndex)
-            Dim Income = Row.Cells("Option").Value
             result.Add(New XElement("UNITS", Row.Cells("Units").Value))
             result.Add(New XElement("UNITPRICE", Row.Cells("Price").Value))
             ' FEES is written only when above zero. A zero or negative fee is left out, and a null
@@ -487,7 +486,6 @@ Public Class OFXClass
         Try
             Dim result = New XElement("SELLOTHER")
             result.Add(InvSell(rowIndex))
-            Dim Row = Form1.DataGridView1.Rows(rowIndex)
             Return result
         Catch exception As Exception
             Throw New ArgumentException(
