@@ -3,8 +3,6 @@
 ''' phrases.
 ''' </summary>
 Public Class Help
-    Dim isScaled As Boolean = False
-
     Private Sub Help_Load(sender As Object, e As System.EventArgs) Handles Me.Load
         AutoScaleDimensions = New System.Drawing.SizeF(96.0!, 96.0!)
         AutoScaleMode = System.Windows.Forms.AutoScaleMode.Dpi
@@ -30,7 +28,7 @@ Public Class Help
         Me.RichTextBox1.SelectionColor = Color.SaddleBrown
 
 
-        Dim myS5Array As String() = New String() _
+        Dim headings As String() = New String() _
        {
            "1. The Top Menu",
            "2. The Script Stack",
@@ -40,8 +38,8 @@ Public Class Help
        }
 
         ' Each heading must appear in help_Main1 exactly, with the same case, to be styled.
-        For Each section5 As String In myS5Array
-            Me.RichTextBox1.Find(section5, RichTextBoxFinds.MatchCase)
+        For Each heading As String In headings
+            Me.RichTextBox1.Find(heading, RichTextBoxFinds.MatchCase)
             Me.RichTextBox1.SelectionFont = New Font("Tahoma", 10, FontStyle.Bold)
             Me.RichTextBox1.SelectionColor = Color.Black
         Next
@@ -113,19 +111,5 @@ Public Class Help
         ' e.g. a height of 323 gives 273.
         Me.SplitContainer1.SplitterDistance = SplitContainer1.Height - 50
     End Sub
-
-    Private Sub Panel2_Paint(sender As System.Object, e As System.Windows.Forms.PaintEventArgs)
-        Dim graphics As System.Drawing.Graphics = e.Graphics
-        Dim rectangle2 As System.Drawing.Rectangle
-        rectangle2 = New Rectangle(9, 4, Me.RichTextBox1.Bounds.Width, Me.RichTextBox1.Height)
-        graphics.DrawString("galriNor Investment Help - Usage", New Font("Tahoma", 11, FontStyle.Bold), Brushes.SaddleBrown, rectangle2)
-
-        Dim rectangle1 As System.Drawing.Rectangle
-        rectangle1 = New Rectangle(9, 20, Me.RichTextBox1.Width - 10, Me.RichTextBox1.Height)
-        graphics.DrawString(My.Settings.help_Main1, New Font("Tahoma", 8.5F, FontStyle.Regular), Brushes.Black, rectangle1)
-
-
-    End Sub
-
 
 End Class
