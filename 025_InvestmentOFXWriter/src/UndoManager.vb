@@ -43,15 +43,13 @@ Public Class UndoManager
         If CanUndo() = False Then Return
         ' The current state is saved first so this step can itself be reversed.
         _redoStack.Push(New DataTableMemento(table))
-        Dim value = _undoStack.Pop()
-        value.Restore(table)
+        _undoStack.Pop().Restore(table)
     End Sub
 
     Public Sub Redo(table As DataTable)
         If CanRedo() = False Then Return
         _undoStack.Push(New DataTableMemento(table))
-        Dim value = _redoStack.Pop()
-        value.Restore(table)
+        _redoStack.Pop().Restore(table)
     End Sub
 
     Private Class DataTableMemento
