@@ -24,7 +24,7 @@ Partial Friend Class MyApplication
                 My.Settings.Save()
             End If
             If Not Directory.Exists(dir) Then
-                Dim di = Directory.CreateDirectory(dir)
+                Directory.CreateDirectory(dir)
             End If
             File.AppendAllText(Path.Combine(dir, $"{My.Application.Info.AssemblyName}_Unhandled.txt"),
                            $"{My.Computer.Clock.GmtTime} - Unhandled Exception ({My.Application.Info.Version}): {e.Exception.Message} - {e.Exception.StackTrace}{vbCrLf}")
@@ -38,7 +38,7 @@ Partial Friend Class MyApplication
             ' Runs after the reset attempt, even when that attempt failed with a configuration
             ' error.
             If Not Directory.Exists(dir) Then
-                Dim di = Directory.CreateDirectory(dir)
+                Directory.CreateDirectory(dir)
             End If
             File.AppendAllText(Path.Combine(dir, $"{My.Application.Info.AssemblyName}_Unhandled.txt"), $"{My.Computer.Clock.GmtTime} - Unhandled Exception ({My.Application.Info.Version}): {e.Exception.Message} - {e.Exception.StackTrace}{vbCrLf}")
             ' The crash flag is set only if the log write above succeeded.
