@@ -89,11 +89,11 @@ Public Class Pershing
                     End Using
                 End Using
             End If
-            Dim accountID = payload.Item2.Where(Function(r) r(0).StartsWith("Account", StringComparison.OrdinalIgnoreCase)).FirstOrDefault()
+            Dim accountRow = payload.Item2.Where(Function(r) r(0).StartsWith("Account", StringComparison.OrdinalIgnoreCase)).FirstOrDefault()
             ' This takes the text after the last colon, so "Account: 12345" gives "12345". A cell
             ' with no colon is used whole, and when no account row exists a fixed fallback id is
             ' used.
-            Dim acid As String = If(accountID IsNot Nothing AndAlso accountID.Length > 0, accountID(0).Split(":").Last.Trim(), "1234567890")
+            Dim acid As String = If(accountRow IsNot Nothing AndAlso accountRow.Length > 0, accountRow(0).Split(":").Last.Trim(), "1234567890")
             acid = acid.Trim
             ' The Tag falls back when acid is empty, but csDict below still keys on the empty
             ' acid.
@@ -206,8 +206,6 @@ Public Class Pershing
                     ' Parse numerical fields
                     rowNew.Item("Units") = Math.Abs(Double.Parse(ro(If(headerIndices.ContainsKey("Quantity"), headerIndices("Quantity"), 8)), NumberStyles.Any, currentCulture))
                     'WELTETIX-201 Use Fee instead of Principal.
-                    Dim preservedFee As Double = 0
-                    If headerIndices.ContainsKey("Commission / Fees") Then preservedFee = headerIndices("Commission / Fees")
                     ' Units, Fees and Total keep only the magnitude. NumberStyles.Any accepts
                     ' currency signs, grouping and parentheses: "($1,234.50)" parses as -1234.5
                     ' under en-US and is stored as 1234.5. Position 11 is used when the header has
@@ -258,11 +256,11 @@ Public Class Pershing
                     If Not String.IsNullOrWhiteSpace(ro(If(headerIndices.ContainsKey("Security ID"), headerIndices("Security ID"), 2))) Then
                         ' Used to update stock table
                         If Not dStockList.Any(Function(x) x.xTicker = ro(If(headerIndices.ContainsKey("Security ID"), headerIndices("Security ID"), 2))) Then
-                            Dim tD As String = ro(If(headerIndices.ContainsKey("Security ID"), headerIndices("Security ID"), 2))
-                            If Not IsDBNull(tD) Then
+                            Dim secID As String = ro(If(headerIndices.ContainsKey("Security ID"), headerIndices("Security ID"), 2))
+                            If Not IsDBNull(secID) Then
                                 dStockList.Add(New StockID With {
-                                    .xTicker = tD,
-                                    .xName = tD,
+                                    .xTicker = secID,
+                                    .xName = secID,
                                     .xCUSIP = ro.ElementAtOrDefault(If(headerIndices.ContainsKey("Cusip"), headerIndices("Cusip"), 17))
                                 })
                             End If
@@ -469,11 +467,8 @@ Public Class Pershing
         If ParseNoDriverExcel(fpath, retTable, stockTable, tBox) Then Return True
         'Potentially useful if the Microsoft query driver is available
         Dim ErrorBuilder As StringBuilder = New StringBuilder
-        Dim memo As String = String.Empty
         Dim tDate As Date = Nothing, sDate As Date = Nothing
         Dim dStockList As List(Of StockID) = New List(Of StockID)
-        Dim bRows As New List(Of String())
-        Dim hpBRows As New Dictionary(Of String, Integer)
         'decided to cut off at 32 characters, extra caracters will generate an error at upload else
         Dim oleTable As New DataTable
         Dim dataStart As (success As Boolean, message As String) = GetData(fpath, oleTable)
@@ -482,34 +477,11 @@ Public Class Pershing
             MessageBox.Show(dataStart.message, "Error loading", MessageBoxButtons.OK, MessageBoxIcon.Warning)
             Return False
         End If
-        Dim hcol() As String = {
-            "Date",
-            "Account Type",
-            "Security ID",
-            "Activity Description",
-            "Net Amount",
-            "Details",
-            "Trade Date",
-            "Quantity",
-            "Price",
-            "Principal",
-            "Commission / Fees",
-            "Settlement Date",
-            "Balance Type",
-            "Principal In Local Currency",
-            "Commission / Fees In Local Currency",
-            "Net Amount In Local Currency",
-            "Price In Local Currency",
-            "Cusip",
-            "Payee",
-            "Paid For",
-            "Request Reason"
-        }
         'WELTETIX-118 Alter the search of the idx to avoid problems with merged cells over the data table header
         Dim headRow As DataRow = oleTable.Rows.Cast(Of DataRow)() _
                             .Where(Function(x) x.ItemArray().Contains("Activity Description") AndAlso
                                        (x.ItemArray().Contains("Account Type") OrElse x.ItemArray().Contains("Type"))) _
-                            .Select(Function(x) x).FirstOrDefault()
+                            .FirstOrDefault()
 
         ' headRow is the first row with a cell exactly equal to "Activity Description" and another
         ' equal to "Account Type" or "Type". Matching cell text rather than a position skips title
@@ -518,12 +490,12 @@ Public Class Pershing
             MessageBox.Show($"Unable to detect expected transactions' header. Ensure you have a Pershing excel file.", "Error loading", MessageBoxButtons.OK, MessageBoxIcon.Warning)
             Return False
         End If
-        Dim accounttRow As DataRow = oleTable.Rows.Cast(Of DataRow)() _
+        Dim accountRow As DataRow = oleTable.Rows.Cast(Of DataRow)() _
                             .Where(Function(x) Not IsNothing(x.ItemArray.Where(Function(w) Not IsDBNull(w) AndAlso CStr(w).StartsWith("Account")).FirstOrDefault())).FirstOrDefault()
 
         ' The id comes from the first cell, or the second when the first is empty, of the first
         ' row with a cell starting with "Account", taking the text after the last colon.
-        Dim acid As String = If(IsNothing(accounttRow), ":1234567890", CStr(If(IsDBNull(accounttRow.ItemArray(0)), accounttRow.ItemArray(1), accounttRow.ItemArray(0)))).Split(":").Last.Trim
+        Dim acid As String = If(IsNothing(accountRow), ":1234567890", CStr(If(IsDBNull(accountRow.ItemArray(0)), accountRow.ItemArray(1), accountRow.ItemArray(0)))).Split(":").Last.Trim
         If String.IsNullOrEmpty(acid) Then acid = "1234567890"
         Dim csDict As New Dictionary(Of String, String)
         Dim symbol As String = String.Empty
@@ -575,7 +547,7 @@ Public Class Pershing
             If headRow.ItemArray().Contains("Account Nickname") OrElse IsDBNull(headRow.ItemArray(6)) Then
                 ' WELTETIX-281 verify the account id is in the header, 
                 If headRow.ItemArray().Contains("Account") Then
-                    For Each ictm As String In {
+                    For Each colName As String In {
                         "Date",
                         "Account",
                         "Type",
@@ -601,7 +573,7 @@ Public Class Pershing
                     }
                         ' The index is the name's position in this same list plus one. For
                         ' example, "Security ID" is at 4 and maps to column 5.
-                        hIDX.Add(If(ictm.Equals("Type"), "Account Type", ictm), Array.IndexOf(New String() {
+                        hIDX.Add(If(colName.Equals("Type"), "Account Type", colName), Array.IndexOf(New String() {
                         "Date",
                         "Account",
                         "Type",
@@ -624,10 +596,10 @@ Public Class Pershing
                         "Payee",
                         "Paid For",
                         "Request Reason"
-                    }, ictm) + 1)
+                    }, colName) + 1)
                     Next
                 Else
-                    For Each ictm As String In {
+                    For Each colName As String In {
                         "Date",
                         "Type",
                         "Account Nickname",
@@ -650,7 +622,7 @@ Public Class Pershing
                         "Paid For",
                         "Request Reason"
                     }
-                        hIDX.Add(If(ictm.Equals("Type"), "Account Type", ictm), Array.IndexOf(New String() {
+                        hIDX.Add(If(colName.Equals("Type"), "Account Type", colName), Array.IndexOf(New String() {
                             "Date",
                             "Type",
                             "Account Nickname",
@@ -672,11 +644,11 @@ Public Class Pershing
                             "Payee",
                             "Paid For",
                             "Request Reason"
-                        }, ictm) + 1)
+                        }, colName) + 1)
                     Next
                 End If
             Else
-                For Each ictm As String In {
+                For Each colName As String In {
                     "Date",
                     "Type",
                     "Security ID",
@@ -700,7 +672,7 @@ Public Class Pershing
                 }
                     ' Here "Security ID" is at 2 and maps to column 3, since there is no account
                     ' or nickname column.
-                    hIDX.Add(If(ictm.Equals("Type"), "Account Type", ictm), Array.IndexOf(New String() {
+                    hIDX.Add(If(colName.Equals("Type"), "Account Type", colName), Array.IndexOf(New String() {
                         "Date",
                         "Type",
                         "Security ID",
@@ -721,7 +693,7 @@ Public Class Pershing
                         "Payee",
                         "Paid For",
                         "Request Reason"
-                    }, ictm) + 1)
+                    }, colName) + 1)
                 Next
             End If
         Else
@@ -748,16 +720,16 @@ Public Class Pershing
                 "Paid For",
                 "Request Reason"
             }
-            Dim ictx As Integer = 0
+            Dim colIdx As Integer = 0
             ' A non-empty header cell maps to its own position, and an empty cell takes the dCols
             ' name at the same position. No two names may collide, or Add throws outside any Try.
-            For Each ictm As Object In headRow.ItemArray
-                If IsDBNull(ictm) Then
-                    hIDX.Add(dCols(ictx), ictx)
+            For Each colName As Object In headRow.ItemArray
+                If IsDBNull(colName) Then
+                    hIDX.Add(dCols(colIdx), colIdx)
                 Else
-                    hIDX.Add(CStr(ictm), Array.IndexOf(headRow.ItemArray, ictm))
+                    hIDX.Add(CStr(colName), Array.IndexOf(headRow.ItemArray, colName))
                 End If
-                ictx += 1
+                colIdx += 1
             Next
         End If
 
@@ -885,8 +857,7 @@ Public Class Pershing
 
     Private Function GetCurrencies() As String()
         Dim isoSymbols As New List(Of String)
-        Dim cultureInfos() As CultureInfo = CultureInfo.GetCultures(CultureTypes.AllCultures)
-        For Each ci As CultureInfo In cultureInfos
+        For Each ci As CultureInfo In CultureInfo.GetCultures(CultureTypes.AllCultures)
             Dim region As RegionInfo
             Try
                 ' Neutral cultures and the invariant culture (empty name) have no region and are
@@ -928,8 +899,8 @@ Public Class Pershing
                 ' message and returns False.
                 connection.Open()
                 ' Only the first table the provider lists is read.
-                Dim firstTable As DataTable = connection.GetOleDbSchemaTable(OleDbSchemaGuid.Tables, New Object() {Nothing, Nothing, Nothing, "TABLE"})
-                Dim sql = "SELECT * FROM [" & firstTable.Rows(0)("TABLE_NAME") & "]"
+                Dim tables As DataTable = connection.GetOleDbSchemaTable(OleDbSchemaGuid.Tables, New Object() {Nothing, Nothing, Nothing, "TABLE"})
+                Dim sql = "SELECT * FROM [" & tables.Rows(0)("TABLE_NAME") & "]"
                 Using da As New OleDbDataAdapter(sql, connection)
                     da.Fill(payload)
                 End Using
@@ -942,19 +913,19 @@ Public Class Pershing
 
     Private Sub UpdateStockTable(stockTable As DataTable, stockList As List(Of StockID), xBox As TextBox)
         For Each stock As StockID In stockList
-            Dim previousTicker As Integer = 0
+            Dim nextId As Integer = 0
             Try
                 ' Ticker is matched with Object.Equals, which is case-sensitive and also requires
                 ' the same type.
-                Dim relative As DataRow = stockTable.Rows.Cast(Of DataRow)().Where(Function(x) x.Item("Ticker").Equals(stock.xTicker)).Select(Function(x) x).FirstOrDefault
+                Dim relative As DataRow = stockTable.Rows.Cast(Of DataRow)().Where(Function(x) x.Item("Ticker").Equals(stock.xTicker)).FirstOrDefault
                 Try
                     ' The next generated id is one above the largest numeric suffix of existing
                     ' "iCreateOFX" CUSIPs, so iCreateOFX0007 gives 8. It is recomputed for each
                     ' stock, so rows added earlier in this loop count. A non-numeric suffix makes
                     ' CInt throw, and numbering restarts at 1.
-                    previousTicker = stockTable.Rows.Cast(Of DataRow)().Where(Function(x) x.Item("CUSIP").ToString.StartsWith("iCreateOFX")).Select(Function(x) CInt(x.Item("CUSIP").ToString.Replace("iCreateOFX", Nothing))).DefaultIfEmpty(0).Max + 1
+                    nextId = stockTable.Rows.Cast(Of DataRow)().Where(Function(x) x.Item("CUSIP").ToString.StartsWith("iCreateOFX")).Select(Function(x) CInt(x.Item("CUSIP").ToString.Replace("iCreateOFX", Nothing))).DefaultIfEmpty(0).Max + 1
                 Catch ex As Exception
-                    previousTicker = 1
+                    nextId = 1
                 End Try
                 If relative Is Nothing Then
                     Dim stockNew As DataRow = stockTable.NewRow
@@ -963,7 +934,7 @@ Public Class Pershing
                     stockNew.ItemArray = {
                         stock.xTicker,
                         stock.xName,
-                        If(String.IsNullOrEmpty(stock.xCUSIP), "iCreateOFX" & previousTicker.ToString("0000"), stock.xCUSIP),
+                        If(String.IsNullOrEmpty(stock.xCUSIP), "iCreateOFX" & nextId.ToString("0000"), stock.xCUSIP),
                         stock.xPrice,
                         stock.xPriceDate
                     }
