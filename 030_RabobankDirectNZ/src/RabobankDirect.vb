@@ -17,7 +17,7 @@ Public Class RabobankDirect
         Dim xPriceDate As Date
     End Structure
     Public Function GetButton(btName As String) As ToolStripButton Implements IDynamic.GetButton
-        Dim newButton As New System.Windows.Forms.ToolStripButton With {
+        Return New ToolStripButton With {
             .AutoSize = False,
             .Size = New System.Drawing.Size(140, 40),
             .Name = "RabobankDirectNZ",
@@ -28,7 +28,6 @@ Public Class RabobankDirect
             .Image = My.Resources.RabobankDirectRS,
             .ImageScaling = ToolStripItemImageScaling.None,
             .Tag = "Rabobank Direct"}
-        Return newButton
     End Function
 
     Public Function Gettrans(fpath As String, retTable As DataTable, stockTable As DataTable, tBox As TextBox) As Boolean Implements IDynamic.Gettrans
@@ -91,7 +90,7 @@ Public Class RabobankDirect
                         ' next one is the price, e.g. " 100 2.50" gives 100 units at 2.50. Rows
                         ' without a match are held in qedList and handled after the file is read.
                         If Regex.Match(qline(1).Trim, "\s+([0-9]*[,.]?[0-9]+)").Groups.Count = 2 Then
-                            qrow.Item("Units") = Decimal.Parse(Regex.Match(qline(1).Trim, "\s+([0-9]*[,.]?[0-9]+)").Value.ToString.Trim, NumberStyles.Any, NZculture)
+                            qrow.Item("Units") = Decimal.Parse(Regex.Match(qline(1).Trim, "\s+([0-9]*[,.]?[0-9]+)").Value.Trim, NumberStyles.Any, NZculture)
                             qrow.Item("Price") = Decimal.Parse(Regex.Match(qline(1).Trim, "\s+([0-9]*[,.]?[0-9]+)").NextMatch.ToString.Trim, NumberStyles.Any, NZculture)
                         Else
                             qedList.Add(qline)
@@ -112,7 +111,7 @@ Public Class RabobankDirect
                         qrow.Item("Ticker") = String.Join("",
                             {
                                 New String(qMemo.Split(CChar(" ")).Where(Function(x) Not String.IsNullOrEmpty(x.Trim())).Select(Function(x) x.Trim()(0)).ToArray())})
-                        Dim qStock = (stockList.Where(Function(x) x.xTicker.Equals(CStr(qrow.Item("Ticker")))).Select(Function(x) x)).FirstOrDefault
+                        Dim qStock = stockList.Where(Function(x) x.xTicker.Equals(CStr(qrow.Item("Ticker")))).FirstOrDefault
                         If IsNothing(qStock.xName) Then
                             stockList.Add(New StockID With {.xTicker = qrow.Item("Ticker"), .xName = qMemo, .xPriceDate = rDate, .xPrice = qrow.Item("Price")})
                         Else
@@ -120,7 +119,7 @@ Public Class RabobankDirect
                                 ' tStock is a copy of the structure, so it is removed and re-added
                                 ' to reach the list. Only the latest-dated price per ticker is
                                 ' kept.
-                                Dim tStock = (stockList.Where(Function(x) x.xTicker.Equals(CStr(qrow.Item("Ticker")))).Select(Function(x) x)).FirstOrDefault
+                                Dim tStock = stockList.Where(Function(x) x.xTicker.Equals(CStr(qrow.Item("Ticker")))).FirstOrDefault
                                 If stockList.Count > 0 Then
                                     stockList.Remove(tStock)
                                 End If
@@ -219,7 +218,7 @@ Public Class RabobankDirect
                         ' movement is filled in automatically; anything else goes to the manual
                         ' grid.
                         Dim findTran = rtnList.Where(Function(move) move(0).Trim.Equals(
-                            rDate.ToShortDateString)).Select(Function(move) move).ToList
+                            rDate.ToShortDateString)).ToList
                         If findTran.Count = 1 Then
                             qrow = retTable.NewRow
                             qMemo = If(qList(3).Contains("  "), qList(3).Substring(qList(3).IndexOf("  ")), qList(3)).Trim
@@ -242,23 +241,23 @@ Public Class RabobankDirect
                             qrow.Item("Action") = If(qList(2).Trim.Split(" ").First.Trim.Equals("Sale"), "Mutual Fund - Sell", "Mutual Fund - Buy")
                             ' Finds the index of the first row dated after this trade, so that the
                             ' new row goes just before it.
-                            Dim targeRowId = retTable.Rows().Cast(Of DataRow).Where(
+                            Dim targetRowId = retTable.Rows().Cast(Of DataRow).Where(
                                 Function(qrow1)
                                     Return CDate(qrow1.Item("tDate")).ToOADate > DateTime.Parse(qrow.Item("tDate").ToString).ToOADate
                                 End Function).Select(Function(qrow1)
                                                          Return retTable.Rows.IndexOf(qrow1)
                                                      End Function).FirstOrDefault
-                            If IsNothing(targeRowId) Then
+                            If IsNothing(targetRowId) Then
                                 retTable.Rows.InsertAt(qrow, 0)
                             Else
-                                retTable.Rows.InsertAt(qrow, CInt(targeRowId))
+                                retTable.Rows.InsertAt(qrow, CInt(targetRowId))
                             End If
-                            Dim qStock = (stockList.Where(Function(qx) qx.xTicker.Equals(CStr(qrow.Item("Ticker")))).Select(Function(qx) qx)).FirstOrDefault
+                            Dim qStock = stockList.Where(Function(qx) qx.xTicker.Equals(CStr(qrow.Item("Ticker")))).FirstOrDefault
                             If IsNothing(qStock.xName) Then
                                 stockList.Add(New StockID With {.xTicker = qrow.Item("Ticker"), .xName = qMemo, .xPriceDate = rDate, .xPrice = qrow.Item("Price")})
                             Else
                                 If qStock.xPriceDate.ToOADate < rDate.ToOADate Then
-                                    Dim tStock = (stockList.Where(Function(qx) qx.xTicker.Equals(CStr(qrow.Item("Ticker")))).Select(Function(qx) qx)).FirstOrDefault
+                                    Dim tStock = stockList.Where(Function(qx) qx.xTicker.Equals(CStr(qrow.Item("Ticker")))).FirstOrDefault
                                     If stockList.Count > 0 Then
                                         stockList.Remove(tStock)
                                     End If
@@ -305,25 +304,25 @@ Public Class RabobankDirect
                             runTotal = CDec(qrow.Item("Units")) * CDec(qrow.Item("Price")) + Math.Abs(CDec(qrow.Item("Fees"))) - CDec(qrow.Item("Total"))
                             qrow.Item("Action") = If(CStr(ovRow.Cells(7).Value).Split(CChar(" ")).First.Trim.Equals("Sale"), "Mutual Fund - Sell",
                                 If(runTotal.ToString("N2").Equals(0.ToString("N2")), "Mutual Fund - Buy", "Mutual Fund - Transfer"))
-                            Dim targeRowId = retTable.Rows().Cast(Of DataRow).Where(
+                            Dim targetRowId = retTable.Rows().Cast(Of DataRow).Where(
                                 Function(qrow1)
                                     Return CDate(qrow1.Item("tDate")).ToOADate > DateTime.Parse(qrow.Item("tDate").ToString).ToOADate
                                 End Function).Select(Function(qrow1)
                                                          Return retTable.Rows.IndexOf(qrow1)
                                                      End Function).FirstOrDefault
-                            If IsNothing(targeRowId) Then
+                            If IsNothing(targetRowId) Then
                                 retTable.Rows.InsertAt(qrow, 0)
                             Else
-                                retTable.Rows.InsertAt(qrow, CInt(targeRowId))
+                                retTable.Rows.InsertAt(qrow, CInt(targetRowId))
                             End If
-                            Dim qStock = (stockList.Where(Function(xs) xs.xTicker.Equals(CStr(qrow.Item("Ticker")))).Select(Function(xs) xs)).FirstOrDefault
+                            Dim qStock = stockList.Where(Function(xs) xs.xTicker.Equals(CStr(qrow.Item("Ticker")))).FirstOrDefault
                             If IsNothing(qStock.xName) Then
                                 ' The stock name is the last " + " part of the memo, which for
                                 ' prefilled rows is the name taken from column 3.
                                 stockList.Add(New StockID With {.xTicker = qrow.Item("Ticker"), .xName = CStr(qrow.Item("Memo")).Split(CChar("+")).Last.Trim, .xPriceDate = qrow.Item("tDate"), .xPrice = qrow.Item("Price")})
                             Else
                                 If qStock.xPriceDate.ToOADate < CDate(qrow.Item("tDate")).ToOADate Then
-                                    Dim tStock = (stockList.Where(Function(xd) xd.xTicker.Equals(CStr(qrow.Item("Ticker")))).Select(Function(xd) xd)).FirstOrDefault
+                                    Dim tStock = stockList.Where(Function(xd) xd.xTicker.Equals(CStr(qrow.Item("Ticker")))).FirstOrDefault
                                     If stockList.Count > 0 Then
                                         stockList.Remove(tStock)
                                     End If
@@ -393,10 +392,9 @@ Public Class RabobankDirect
         Dim qtbl As New DataTable
         Dim qList As New List(Of String())
         ' Connect to the XLS sheet
-        Dim dbFileName As String = fName
         Try
             ' Read the XLS file ...
-            Dim XLS_ConnectionString As New OleDb.OleDbConnectionStringBuilder With {.Provider = "Microsoft.ACE.OLEDB.12.0", .DataSource = dbFileName}
+            Dim XLS_ConnectionString As New OleDb.OleDbConnectionStringBuilder With {.Provider = "Microsoft.ACE.OLEDB.12.0", .DataSource = fName}
 
             Dim rDate As Date = Nothing
 
@@ -433,7 +431,7 @@ Public Class RabobankDirect
                     If MessageBox.Show("Unable to load XLS file." + vbCr +
                                        "Please open the file in Excel and Save As a CSV file then selecy OK, else Cancel. ",
                                        "Error loading XLS file.", MessageBoxButtons.OKCancel, MessageBoxIcon.Exclamation) = DialogResult.OK Then
-                        Dim fileReader As String() = Nothing
+                        Dim fields As String() = Nothing
                         Dim rDate As Date = Nothing
                         ' Read the stocks detail from the csv document
                         Using OFD As New OpenFileDialog With {
@@ -444,9 +442,9 @@ Public Class RabobankDirect
                                 ' Read from the users stock csv file
                                 Using StockParser As New TextFieldParser(OFD.FileName) With {.HasFieldsEnclosedInQuotes = True, .Delimiters = New String() {",", ";"}}
                                     While Not StockParser.EndOfData
-                                        fileReader = StockParser.ReadFields()
-                                        If Date.TryParseExact(fileReader(1).Trim, "d/M/yyyy", NZCulture, System.Globalization.DateTimeStyles.None, rDate) Then
-                                            qList.Add({rDate.ToShortDateString, fileReader(2).Trim, Decimal.Parse(fileReader(3).Trim, NumberStyles.Any, NZCulture).ToString, (Decimal.Parse(fileReader(4).Trim, NumberStyles.Any, NZCulture)).ToString, (Decimal.Parse(fileReader(5).Trim, NumberStyles.Any, NZCulture)).ToString})
+                                        fields = StockParser.ReadFields()
+                                        If Date.TryParseExact(fields(1).Trim, "d/M/yyyy", NZCulture, System.Globalization.DateTimeStyles.None, rDate) Then
+                                            qList.Add({rDate.ToShortDateString, fields(2).Trim, Decimal.Parse(fields(3).Trim, NumberStyles.Any, NZCulture).ToString, (Decimal.Parse(fields(4).Trim, NumberStyles.Any, NZCulture)).ToString, (Decimal.Parse(fields(5).Trim, NumberStyles.Any, NZCulture)).ToString})
                                         End If
                                     End While
                                 End Using
