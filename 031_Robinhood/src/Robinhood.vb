@@ -52,7 +52,7 @@ Public Class Robinhood
 
                     Next
                     ' maxcol is the zero-based index of the last named column, not a count.
-                    maxcol = cols.Values.Select(Function(q) q).Max
+                    maxcol = cols.Values.Max
                 End If
                 ' An account statement's rows are read by the "date" branch's row loop below.
                 If columns.Intersect(reqHeader).Count = reqHeader.Length Then
@@ -69,15 +69,15 @@ Public Class Robinhood
                         End If
                     Next
 
-                    Dim header As List(Of String()) = New List(Of String())
+                    Dim dataRows As List(Of String()) = New List(Of String())
 
                     While Not MyReader.EndOfData
 
-                        header.Add(MyReader.ReadFields())
+                        dataRows.Add(MyReader.ReadFields())
                     End While
-                    header.Reverse()
-                    Dim transactions As New List(Of DataRow)(header.Count)
-                    For Each trow As String() In header
+                    dataRows.Reverse()
+                    Dim transactions As New List(Of DataRow)(dataRows.Count)
+                    For Each trow As String() In dataRows
                         If Date.TryParseExact(trow(cols("Activity Date")).Trim, {"M/d/yyyy", "M/dd/yyyy"}, CultureInfo.InvariantCulture, DateTimeStyles.None, tDate) Then
                             Try
                                 If dateCount.ContainsKey(tDate) Then
@@ -119,19 +119,19 @@ Public Class Robinhood
                                         sdesc = trow(cols("Description")).Split(ControlChars.Lf).First.Trim
                                     ElseIf Not String.IsNullOrEmpty(trow(cols("Quantity")).Trim) Then
                                         Dim words = trow(cols("Description")).Split(" "c)
-                                        Dim tasOOF As Date = Date.ParseExact(words(1).Trim, "M/d/yyyy", CultureInfo.InvariantCulture)
-                                        Dim strik = Math.Abs(Double.Parse(words.Last, NumberStyles.Any, New CultureInfo("en-US")))
+                                        Dim expiry As Date = Date.ParseExact(words(1).Trim, "M/d/yyyy", CultureInfo.InvariantCulture)
+                                        Dim strike = Math.Abs(Double.Parse(words.Last, NumberStyles.Any, New CultureInfo("en-US")))
 
                                         ' Builds an OCC-style option symbol from the description's
                                         ' leading words. "XYZ 1/17/2025 Call $150.00" gives root
                                         ' XYZ, expiry 250117, C, and strike 150 × 1000 padded to
                                         ' eight digits, so "XYZ250117C00150000".
-                                        stock = String.Format("{0}{1:yyMMdd}{2}{3:00000000}", words(0), tasOOF, If(words(2).Contains("Call"), "C", "P"), strik * 1000)
+                                        stock = String.Format("{0}{1:yyMMdd}{2}{3:00000000}", words(0), expiry, If(words(2).Contains("Call"), "C", "P"), strike * 1000)
                                         sdesc = trow(cols("Description")).Trim
 
                                         thisRow("Ticker") = stock
-                                        thisRow("dtExpire") = tasOOF
-                                        thisRow("Option2") = strik
+                                        thisRow("dtExpire") = expiry
+                                        thisRow("Option2") = strike
                                         If CStr(thisRow("Action")).Equals("OASGN") Then
                                             Dim actname = $"OASGN - {If(sdesc.Contains("Put"), "Put", "Call")}"
                                             thisRow("Action") = actname
@@ -159,8 +159,6 @@ Public Class Robinhood
                         End Try
                     Next
                 ElseIf columns(0).Equals("date") OrElse columns(0).Equals("account") Then ' new App format, or an account statement
-                    Dim requiredColumns =
-                            {"created_at", "settlement_date"}
                     For Each colhdr As String In columns
                         If Not String.IsNullOrEmpty(colhdr) Then
                             cols(colhdr) = Array.IndexOf(columns, colhdr)
@@ -208,7 +206,7 @@ Public Class Robinhood
                                     ' as name and CUSIP. UpdateStock later replaces such a name
                                     ' because Name equals Ticker. The values are in stockTable
                                     ' column order: Ticker, Name, CUSIP, Price, PriceDate.
-                                    If IsNothing(stockTable.Rows.Cast(Of Object).Select(Function(x) CType(x, DataRow)).Where(Function(x) x("Ticker").Equals(tickerSymbol)).Select(Function(x) x).FirstOrDefault) Then
+                                    If IsNothing(stockTable.Rows.Cast(Of DataRow).Where(Function(x) x("Ticker").Equals(tickerSymbol)).FirstOrDefault) Then
                                         Try
                                             Dim newTicker = stockTable.NewRow
                                             newTicker.ItemArray = {tickerSymbol, tickerSymbol, tickerSymbol, columns(cols("price")), lastDate}
@@ -301,7 +299,7 @@ Public Class Robinhood
     ''' </summary>
     Private Shared Function UpdateStock(stockTable As DataTable, stockDes() As Object) As Boolean
         Try
-            Dim currstock As DataRow = stockTable.Rows.Cast(Of Object).Where(Function(x) CType(x, DataRow)("Ticker").ToString = CStr(stockDes(0))).Select(Function(x) CType(x, DataRow)).FirstOrDefault
+            Dim currstock As DataRow = stockTable.Rows.Cast(Of DataRow).Where(Function(x) x("Ticker").ToString = CStr(stockDes(0))).FirstOrDefault
             If Not IsNothing(currstock) Then
                 ' A name equal to the ticker is a placeholder, so it is replaced by the
                 ' description.
@@ -315,7 +313,7 @@ Public Class Robinhood
                 ' Next synthetic CUSIP number. If the highest existing one is "iCreateOFX0007",
                 ' this gives 8 and "iCreateOFX0008". A non-numeric suffix makes CInt throw, and
                 ' the swallowed exception means the stock is not added.
-                Dim tickerno As Integer = (stockTable.Rows.Cast(Of Object).Where(Function(x) CType(x, DataRow)("CUSIP").ToString.StartsWith("iCreateOFX")).Select(Function(x) CInt(CType(x, DataRow)("CUSIP").ToString.Replace("iCreateOFX", Nothing))).DefaultIfEmpty(0).Max) + 1
+                Dim tickerno As Integer = (stockTable.Rows.Cast(Of DataRow).Where(Function(x) x("CUSIP").ToString.StartsWith("iCreateOFX")).Select(Function(x) CInt(x("CUSIP").ToString.Replace("iCreateOFX", Nothing))).DefaultIfEmpty(0).Max) + 1
                 Dim newTicker = stockTable.NewRow
                 newTicker.ItemArray = {stockDes(0), stockDes(1), If(String.IsNullOrEmpty(stockDes(2)), $"iCreateOFX{tickerno:0000}", stockDes(2)), stockDes(3), stockDes(4)}
                 stockTable.Rows.Add(newTicker)
@@ -341,8 +339,8 @@ Public Class Robinhood
     ''' </summary>
     Private Function GetStock(stocks As DataTable, ticker() As Object) As Boolean
         Try
-            Dim stockrow = stocks.Rows.Cast(Of Object).Where(Function(x) CType(x, DataRow)("Ticker").ToString = CStr(ticker(0))).Select(Function(x) CType(x, DataRow)).FirstOrDefault
-            Dim newdlrbh As Rbnhd = Nothing
+            Dim stockrow = stocks.Rows.Cast(Of DataRow).Where(Function(x) x("Ticker").ToString = CStr(ticker(0))).FirstOrDefault
+            Dim instrument As Rbnhd = Nothing
             Dim newquote As Stquote = Nothing
             Dim result As String = Nothing
             If IsNothing(stockrow) Then
@@ -358,11 +356,11 @@ Public Class Robinhood
                                 xwriter.Flush()
                                 xstream.Position = 0
                                 cmSer = New Json.DataContractJsonSerializer(GetType(Rbnhd))
-                                newdlrbh = CType(cmSer.ReadObject(xstream), Rbnhd)
+                                instrument = CType(cmSer.ReadObject(xstream), Rbnhd)
                                 ' The quote is fetched only for an "active" instrument. A missing
                                 ' state throws, making the lookup fail.
-                                If newdlrbh.state.Equals("active") Then
-                                    result = Encoding.ASCII.GetString(webClient.DownloadData(New Uri(newdlrbh.quote)))
+                                If instrument.state.Equals("active") Then
+                                    result = Encoding.ASCII.GetString(webClient.DownloadData(New Uri(instrument.quote)))
                                     ' The stream is emptied and reused for the quote. The writer
                                     ' is flushed before rewinding so the reader sees the new text.
                                     xstream.SetLength(0)
@@ -377,11 +375,11 @@ Public Class Robinhood
                     End Using
                     newstockrow = stocks.NewRow
                     ' Without a quote, the CSV price and settlement date are stored instead.
-                    newstockrow.ItemArray = {CStr(ticker(0)), newdlrbh.name, newdlrbh.bloomberg_unique,
+                    newstockrow.ItemArray = {CStr(ticker(0)), instrument.name, instrument.bloomberg_unique,
                         If(IsNothing(newquote), CStr(ticker(2)), newquote.last_trade_price),
                             If(IsNothing(newquote), CDate(ticker(1)), Date.Parse(newquote.updated_at))}
                     stocks.Rows.Add(newstockrow)
-                    newdlrbh = Nothing
+                    instrument = Nothing
                 Catch ex As Exception
                     Return False
                 End Try
@@ -402,9 +400,9 @@ Public Class Robinhood
                                             xwriter.Flush()
                                             xstream.Position = 0
                                             cmSer = New Json.DataContractJsonSerializer(GetType(Rbnhd))
-                                            newdlrbh = CType(cmSer.ReadObject(xstream), Rbnhd)
-                                            If newdlrbh.state.Equals("active") Then
-                                                result = Encoding.ASCII.GetString(webClient.DownloadData(New Uri(newdlrbh.quote)))
+                                            instrument = CType(cmSer.ReadObject(xstream), Rbnhd)
+                                            If instrument.state.Equals("active") Then
+                                                result = Encoding.ASCII.GetString(webClient.DownloadData(New Uri(instrument.quote)))
                                                 xstream.SetLength(0)
                                                 xwriter.Write(result)
                                                 xwriter.Flush()
