@@ -3,7 +3,6 @@ using System.Collections.Generic;
 using System.Data;
 using System.Drawing;
 using System.Linq;
-using System.Runtime.CompilerServices;
 using System.Text;
 using System.Windows.Forms;
 using Microsoft.VisualBasic;
@@ -117,14 +116,13 @@ public class ScottradeAdvisors : IDynamic
                         catch (Exception ex2)
                         {
                             ProjectData.SetProjectError(ex2);
-                            Exception ex = ex2;
-                            emsgBuilder.Append(ex.Message + "\r\n");
+                            emsgBuilder.Append(ex2.Message + "\r\n");
                             ProjectData.ClearProjectError();
                         }
                     }
                     // The CSV action text is kept in OAction before Action is replaced by the
                     // mapped type.
-                    values["OAction"] = RuntimeHelpers.GetObjectValue(values["Action"]);
+                    values["OAction"] = values["Action"];
                     switch (values["Action"].ToString())
                     {
                         case "Dividends":
@@ -133,7 +131,7 @@ public class ScottradeAdvisors : IDynamic
                             // ticker become plain income or expense; with a ticker they become
                             // investment income.
                             values["Option"] = ((Operators.CompareString(values["Action"].ToString(), "Interest", TextCompare: false) == 0) ? "INTEREST" : "DIV");
-                            values["Action"] = ((Information.IsDBNull(RuntimeHelpers.GetObjectValue(values["Ticker"])) || string.IsNullOrEmpty(values["Ticker"].ToString())) ? ((Operators.CompareString(array[7], "Debit", TextCompare: false) == 0) ? "Other Expense" : "Other Income") : "Investment Income");
+                            values["Action"] = ((Information.IsDBNull(values["Ticker"]) || string.IsNullOrEmpty(values["Ticker"].ToString())) ? ((Operators.CompareString(array[7], "Debit", TextCompare: false) == 0) ? "Other Expense" : "Other Income") : "Investment Income");
                             break;
                         case "Deposits & Withdrawals":
                             values["Action"] = ((Operators.CompareString(array[7], "Debit", TextCompare: false) == 0) ? "Other Expense" : "Other Income");
@@ -159,7 +157,7 @@ public class ScottradeAdvisors : IDynamic
                     // When a ticker is not in the list yet, FirstOrDefault returns a default
                     // struct with a null ticker, which is not Nothing. In that case
                     // x.xTicker.Equals throws on the next lookup.
-                    StockID stockID = stockList.Where((StockID x) => x.xTicker.Equals(RuntimeHelpers.GetObjectValue(values["Ticker"]))).Select((StockID x) => x).FirstOrDefault();
+                    StockID stockID = stockList.Where((StockID x) => x.xTicker.Equals(values["Ticker"])).FirstOrDefault();
                     if (Information.IsNothing(stockID))
                     {
                         stockList.Add(new StockID
@@ -191,7 +189,6 @@ public class ScottradeAdvisors : IDynamic
                 catch (Exception ex5)
                 {
                     ProjectData.SetProjectError(ex5);
-                    Exception ex3 = ex5;
                     ProjectData.ClearProjectError();
                 }
             }
@@ -217,7 +214,7 @@ public class ScottradeAdvisors : IDynamic
             {
                 // Tickers are matched with object Equals, so the match is exact and
                 // case-sensitive.
-                DataRow dataRow = stockTable.Rows.Cast<object>().Where((object x) => ((DataRow)x)["Ticker"].Equals(stock.xTicker)).Select((object x) => (DataRow)x)
+                DataRow dataRow = stockTable.Rows.Cast<DataRow>().Where((DataRow x) => x["Ticker"].Equals(stock.xTicker))
                     .FirstOrDefault();
                 if (dataRow is null)
                 {
@@ -227,20 +224,19 @@ public class ScottradeAdvisors : IDynamic
                         // A new security gets the next number after the highest "iCreateOFX"
                         // CUSIP, so "iCreateOFX0007" yields "iCreateOFX0008". If none exist, Max
                         // throws and the count starts at 1.
-                        num = stockTable.Rows.Cast<object>().Where((object x) => ((DataRow)x)["CUSIP"].ToString().StartsWith("iCreateOFX")).Select((object x) => Conversions.ToInteger(((DataRow)x)["CUSIP"].ToString().Replace("iCreateOFX", null)))
+                        num = stockTable.Rows.Cast<DataRow>().Where((DataRow x) => x["CUSIP"].ToString().StartsWith("iCreateOFX")).Select((DataRow x) => Conversions.ToInteger(x["CUSIP"].ToString().Replace("iCreateOFX", null)))
                             .Max() + 1;
                     }
                     catch (Exception ex3)
                     {
                         ProjectData.SetProjectError(ex3);
-                        Exception ex = ex3;
                         num = 1;
                         ProjectData.ClearProjectError();
                     }
                     DataRow dataRow2 = stockTable.NewRow();
                     // The values are assigned by position, so the table's columns must run ticker,
                     // name, CUSIP, price, price date.
-                    object[] itemArray =
+                    dataRow2.ItemArray = new object[]
                     {
                         stock.xTicker,
                         stock.xName,
@@ -248,15 +244,14 @@ public class ScottradeAdvisors : IDynamic
                         Information.IsNothing(stock.xPriceDate) ? decimal.Zero : stock.xPrice,
                         stock.xPriceDate
                     };
-                    dataRow2.ItemArray = itemArray;
                     stockTable.Rows.Add(dataRow2);
                     continue;
                 }
                 dataRow.BeginEdit();
                 // A stored price is overwritten only by a strictly newer date. Price and date move
                 // together, and a null price or date takes the new value.
-                dataRow["Price"] = RuntimeHelpers.GetObjectValue(Information.IsDBNull(RuntimeHelpers.GetObjectValue(dataRow["Price"])) ? ((object)stock.xPrice) : ((!(stock.xPriceDate.ToOADate() > Conversions.ToDate(dataRow["PriceDate"]).ToOADate())) ? dataRow["Price"] : ((object)stock.xPrice)));
-                dataRow["PriceDate"] = RuntimeHelpers.GetObjectValue(Information.IsDBNull(RuntimeHelpers.GetObjectValue(dataRow["PriceDate"])) ? ((object)stock.xPriceDate) : ((!(stock.xPriceDate.ToOADate() > Conversions.ToDate(dataRow["PriceDate"]).ToOADate())) ? dataRow["PriceDate"] : ((object)stock.xPriceDate)));
+                dataRow["Price"] = Information.IsDBNull(dataRow["Price"]) ? ((object)stock.xPrice) : ((!(stock.xPriceDate.ToOADate() > Conversions.ToDate(dataRow["PriceDate"]).ToOADate())) ? dataRow["Price"] : ((object)stock.xPrice));
+                dataRow["PriceDate"] = Information.IsDBNull(dataRow["PriceDate"]) ? ((object)stock.xPriceDate) : ((!(stock.xPriceDate.ToOADate() > Conversions.ToDate(dataRow["PriceDate"]).ToOADate())) ? dataRow["PriceDate"] : ((object)stock.xPriceDate));
                 dataRow.EndEdit();
             }
             catch (Exception ex4)
@@ -264,8 +259,7 @@ public class ScottradeAdvisors : IDynamic
                 // Each security fails on its own with a message box, and the rest are still
                 // processed.
                 ProjectData.SetProjectError(ex4);
-                Exception ex2 = ex4;
-                MessageBox.Show(ex2.Message);
+                MessageBox.Show(ex4.Message);
                 ProjectData.ClearProjectError();
             }
         }
