@@ -3,7 +3,6 @@ using System.Collections.Generic;
 using System.Data;
 using System.Drawing;
 using System.Linq;
-using System.Runtime.CompilerServices;
 using System.Text;
 using System.Windows.Forms;
 using Microsoft.VisualBasic;
@@ -14,10 +13,6 @@ namespace StockMarketEye
 {
     public class StockMarketEye : IDynamic
     {
-        public StockMarketEye()
-        {
-        }
-
         public ToolStripButton GetButton(string btName)
         {
             return new ToolStripButton()
@@ -137,7 +132,7 @@ namespace StockMarketEye
                             // Interest is posted as one unit priced at the row total, so units
                             // times price equals the total.
                             retRow["Units"] = 1;
-                            retRow["Price"] = RuntimeHelpers.GetObjectValue(retRow["Total"]);
+                            retRow["Price"] = retRow["Total"];
                             retRow["Action"] = "Cash Interest " + (curRef.Equals("Interest In") ? "Received" : "Paid");
                         }
                         else
@@ -169,12 +164,12 @@ namespace StockMarketEye
         /// </summary>
         private void UpdateStockTable(DataTable stockTable, List<StockID> stockList)
         {
-            foreach (var sList in stockList)
+            foreach (var stock in stockList)
             {
                 try
                 {
                     var curStock = (from DataRow x in stockTable.Rows
-                                    where x["Ticker"].Equals(sList.xTicker)
+                                    where x["Ticker"].Equals(stock.xTicker)
                                     select x).FirstOrDefault();
                     if (curStock is null)
                     {
@@ -196,9 +191,9 @@ namespace StockMarketEye
                         // The value order must match the stockTable column order: ticker, name,
                         // CUSIP, price, price date, alias.
                         newStock.ItemArray = new object[] {
-                            sList.xTicker, sList.xName, "iCreateOFX" + n.ToString("0000"),
-                            Information.IsNothing(sList.xPrice) ? 0M :  sList.xPrice,
-                            sList.xPriceDate, sList.xAlias
+                            stock.xTicker, stock.xName, "iCreateOFX" + n.ToString("0000"),
+                            Information.IsNothing(stock.xPrice) ? 0M :  stock.xPrice,
+                            stock.xPriceDate, stock.xAlias
                         };
                         stockTable.Rows.Add(newStock);
                     }
@@ -208,11 +203,11 @@ namespace StockMarketEye
                         // A missing or zero stored price is always replaced; otherwise the new
                         // price is used only if its date is strictly later. Equal dates keep the
                         // stored price.
-                        curStock["Price"] = ((curStock["Price"] is DBNull || Conversions.ToDecimal(curStock["Price"]).CompareTo(0M).Equals(0)) ? sList.xPrice : sList.xPriceDate.ToOADate() > Conversions.ToDate(curStock["PriceDate"]).ToOADate() ? sList.xPrice : curStock["Price"]);
-                        curStock["PriceDate"] = (curStock["PriceDate"] is DBNull ? sList.xPriceDate : sList.xPriceDate.ToOADate() > Conversions.ToDate(curStock["PriceDate"]).ToOADate() ? sList.xPriceDate : curStock["PriceDate"]);
+                        curStock["Price"] = ((curStock["Price"] is DBNull || Conversions.ToDecimal(curStock["Price"]).CompareTo(0M).Equals(0)) ? stock.xPrice : stock.xPriceDate.ToOADate() > Conversions.ToDate(curStock["PriceDate"]).ToOADate() ? stock.xPrice : curStock["Price"]);
+                        curStock["PriceDate"] = (curStock["PriceDate"] is DBNull ? stock.xPriceDate : stock.xPriceDate.ToOADate() > Conversions.ToDate(curStock["PriceDate"]).ToOADate() ? stock.xPriceDate : curStock["PriceDate"]);
                         // This class never sets xAlias on any entry it creates, so the stored
                         // alias is kept unless one is given.
-                        curStock["Alias"] = sList.xAlias ?? curStock["Alias"];
+                        curStock["Alias"] = stock.xAlias ?? curStock["Alias"];
                         curStock.EndEdit();
                     }
                 }
