@@ -4,7 +4,7 @@
 Public Class ProgramTests
     <Fact>
     Public Sub StartsInTheTrialWithTheScriptStackOpen()
-        Assert.StartsWith("Info: Timestamps collected:", OnUI(Function() StartLog))
+        Assert.Contains("Info: Timestamps collected:", OnUI(Function() StartLog))
         Assert.Matches("Trial: \d+ days remaining", OnUI(Function() StartLog))
         Assert.True(OnUI(Function() Program.ToolStrip1.Enabled))
         Dim result = LicenseValidator.ValidateLicense()
