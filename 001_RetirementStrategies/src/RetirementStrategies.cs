@@ -46,12 +46,12 @@ namespace RetirementStrategies
             tBox.Clear();
             // Both UI and current culture short date patterns are accepted, so files dated either
             // way parse; any other date format fails the row.
-            var my_fmt = new[] {
+            var dateFormats = new[] {
                     System.Globalization.CultureInfo.CurrentUICulture.DateTimeFormat.ShortDatePattern,
                     System.Globalization.CultureInfo.CurrentCulture.DateTimeFormat.ShortDatePattern
             };
 
-            var filePath = new TextFieldParser(fpath)
+            var parser = new TextFieldParser(fpath)
             {
                 TextFieldType = FieldType.Delimited,
                 Delimiters = ["," ],
@@ -74,18 +74,17 @@ namespace RetirementStrategies
                 {"Total", 9}
             };
 
-            while (!filePath.EndOfData)
+            while (!parser.EndOfData)
             {
-                var fields = filePath.ReadFields();
+                var fields = parser.ReadFields();
                 try
                 {
                     // Rows with fewer than 9 fields or no first field, such as headers or blank
                     // lines, are skipped silently; only date failures are reported.
                     if (fields!.Count() < 9 || string.IsNullOrEmpty(fields[0])) continue;
-                    if (!DateTime.TryParseExact(fields[0].Trim(), my_fmt, null!, System.Globalization.DateTimeStyles.None, out tDate))
+                    if (!DateTime.TryParseExact(fields[0].Trim(), dateFormats, null!, System.Globalization.DateTimeStyles.None, out tDate))
                     {
-                        var xarr = fields.ToArray();
-                        errText.Append("Date Parse fail, Line number: " + Conversions.ToString(filePath.LineNumber) + "\r\n" + string.Join(filePath.Delimiters[0], xarr) + "\r\n\r\n");
+                        errText.Append("Date Parse fail, Line number: " + Conversions.ToString(parser.LineNumber) + "\r\n" + string.Join(parser.Delimiters[0], fields) + "\r\n\r\n");
                         continue;
                     }
                     retRow = retTable.NewRow();
@@ -112,7 +111,7 @@ namespace RetirementStrategies
                         {
                             // A bad cell is logged and skipped, and the rest of the row is still
                             // filled.
-                            tBox.AppendText("Line:" + Conversions.ToString(filePath.LineNumber) + ", Key: " + item.Key + ", value: " + fields[item.Value] + "\r\n");
+                            tBox.AppendText("Line:" + Conversions.ToString(parser.LineNumber) + ", Key: " + item.Key + ", value: " + fields[item.Value] + "\r\n");
                         }
                     }
 
@@ -161,10 +160,10 @@ namespace RetirementStrategies
                 }
                 catch (Exception ex)
                 {
-                    tBox.AppendText("Line:" + Conversions.ToString(filePath.LineNumber) + ", Msg: " + ex.Message + "\r\n" + string.Join(", ", fields) + "\r\n");
+                    tBox.AppendText("Line:" + Conversions.ToString(parser.LineNumber) + ", Msg: " + ex.Message + "\r\n" + string.Join(", ", fields) + "\r\n");
                 }
             }
-            filePath.Close();
+            parser.Close();
 
             if (errText.Length > 0)
             {
@@ -191,7 +190,7 @@ namespace RetirementStrategies
         {
             foreach (var item in stockList)
             {
-                var xrow = stockTable.Rows.Cast<object>().Where(x => Operators.CompareString(((DataRow)x)["Ticker"].ToString(), item.xTicker, false) == 0).Select(x => (DataRow)x).FirstOrDefault();
+                var xrow = stockTable.Rows.Cast<DataRow>().Where(x => Operators.CompareString(x["Ticker"].ToString(), item.xTicker, false) == 0).FirstOrDefault();
                 if (xrow is null)
                 {
                     int cId;
@@ -200,7 +199,7 @@ namespace RetirementStrategies
                         // The next ID is one more than the highest existing iCreateOFX number. If
                         // there are none, Max throws and the catch starts at 1, giving
                         // iCreateOFX0001.
-                        cId = stockTable.Rows.Cast<object>().Where(x => ((DataRow)x)["CUSIP"].ToString()!.StartsWith("iCreateOFX")).Select(x => Conversions.ToInteger(((DataRow)x)["CUSIP"].ToString()!.Replace("iCreateOFX", null))).Max() + 1;
+                        cId = stockTable.Rows.Cast<DataRow>().Where(x => x["CUSIP"].ToString()!.StartsWith("iCreateOFX")).Select(x => Conversions.ToInteger(x["CUSIP"].ToString()!.Replace("iCreateOFX", null))).Max() + 1;
                     }
                     catch
                     {
