@@ -10,7 +10,6 @@ using Microsoft.VisualBasic;
 using Microsoft.VisualBasic.CompilerServices;
 using Microsoft.VisualBasic.FileIO;
 using PensionPlanServices.My.Resources;
-using FieldType = Microsoft.VisualBasic.FileIO.FieldType;
 
 
 namespace PensionPlanServices
@@ -209,30 +208,30 @@ namespace PensionPlanServices
             foreach (var stockItem in stockList)
             {
                 var existStock =
-                    stockTable.Rows.Cast<object>()
-                        .Where(x => string.Compare(((DataRow)x)["Ticker"].ToString(), stockItem.xTicker, StringComparison.Ordinal) == 0)
-                        .Select(x => ((DataRow)x)).FirstOrDefault();
+                    stockTable.Rows.Cast<DataRow>()
+                        .Where(x => string.Compare(x["Ticker"].ToString(), stockItem.xTicker, StringComparison.Ordinal) == 0)
+                        .FirstOrDefault();
                 if (existStock == null)
                 {
-                    int s;
+                    int cId;
                     try
                     {
                         // The next CUSIP is the highest existing numeric suffix plus one, for
                         // example iCreateOFX0007 gives iCreateOFX0008. Max throws when there is no
                         // such row, so numbering starts at 1.
-                        s = stockTable.Rows.Cast<object>()
-                                .Where(x => ((DataRow)x)["CUSIP"].ToString().StartsWith("iCreateOFX"))
-                                .Select(x => Conversions.ToInteger(((DataRow)x)["CUSIP"].ToString().Replace("iCreateOFX", null)))
+                        cId = stockTable.Rows.Cast<DataRow>()
+                                .Where(x => x["CUSIP"].ToString().StartsWith("iCreateOFX"))
+                                .Select(x => Conversions.ToInteger(x["CUSIP"].ToString().Replace("iCreateOFX", null)))
                                 .Max() + 1;
                     } catch (Exception ex)
                     {
-                        s = 1;
+                        cId = 1;
                     }
                     var newStock = stockTable.NewRow();
                     // The value order must match the column order of stockTable: ticker, name,
                     // CUSIP, price, price date.
                     newStock.ItemArray = new object[]
-                    { stockItem.xTicker, stockItem.xName, "iCreateOFX" + s.ToString("0000"), stockItem.xPrice, stockItem.xPriceDate };
+                    { stockItem.xTicker, stockItem.xName, "iCreateOFX" + cId.ToString("0000"), stockItem.xPrice, stockItem.xPriceDate };
                     stockTable.Rows.Add(newStock);
                 }
                 else
