@@ -4,7 +4,6 @@ using System.Data;
 using System.Drawing;
 using System.Globalization;
 using System.Linq;
-using System.Runtime.CompilerServices;
 using System.Text;
 using System.Windows.Forms;
 using Microsoft.VisualBasic;
@@ -66,7 +65,7 @@ namespace Scottrade
 				CultureInfo.CurrentUICulture.DateTimeFormat.ShortDatePattern,
 				CultureInfo.CurrentCulture.DateTimeFormat.ShortDatePattern
 			};
-			Dictionary<string, int> xSR = new Dictionary<string, int>
+			Dictionary<string, int> fieldMap = new Dictionary<string, int>
 			{
 				{
 					"Action",
@@ -114,9 +113,9 @@ namespace Scottrade
 						}
 						else
 						{
-							dr["sDate"] = RuntimeHelpers.GetObjectValue(dr["tDate"]);
+							dr["sDate"] = dr["tDate"];
 						}
-						foreach (KeyValuePair<string, int> item in xSR)
+						foreach (KeyValuePair<string, int> item in fieldMap)
 						{
 							// A row of 11 fields has no Memo (Description) field.
 							if (item.Value < fields.Length && !string.IsNullOrEmpty(fields[item.Value]))
@@ -133,7 +132,7 @@ namespace Scottrade
 								}
 							}
 						}
-						dr["OAction"] = RuntimeHelpers.GetObjectValue(dr["Action"]);
+						dr["OAction"] = dr["Action"];
 						dDat = Conversions.ToDate(dr["tDate"]);
 						if (tranDates.ContainsKey(dDat))
 						{
@@ -145,14 +144,14 @@ namespace Scottrade
 						}
 						dr["FITID"] = "FITID" + Strings.Format(Conversions.ToDate(dr["tDate"].ToString()), "yyyyMMdd") + tranDates[dDat].ToString("000");
 
-						if (!string.IsNullOrEmpty(fields[xSR["Ticker"]]) && Conversions.ToDecimal(dr["Total"]) != 0)
+						if (!string.IsNullOrEmpty(fields[fieldMap["Ticker"]]) && Conversions.ToDecimal(dr["Total"]) != 0)
 						{
 							stockList.Add(new StockID
 							{
-								xTicker = fields[xSR["Ticker"]],
-								xName = fields[xSR["Ticker"]],
+								xTicker = fields[fieldMap["Ticker"]],
+								xName = fields[fieldMap["Ticker"]],
 								xPriceDate = Conversions.ToDate(dr["tDate"]),
-								xPrice = Conversions.ToDecimal(string.IsNullOrEmpty(fields[xSR["Price"]]) ? null : dr["Price"])
+								xPrice = Conversions.ToDecimal(string.IsNullOrEmpty(fields[fieldMap["Price"]]) ? null : dr["Price"])
 							});
 						}
 
@@ -160,7 +159,7 @@ namespace Scottrade
 						{
 							try
 							{
-								dr["Total"] = RuntimeHelpers.GetObjectValue(Conversions.ToDecimal(dr["Units"]) > 0 ? dr["Units"] : Strings.FormatNumber(0, 2));
+								dr["Total"] = Conversions.ToDecimal(dr["Units"]) > 0 ? dr["Units"] : Strings.FormatNumber(0, 2);
 							}
 							catch (Exception ex)
 							{
@@ -217,25 +216,23 @@ namespace Scottrade
 				MessageBox.Show("No transactions found.\r\nMake sure you have selected a Scottrade CSV file."
 					, "File empty error.", MessageBoxButtons.OK, MessageBoxIcon.Exclamation);
 			}
-			bool result = false;
-			return result;
+			return false;
 		}
 
 		public void UpdateStockTable(DataTable stockTable, List<StockID> stockList)
 		{
-			foreach (StockID optr in stockList)
+			foreach (StockID ic in stockList)
 			{
-				StockID ic = optr;
-				DataRow dr = stockTable.Rows.Cast<object>().Where(delegate (object x)
+				DataRow dr = stockTable.Rows.Cast<DataRow>().Where(delegate (DataRow x)
 				{
-					return Operators.CompareString(((DataRow)x)["Ticker"].ToString(), ic.xTicker, false) == 0;
-				}).Select((object x) => (DataRow)x).FirstOrDefault();
+					return Operators.CompareString(x["Ticker"].ToString(), ic.xTicker, false) == 0;
+				}).FirstOrDefault();
 				if (dr == null)
 				{
 					int iID;
 					try
 					{
-						iID = checked(stockTable.Rows.Cast<object>().Where((object x) => ((DataRow)x)["CUSIP"].ToString().StartsWith("iCreateOFX")).Select((object x) => Conversions.ToInteger(((DataRow)x)["CUSIP"].ToString().Replace("iCreateOFX", ""))).Max() + 1);
+						iID = checked(stockTable.Rows.Cast<DataRow>().Where(x => x["CUSIP"].ToString().StartsWith("iCreateOFX")).Select(x => Conversions.ToInteger(x["CUSIP"].ToString().Replace("iCreateOFX", ""))).Max() + 1);
 					}
 					catch (Exception ex)
 					{
@@ -257,8 +254,8 @@ namespace Scottrade
 				else
 				{
 					dr.BeginEdit();
-					dr["Price"] = RuntimeHelpers.GetObjectValue(Information.IsDBNull(RuntimeHelpers.GetObjectValue(dr["Price"])) ? ic.xPrice : (ic.xPriceDate.ToOADate() > Conversions.ToDate(dr["PriceDate"]).ToOADate() && ic.xPrice != Conversions.ToDecimal(Strings.FormatNumber(0, 2)) && !Information.IsNothing(ic.xPrice) ? ic.xPrice : dr["Price"]));
-					dr["PriceDate"] = RuntimeHelpers.GetObjectValue(Information.IsDBNull(RuntimeHelpers.GetObjectValue(dr["PriceDate"])) ? ic.xPriceDate : (ic.xPriceDate.ToOADate() > Conversions.ToDate(dr["PriceDate"]).ToOADate() && ic.xPrice != Conversions.ToDecimal(Strings.FormatNumber(0, 2)) && !Information.IsNothing(ic.xPrice) ? ic.xPriceDate : dr["PriceDate"]));
+					dr["Price"] = Information.IsDBNull(dr["Price"]) ? ic.xPrice : (ic.xPriceDate.ToOADate() > Conversions.ToDate(dr["PriceDate"]).ToOADate() && ic.xPrice != Conversions.ToDecimal(Strings.FormatNumber(0, 2)) && !Information.IsNothing(ic.xPrice) ? ic.xPrice : dr["Price"]);
+					dr["PriceDate"] = Information.IsDBNull(dr["PriceDate"]) ? ic.xPriceDate : (ic.xPriceDate.ToOADate() > Conversions.ToDate(dr["PriceDate"]).ToOADate() && ic.xPrice != Conversions.ToDecimal(Strings.FormatNumber(0, 2)) && !Information.IsNothing(ic.xPrice) ? ic.xPriceDate : dr["PriceDate"]);
 					dr.EndEdit();
 				}
 			}
