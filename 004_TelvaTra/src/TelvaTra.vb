@@ -115,16 +115,16 @@ Public Class TelvaTra : Implements IDynamic
                 ' row. If neither marker is found, Min throws and the outer handler ends the
                 ' import.
                 Dim fundLines As List(Of Integer) = (From x As DataRow In tmpDataTable.Rows Where Not IsDBNull(x(0)) AndAlso (x(0).Equals("Fund") OrElse x(0).Equals("Total market value")) Select tmpDataTable.Rows.IndexOf(x)).ToList
-                Dim str As New List(Of String)
+                Dim fundNames As New List(Of String)
                 ' Only rows strictly between the two markers are read, and blank first cells are
                 ' skipped.
                 For x As Integer = fundLines.Min + 1 To fundLines.Max - 1
                     If IsDBNull(tmpDataTable.Rows(x)(0)) Then
                         Continue For
                     End If
-                    str.Add(tmpDataTable.Rows(x)(0))
+                    fundNames.Add(tmpDataTable.Rows(x)(0))
                 Next x
-                If str.Count = 0 Then
+                If fundNames.Count = 0 Then
                     MessageBox.Show("Unable to extract securities' list. Ensure you are using the XLS file downloaded from TelvaTra.", "Securities' error.", MessageBoxButtons.OK, MessageBoxIcon.Error)
                     Return Nothing
                 End If
@@ -133,33 +133,32 @@ Public Class TelvaTra : Implements IDynamic
                 Dim prices As New Dictionary(Of String, Double)
                 Dim priceDate As New Dictionary(Of String, Date)
                 Dim tDate As Date
-                Dim repeatedItem As String = 0
-                For Each fName As String In str
+                For Each fName As String In fundNames
                     Try
                         Dim dRows As IEnumerable(Of DataRow), txInfo As New List(Of Object())
                         'exported by fund? ..one fund per excel file?
                         'this fund could be here twice, once before classes, and once with the classes
                         dRows = (From x As DataRow In tmpDataTable.Rows Where Not IsDBNull(x.Item(0)) AndAlso x.Item(0).Equals(fName) AndAlso tmpDataTable.Rows.IndexOf(x) > fundLines.Max)
-                        Dim firstln As String = (From x As DataRow In dRows Select tmpDataTable.Rows.IndexOf(x)).FirstOrDefault
-                        For sved As Integer = firstln + 1 To tmpDataTable.Rows.Count - 1
+                        Dim firstln As Integer = (From x As DataRow In dRows Select tmpDataTable.Rows.IndexOf(x)).FirstOrDefault
+                        For rowIndex As Integer = firstln + 1 To tmpDataTable.Rows.Count - 1
                             ' A fund's block ends at the first row whose first cell is empty.
-                            If IsDBNull(tmpDataTable.Rows(sved)(0)) Then Exit For '++ up till empty cell denotes eos
+                            If IsDBNull(tmpDataTable.Rows(rowIndex)(0)) Then Exit For '++ up till empty cell denotes eos
                             ' The column header row and the opening balance row carry no
                             ' transaction.
-                            If tmpDataTable.Rows(sved)(0).Equals("Date") OrElse tmpDataTable.Rows(sved)(1).Equals("Opening market value") Then Continue For
-                            If tmpDataTable.Rows(sved)(1).Equals("Market value") Then
+                            If tmpDataTable.Rows(rowIndex)(0).Equals("Date") OrElse tmpDataTable.Rows(rowIndex)(1).Equals("Opening market value") Then Continue For
+                            If tmpDataTable.Rows(rowIndex)(1).Equals("Market value") Then
                                 ' The closing price in column 7 is divided by 100, so 1234.5
                                 ' becomes 12.345. A second "Market value" row for the same fund
                                 ' makes Add throw. The catch then skips tmpTxTable.Add, and that
                                 ' fund's transactions are dropped.
-                                prices.Add(fName, tmpDataTable.Rows(sved)(7) / 100)
-                                priceDate.Add(fName, If(Date.TryParse(tmpDataTable.Rows(sved)(0), tDate), tDate, Date.Today))
+                                prices.Add(fName, tmpDataTable.Rows(rowIndex)(7) / 100)
+                                priceDate.Add(fName, If(Date.TryParse(tmpDataTable.Rows(rowIndex)(0), tDate), tDate, Date.Today))
                             Else
                                 ' The whole row is kept. Column 0 holds the date, 1 the
                                 ' description, 6 the units and 7 the price.
-                                txInfo.Add(tmpDataTable.Rows(sved).ItemArray)
+                                txInfo.Add(tmpDataTable.Rows(rowIndex).ItemArray)
                             End If
-                        Next sved
+                        Next rowIndex
                         ' A name listed twice in the summary makes Add throw. The catch logs it
                         ' and the first entry stands.
                         tmpTxTable.Add(fName, txInfo)
@@ -168,18 +167,18 @@ Public Class TelvaTra : Implements IDynamic
                     End Try
                 Next fName
 
-                Dim posLines = (From x As DataRow In stockTable.Rows Where str.Contains(x("Name")))
-                Dim newStocks As DataRow() = (From x As DataRow In posLines Select x).ToArray
+                Dim posLines = (From x As DataRow In stockTable.Rows Where fundNames.Contains(x("Name")))
+                Dim knownStocks As DataRow() = posLines.ToArray
                 Dim newAdditions As New List(Of String)
-                For Each fName As String In str
-                    Dim samePosLines = (From x As DataRow In newStocks Where x("Name").Equals(fName))
-                    If IsNothing((From x In samePosLines Select x).FirstOrDefault) Then
+                For Each fName As String In fundNames
+                    Dim samePosLines = (From x As DataRow In knownStocks Where x("Name").Equals(fName))
+                    If IsNothing(samePosLines.FirstOrDefault) Then
                         newAdditions.Add(fName)
                     Else
                         ' A fund whose CUSIP is a locally made iCreateOFX id is sent for lookup
                         ' again on every import, so an online match can later replace it.
-                        Dim ocfPosLines = (From x As DataRow In newStocks Where x("Name").Equals(fName) AndAlso CType(x("CUSIP"), String).StartsWith("iCreateOFX"))
-                        If Not IsNothing((From x In ocfPosLines Select x).FirstOrDefault) Then newAdditions.Add(fName)
+                        Dim ocfPosLines = (From x As DataRow In knownStocks Where x("Name").Equals(fName) AndAlso CType(x("CUSIP"), String).StartsWith("iCreateOFX"))
+                        If Not IsNothing(ocfPosLines.FirstOrDefault) Then newAdditions.Add(fName)
                     End If
 
                 Next fName
@@ -190,7 +189,7 @@ Public Class TelvaTra : Implements IDynamic
                         Try
                             'check if all exist
                             Dim frows = (From x As DataRow In stockTable.Rows Where x("Name").Equals(js))
-                            Dim tmp As DataRow = (From x In frows Select x).FirstOrDefault
+                            Dim tmp As DataRow = frows.FirstOrDefault
                             If IsNothing(tmp) Then
                                 'add new
                                 Dim row As DataRow = stockTable.NewRow
@@ -317,20 +316,20 @@ Public Class TelvaTra : Implements IDynamic
                     ' escaping.
                     json_str = "{" & String.Format("""{0}"": ""{1}""", "query", str_query) & "}"
                     ' The environment variable OPENFIGI_URL, when set, names another search address.
-                    Dim url As Net.WebRequest = WebRequest.Create(If(Environment.GetEnvironmentVariable("OPENFIGI_URL"), "https://api.openfigi.com/v2/search"))
-                    url.Method = "POST"
-                    url.ContentType = "text/json"
-                    url.Headers.Add("X-OPENFIGI-APIKEY", "YOUR-OPENFIGI-API-KEY")
+                    Dim request As Net.WebRequest = WebRequest.Create(If(Environment.GetEnvironmentVariable("OPENFIGI_URL"), "https://api.openfigi.com/v2/search"))
+                    request.Method = "POST"
+                    request.ContentType = "text/json"
+                    request.Headers.Add("X-OPENFIGI-APIKEY", "YOUR-OPENFIGI-API-KEY")
                     ' ContentLength counts the UTF-8 bytes the StreamWriter sends.
-                    url.ContentLength = Text.Encoding.UTF8.GetByteCount(json_str)
+                    request.ContentLength = Text.Encoding.UTF8.GetByteCount(json_str)
 
-                    Using workStream As New StreamWriter(url.GetRequestStream())
+                    Using workStream As New StreamWriter(request.GetRequestStream())
                         workStream.Write(json_str)
                         workStream.Flush()
                         workStream.Close()
                     End Using
 
-                    Using respr As New StreamReader(url.GetResponse.GetResponseStream())
+                    Using respr As New StreamReader(request.GetResponse.GetResponseStream())
                         ' The response text is re-encoded as UTF-16 bytes before deserialising. A name
                         ' repeated in args makes Add throw, and its first result stands.
                         RetData.Add(item, ser.ReadObject(New MemoryStream(Text.Encoding.Unicode.GetBytes(respr.ReadToEnd))))
@@ -460,11 +459,11 @@ Public Class TelvaTra : Implements IDynamic
                 ' HDR=No keeps the sheet's first line as data, so cells are read by position. An
                 ' HTML file disguised as .xls is read with the HTML Import filter instead.
                 Return New OleDb.OleDbConnection(String.Format("Provider=Microsoft.ACE.OLEDB.12.0;Data Source={0};Extended Properties={1}{2}{3};", filePath, Chr(34), If(ishtml, "HTML Import;HDR=No;IMEX=1", "Excel 12.0;HDR=No"), Chr(34)))
-            ElseIf installedProvider.Where(Function(x) x.StartsWith("Microsoft.ACE.OLEDB")).Select(Function(x) x).FirstOrDefault IsNot Nothing Then
+            ElseIf installedProvider.Where(Function(x) x.StartsWith("Microsoft.ACE.OLEDB")).FirstOrDefault IsNot Nothing Then
                 'if Microsoft.ACE.OLEDB.12.0 provider is not present, but other Microsoft.ACE.OLEDB.* type providers are, use the latest version. Try to read both xls and xlsx file type
-                Dim ver As String = installedProvider.Where(Function(x) x.StartsWith("Microsoft.ACE.OLEDB")).Select(Function(x) x).FirstOrDefault.Replace("Microsoft.ACE.OLEDB.", String.Empty).Trim
+                Dim ver As String = installedProvider.Where(Function(x) x.StartsWith("Microsoft.ACE.OLEDB")).FirstOrDefault.Replace("Microsoft.ACE.OLEDB.", String.Empty).Trim
                 Return New OleDb.OleDbConnection(String.Format("Provider={0};Data Source={1};Extended Properties={2}{3}{4};",
-                                                               installedProvider.Where(Function(x) x.StartsWith("Microsoft.ACE.OLEDB")).Select(Function(x) x).FirstOrDefault.Trim,
+                                                               installedProvider.Where(Function(x) x.StartsWith("Microsoft.ACE.OLEDB")).FirstOrDefault.Trim,
                                                                filePath, Chr(34), If(ishtml, "HTML Import;HDR=No;IMEX=1", $"Excel {ver};HDR=No"), Chr(34)))
 
                 'oleDbProviderList contains Microsoft.Jet.OLEDB.4.0 provider
@@ -472,10 +471,10 @@ Public Class TelvaTra : Implements IDynamic
                 ' With Jet the first line becomes the header (HDR=YES), and IMEX=1 reads
                 ' mixed-type columns as text.
                 Return New OleDb.OleDbConnection(String.Format("Provider=Microsoft.Jet.OLEDB.4.0;Data Source={0};Extended Properties={1}Excel 8.0;HDR=YES;IMEX=1{2}", filePath, Chr(34), Chr(34)))
-            ElseIf installedProvider.Where(Function(x) x.StartsWith("Microsoft.Jet.OLEDB")).Select(Function(x) x).FirstOrDefault IsNot Nothing Then
+            ElseIf installedProvider.Where(Function(x) x.StartsWith("Microsoft.Jet.OLEDB")).FirstOrDefault IsNot Nothing Then
                 'oleDbProviderList contains newer version of Microsoft.Jet.OLEDB.* provider
-                Dim ver As String = installedProvider.Where(Function(x) x.StartsWith("Microsoft.Jet.OLEDB")).Select(Function(x) x).FirstOrDefault.Replace("Microsoft.Jet.OLEDB", String.Empty).Trim
-                Return New OleDb.OleDbConnection(String.Format("Provider={0};Data Source={1};Extended Properties={2}Excel 8.0;HDR=YES;IMEX=1{3}", installedProvider.Where(Function(x) x.StartsWith("Microsoft.Jet.OLEDB")).Select(Function(x) x).FirstOrDefault.Trim, filePath, Chr(34), Chr(34)))
+                Dim ver As String = installedProvider.Where(Function(x) x.StartsWith("Microsoft.Jet.OLEDB")).FirstOrDefault.Replace("Microsoft.Jet.OLEDB", String.Empty).Trim
+                Return New OleDb.OleDbConnection(String.Format("Provider={0};Data Source={1};Extended Properties={2}Excel 8.0;HDR=YES;IMEX=1{3}", installedProvider.Where(Function(x) x.StartsWith("Microsoft.Jet.OLEDB")).FirstOrDefault.Trim, filePath, Chr(34), Chr(34)))
             End If
         Catch ex As Exception
 
