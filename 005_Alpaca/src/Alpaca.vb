@@ -209,7 +209,7 @@ Public Class Alpaca
                 MessageBox.Show($"The following activities are not supported:{vbCrLf}{String.Join(vbCrLf, unsupported)}", "Unsupported Activities", MessageBoxButtons.OK, MessageBoxIcon.Warning)
             End If
             'sort the rows descending per date
-            retTable = PayloadTable.AsEnumerable().OrderByDescending(Function(row) CDate(row("tDate"))).Select(Function(row) row).CopyToDataTable
+            retTable = PayloadTable.AsEnumerable().OrderByDescending(Function(row) CDate(row("tDate"))).CopyToDataTable
             If sList.Count > 0 Then
                 ' Duplicates are removed using StockID equality before the stock table is updated.
                 UpdateStockTable(StockTable, sList.Distinct.ToList, tBox)
@@ -253,12 +253,11 @@ Public Class Alpaca
         Return $"{side}_{assetType}".Trim
     End Function
 
-    Private Sub UpdateStockTable(stockTable As DataTable, stockList As List(Of StockID), xBox As TextBox)
+    Private Sub UpdateStockTable(stockTable As DataTable, stockList As List(Of StockID), tBox As TextBox)
         For Each item In stockList
             Try
-                Dim dRow As DataRow = stockTable.Rows.Cast(Of Object) _
-                        .Where(Function(x) CType(x, DataRow)("Ticker").Equals(item.xTicker)) _
-                        .Select(Function(x) CType(x, DataRow)) _
+                Dim dRow As DataRow = stockTable.Rows.Cast(Of DataRow) _
+                        .Where(Function(x) x("Ticker").Equals(item.xTicker)) _
                         .FirstOrDefault
 
                 Dim IDX As Integer
@@ -268,9 +267,9 @@ Public Class Alpaca
                     ' "iCreateOFX" plus one. For example, "iCreateOFX0007" gives 8, written
                     ' "iCreateOFX0008". It is recomputed per item, so stocks added earlier in this
                     ' loop are counted. A non-numeric suffix throws, and 1 is used instead.
-                    IDX = stockTable.Rows.Cast(Of Object) _
-                        .Where(Function(x) CType(x, DataRow)("CUSIP").ToString.StartsWith("iCreateOFX")) _
-                        .Select(Function(x) CInt(CType(x, DataRow)("CUSIP").ToString.Replace("iCreateOFX", Nothing))).DefaultIfEmpty(0).Max + 1
+                    IDX = stockTable.Rows.Cast(Of DataRow) _
+                        .Where(Function(x) x("CUSIP").ToString.StartsWith("iCreateOFX")) _
+                        .Select(Function(x) CInt(x("CUSIP").ToString.Replace("iCreateOFX", Nothing))).DefaultIfEmpty(0).Max + 1
                 Catch ex As Exception
                     IDX = 1
                 End Try
@@ -298,7 +297,7 @@ Public Class Alpaca
                     dRow.EndEdit()
                 End If
             Catch ex As Exception
-                xBox.AppendText("updStock: " & ex.Message & vbCrLf & String.Join(", ", item.xName, item.xTicker, item.xCUSIP) & vbCrLf & vbCrLf)
+                tBox.AppendText("updStock: " & ex.Message & vbCrLf & String.Join(", ", item.xName, item.xTicker, item.xCUSIP) & vbCrLf & vbCrLf)
             End Try
         Next
     End Sub
@@ -366,7 +365,7 @@ Public Class Alpaca
             newRow("Action") = "Stock - DIV Income"
             newRow("Memo") = $"{item.Description}"
             ' FITID is the text after the last colon of the Id, so "a:b:c1" gives "c1".
-            newRow("FITID") = item.Id.Split(CChar(":")).Last.Trim
+            newRow("FITID") = item.Id.Split(":"c).Last.Trim
             PayloadTable.Rows.Add(newRow)
             If Not StockTable.Rows.Cast(Of DataRow) _
                 .Any(Function(x) x("Ticker").ToString.Equals(item.Symbol)) Then
@@ -396,7 +395,7 @@ Public Class Alpaca
             ' A known subtype adds its label before the description, so "TAF" gives "Trading
             ' Activity Fee - " followed by the description. Subtype keys are case-sensitive.
             newRow("Memo") = $"{If(Not IsNothing(item.ActivitySubType) AndAlso feeSubtypes.ContainsKey(item.ActivitySubType), $"{feeSubtypes(item.ActivitySubType)} - ", String.Empty)}{item.Description}"
-            newRow("FITID") = item.Id.Split(CChar(":")).Last.Trim
+            newRow("FITID") = item.Id.Split(":"c).Last.Trim
             PayloadTable.Rows.Add(newRow)
         Catch ex As Exception
             erStr.Append($"Add row => ProcessFeeActivity: {ex.Message} => {item.Id}{vbCrLf}")
@@ -419,7 +418,7 @@ Public Class Alpaca
             ' label.
             newRow("Memo") = $"{If(IsNothing(item.Description), $"Cash {If(Decimal.Parse(CStr(item.NetAmount)) > Decimal.Zero, "Deposit", "Withdrawal")}", item.Description)}"
 
-            newRow("FITID") = item.Id.Split(CChar(":")).Last.Trim
+            newRow("FITID") = item.Id.Split(":"c).Last.Trim
             PayloadTable.Rows.Add(newRow)
         Catch ex As Exception
             erStr.Append($"Add row => ProcessCashActivities: {ex.Message} => {item.Id}{vbCrLf}")
@@ -461,8 +460,7 @@ Public Class Alpaca
                     newRow("Currency") = root.Currency
                 End If
                 PayloadTable.Rows.Add(newRow)
-                If Not StockTable.Rows.Cast(Of Object) _
-                            .Select(Function(x) CType(x, DataRow)) _
+                If Not StockTable.Rows.Cast(Of DataRow) _
                             .Any(Function(x) x("Ticker").ToString.Equals(item.Symbol)) Then
                     If Not sList.Any(Function(x) x.xTicker = item.Symbol) Then
                         sList.Add(New StockID With {
