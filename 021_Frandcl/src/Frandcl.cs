@@ -24,12 +24,12 @@ namespace Frandcl
         /// <summary>
         /// Tickers seen during one Gettrans call; cleared at the end so each import starts empty.
         /// </summary>
-        private List<string> updater;
+        private List<string> seenTickers;
 
 
         public Frandcl()
         {
-            updater = new List<string>();
+            seenTickers = new List<string>();
 
 
 
@@ -81,7 +81,6 @@ namespace Frandcl
 
 
             decimal dCharge;
-            string sTicker = null;
             DateTime dt = DateTime.MinValue;
 
             int numCols = 0;
@@ -111,7 +110,7 @@ namespace Frandcl
 
                         // numCols is the highest header index, so data rows shorter than that are
                         // skipped below.
-                        numCols = columns.Values.Select(q => q).Max();
+                        numCols = columns.Values.Max();
 
 
                     }
@@ -137,13 +136,11 @@ namespace Frandcl
                             row["Total"] = decimal.Parse(rfs[columns["Costs"]].Trim(),ci) * Conversions.ToDecimal(row["Units"]);
                             row["Memo"] = rfs[columns["Description"]].Trim();
                             row["Action"] = rfs[columns["Transaction"]].Trim();
-                            sTicker = GetTicker(stockTable, rfs[columns["Description"]].Trim());
-                            row["Ticker"] = sTicker;
+                            row["Ticker"] = GetTicker(stockTable, rfs[columns["Description"]].Trim());
                             row["OAction"] = row["Action"];
 
                             // The charge is 0.8% of Total, so 250 x 0.008 = 2.
-                            dCharge = Conversions.ToDecimal(row["Total"]) *
-                                      decimal.Parse("0.008",ci);
+                            dCharge = Conversions.ToDecimal(row["Total"]) * 0.008m;
                             // For a sale the charge is added back before dividing by units; for
                             // other actions it is subtracted, for example (250 - 2) / 100 =
                             // 2.48.
@@ -174,9 +171,9 @@ namespace Frandcl
                             }
 
                             if (!Information.IsDBNull(row["Ticker"]) &&
-                                !updater.Contains(Conversions.ToString(row["Ticker"])))
+                                !seenTickers.Contains(Conversions.ToString(row["Ticker"])))
                             {
-                                updater.Add(Conversions.ToString(row["Ticker"]));
+                                seenTickers.Add(Conversions.ToString(row["Ticker"]));
                             }
 
                         }
@@ -210,7 +207,7 @@ namespace Frandcl
         "\r\n"), "Error loading", MessageBoxButtons.OK, MessageBoxIcon.Error);
                 }
 
-                updater.Clear();
+                seenTickers.Clear();
 
 
             return false;
@@ -223,8 +220,8 @@ namespace Frandcl
         public string GetTicker(DataTable stockTable, string security)
         {
             
-            var r = stockTable.Rows.Cast<object>().Where(x =>
-                ((DataRow)x)["Name"].ToString().Equals(security)).Select(x=>(DataRow)x).FirstOrDefault();
+            var r = stockTable.Rows.Cast<DataRow>().Where(x =>
+                x["Name"].ToString().Equals(security)).FirstOrDefault();
             string sTicker;
             
             
@@ -264,15 +261,15 @@ namespace Frandcl
         {
 
 
-            var r = stockTable.Rows.Cast<object>().Where(x =>
-             Operators.CompareString(((DataRow)x)["Ticker"].ToString(), Conversions.ToString(stockDes[0]), false) == 0).Select(x=>(DataRow)x).FirstOrDefault();
+            var r = stockTable.Rows.Cast<DataRow>().Where(x =>
+             Operators.CompareString(x["Ticker"].ToString(), Conversions.ToString(stockDes[0]), false) == 0).FirstOrDefault();
             if (Information.IsNothing(r))
             {
                 // New securities get the next free number after existing "iCreateOFX" codes,
                 // padded to four digits, for example iCreateOFX0007 after 0006.
                 var n =
-                    stockTable.Rows.Cast<object>().Where(x =>
-                        ((DataRow)x)["CUSIP"].ToString().StartsWith("iCreateOFX")).Select(x=>Conversions.ToInteger(((DataRow)x)["CUSIP"].ToString().Replace("iCreateOFX",null))).DefaultIfEmpty(0).Max() + 1;
+                    stockTable.Rows.Cast<DataRow>().Where(x =>
+                        x["CUSIP"].ToString().StartsWith("iCreateOFX")).Select(x=>Conversions.ToInteger(x["CUSIP"].ToString().Replace("iCreateOFX",null))).DefaultIfEmpty(0).Max() + 1;
                 var row = stockTable.NewRow();
                 row.ItemArray = new[] { stockDes[0], stockDes[1], "iCreateOFX" + n.ToString("0000"), stockDes[2], stockDes[3] };
                 stockTable.Rows.Add(row);
