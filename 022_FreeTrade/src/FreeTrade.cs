@@ -45,7 +45,7 @@ namespace FreeTrade
             List<StockID> stocks = new List<StockID>();
             StringBuilder sb = new StringBuilder();
 
-            string[] ttFields = { "Title", "Type", "Timestamp", "Account Currency",
+            string[] expectedFields = { "Title", "Type", "Timestamp", "Account Currency",
                 "Total Amount", "Buy / Sell", "Ticker", "ISIN", "Price per Share in Account Currency",
                 "Stamp Duty", "Quantity", "Venue", "Order ID", "Order Type", "Instrument Currency",
                 "Total Shares Amount", "Price per Share", "FX Rate", "Base FX Rate", "FX Fee (BPS)",
@@ -84,7 +84,7 @@ namespace FreeTrade
                 tFields = tFile.ReadFields();
                 // The expected fields must lead in the expected order, as the field indexes below
                 // assume; extra columns after them are tolerated.
-                if (tFields.Take(ttFields.Count()).SequenceEqual(ttFields))
+                if (tFields.Take(expectedFields.Count()).SequenceEqual(expectedFields))
                 {
                     tBox.Tag = "AC:0123456789";
 
@@ -184,7 +184,7 @@ namespace FreeTrade
                 {
                     sb.Append($"File header does not match expected{"\r\n"}" +
                         $"In File: => {tFields.Count()} fields.{"\r\n"}" +
-                        $"Expected: => {ttFields.Count()} fields");
+                        $"Expected: => {expectedFields.Count()} fields");
                 }
             }
 
@@ -242,51 +242,51 @@ namespace FreeTrade
                 try
                 {
                     int maxValue = 0;
-                    DataRow newRow = stockTable.Rows.Cast<object>().Where(x => ((DataRow)x)["Ticker"].Equals(sID.xTicker)).AsEnumerable().Select(x => (DataRow)x).FirstOrDefault();
+                    DataRow stockRow = stockTable.Rows.Cast<DataRow>().Where(x => x["Ticker"].Equals(sID.xTicker)).FirstOrDefault();
                     try
                     {
                         // The next generated id is one more than the highest existing "iCreateOFX"
                         // number, e.g. iCreateOFX0007 leads to 8. A suffix that is not a number
                         // throws, and the count then falls back to 1.
-                        maxValue = stockTable.Rows.Cast<object>()
-                                        .Where(x => ((DataRow)x)["CUSIP"].ToString().StartsWith("iCreateOFX"))
-                                        .Select(x => Conversions.ToInteger(((DataRow)x)["CUSIP"].ToString()
+                        maxValue = stockTable.Rows.Cast<DataRow>()
+                                        .Where(x => x["CUSIP"].ToString().StartsWith("iCreateOFX"))
+                                        .Select(x => Conversions.ToInteger(x["CUSIP"].ToString()
                                                     .Replace("iCreateOFX", ""))).DefaultIfEmpty(0).Max() + 1;
                     }
                     catch (Exception)
                     {
                         maxValue = 1;
                     }
-                    if (newRow == null)
+                    if (stockRow == null)
                     {
-                        newRow = stockTable.NewRow();
+                        stockRow = stockTable.NewRow();
                         // The column order of the stock table must be Ticker, Name, CUSIP, Price,
                         // PriceDate.
-                        newRow.ItemArray = new object[] { sID.xTicker,
+                        stockRow.ItemArray = new object[] { sID.xTicker,
                                         sID.xName,
                                         Information.IsNothing(sID.xCUSIP)
                                             ? "iCreateOFX" + maxValue.ToString("0000")
                                             : sID.xCUSIP,
                                         sID.xPrice,
                                         sID.xPriceDate };
-                        stockTable.Rows.Add(newRow);
+                        stockTable.Rows.Add(stockRow);
                     }
                     else
                     {
-                        newRow.BeginEdit();
-                        newRow["Name"] = Information.IsNothing(sID.xName)
-                                            ? newRow["Name"]
+                        stockRow.BeginEdit();
+                        stockRow["Name"] = Information.IsNothing(sID.xName)
+                                            ? stockRow["Name"]
                                             : sID.xName;
-                        newRow["CUSIP"] = Information.IsNothing(sID.xCUSIP)
-                                        ? newRow["CUSIP"]
+                        stockRow["CUSIP"] = Information.IsNothing(sID.xCUSIP)
+                                        ? stockRow["CUSIP"]
                                         : sID.xCUSIP;
                         // A zero price keeps the stored price and date.
                         if (sID.xPrice != 0)
                         {
-                            newRow["Price"] = sID.xPrice;
-                            newRow["PriceDate"] = sID.xPriceDate;
+                            stockRow["Price"] = sID.xPrice;
+                            stockRow["PriceDate"] = sID.xPriceDate;
                         }
-                        newRow.EndEdit();
+                        stockRow.EndEdit();
                     }
                 }
                 catch (Exception ex)
