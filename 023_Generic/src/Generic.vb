@@ -68,18 +68,18 @@ Public Class Generic
                 tfp.Delimiters = New String() {","}
                 tfp.HasFieldsEnclosedInQuotes = True
                 Dim outRow As DataRow = Nothing
-                Dim xIndex As New List(Of String)
+                Dim datePatterns As New List(Of String)
                 ' Pattern order matters: the UI culture, then the current culture, then en-US. An
                 ' ambiguous date such as 03/04 takes the first pattern that fits.
-                xIndex.AddRange(Globalization.CultureInfo.CurrentUICulture.DateTimeFormat.GetAllDateTimePatterns("d"c))
-                xIndex.AddRange(Globalization.CultureInfo.CurrentUICulture.DateTimeFormat.GetAllDateTimePatterns("g"c))
-                xIndex.AddRange(Globalization.CultureInfo.CurrentUICulture.DateTimeFormat.GetAllDateTimePatterns("G"c))
-                xIndex.AddRange(Globalization.CultureInfo.CurrentCulture.DateTimeFormat.GetAllDateTimePatterns("d"c))
-                xIndex.AddRange(Globalization.CultureInfo.CurrentCulture.DateTimeFormat.GetAllDateTimePatterns("g"c))
-                xIndex.AddRange(Globalization.CultureInfo.CurrentCulture.DateTimeFormat.GetAllDateTimePatterns("G"c))
-                xIndex.AddRange(Globalization.CultureInfo.GetCultureInfo("en-US").DateTimeFormat.GetAllDateTimePatterns("d"c))
-                xIndex.AddRange(Globalization.CultureInfo.GetCultureInfo("en-US").DateTimeFormat.GetAllDateTimePatterns("g"c))
-                xIndex.AddRange(Globalization.CultureInfo.GetCultureInfo("en-US").DateTimeFormat.GetAllDateTimePatterns("G"c))
+                datePatterns.AddRange(Globalization.CultureInfo.CurrentUICulture.DateTimeFormat.GetAllDateTimePatterns("d"c))
+                datePatterns.AddRange(Globalization.CultureInfo.CurrentUICulture.DateTimeFormat.GetAllDateTimePatterns("g"c))
+                datePatterns.AddRange(Globalization.CultureInfo.CurrentUICulture.DateTimeFormat.GetAllDateTimePatterns("G"c))
+                datePatterns.AddRange(Globalization.CultureInfo.CurrentCulture.DateTimeFormat.GetAllDateTimePatterns("d"c))
+                datePatterns.AddRange(Globalization.CultureInfo.CurrentCulture.DateTimeFormat.GetAllDateTimePatterns("g"c))
+                datePatterns.AddRange(Globalization.CultureInfo.CurrentCulture.DateTimeFormat.GetAllDateTimePatterns("G"c))
+                datePatterns.AddRange(Globalization.CultureInfo.GetCultureInfo("en-US").DateTimeFormat.GetAllDateTimePatterns("d"c))
+                datePatterns.AddRange(Globalization.CultureInfo.GetCultureInfo("en-US").DateTimeFormat.GetAllDateTimePatterns("g"c))
+                datePatterns.AddRange(Globalization.CultureInfo.GetCultureInfo("en-US").DateTimeFormat.GetAllDateTimePatterns("G"c))
                 ' Default zero-based map with no tDate key: until a header or the headerless
                 ' layout sets one, the lookup at the date check throws, the outer catch counts the
                 ' message and header detection starts again on the next row.
@@ -144,7 +144,7 @@ skip:
                                 ' at indexes 2 to 11. Errors here, such as a one-field row, are
                                 ' swallowed so the row still reaches the date check.
                                 If Not hasHdr AndAlso Not String.IsNullOrEmpty(curFields(1).Trim) Then
-                                    If Date.TryParseExact(curFields(1).Trim, xIndex.Distinct.ToArray, Nothing, Globalization.DateTimeStyles.None, settleDate) OrElse
+                                    If Date.TryParseExact(curFields(1).Trim, datePatterns.Distinct.ToArray, Nothing, Globalization.DateTimeStyles.None, settleDate) OrElse
                                        Date.TryParseExact(curFields(1).Trim, {"M/d/yyyy"}, Nothing, Globalization.DateTimeStyles.None, settleDate) Then
                                         Err = New Dictionary(Of String, Integer) From {
                                             {"tDate", 0},
@@ -165,13 +165,13 @@ skip:
                                 End If
                             Catch ex As Exception
                             End Try
-                            If Date.TryParseExact(curFields(Err("tDate")), xIndex.Distinct.ToArray, Nothing, Globalization.DateTimeStyles.None, tradeDate) OrElse
+                            If Date.TryParseExact(curFields(Err("tDate")), datePatterns.Distinct.ToArray, Nothing, Globalization.DateTimeStyles.None, tradeDate) OrElse
                                    Date.TryParseExact(curFields(Err("tDate")), {"M/d/yyyy"}, Nothing, Globalization.DateTimeStyles.None, tradeDate) Then
 
                                 outRow = retTable.NewRow()
                                 outRow("tDate") = tradeDate.ToShortDateString
                                 If Err.ContainsKey("sDate") Then
-                                    If Date.TryParseExact(curFields(Err("sDate")), xIndex.Distinct.ToArray, Nothing, Globalization.DateTimeStyles.None, settleDate) OrElse
+                                    If Date.TryParseExact(curFields(Err("sDate")), datePatterns.Distinct.ToArray, Nothing, Globalization.DateTimeStyles.None, settleDate) OrElse
                                        Date.TryParseExact(curFields(Err("sDate")), {"M/d/yyyy"}, Nothing, Globalization.DateTimeStyles.None, settleDate) Then
                                         outRow("sDate") = settleDate.ToShortDateString
                                         GoTo gT
@@ -223,9 +223,9 @@ gT:
                                 ' security ID, and only Security Name or Name can give a name;
                                 ' neither name is in Headers, so these keys exist only if Err
                                 ' gained them some other way.
-                                Dim cusipKey As String = Err.Keys.Where(Function(x) {"CUSIP", "SEDOL", "ISIN"}.Contains(x) AndAlso Err(x) > (curFields.Count - 1) AndAlso Not String.IsNullOrEmpty(curFields(Err(x)))).Select(Function(x) x).DefaultIfEmpty(Nothing).FirstOrDefault
+                                Dim cusipKey As String = Err.Keys.Where(Function(x) {"CUSIP", "SEDOL", "ISIN"}.Contains(x) AndAlso Err(x) > (curFields.Count - 1) AndAlso Not String.IsNullOrEmpty(curFields(Err(x)))).DefaultIfEmpty(Nothing).FirstOrDefault
                                 Dim tickerKey As String = Err.Keys.Where(Function(x) {"Security Name", "Name"}.Contains(x) AndAlso
-                                                          Err(x) > (curFields.Count - 1) AndAlso Not String.IsNullOrEmpty(curFields(Err(x)))).Select(Function(x) x).DefaultIfEmpty(Nothing).FirstOrDefault
+                                                          Err(x) > (curFields.Count - 1) AndAlso Not String.IsNullOrEmpty(curFields(Err(x)))).DefaultIfEmpty(Nothing).FirstOrDefault
                                 Try
                                     ' A ticker is queued only when it is non-blank and neither
                                     ' queued nor already in stockTable. If Price is DBNull the
@@ -269,9 +269,6 @@ gT:
                                     outRow.Delete()
                                 End If
                             Else
-                                If uStr.Length < 2 Then
-                                    uStr.Append("")
-                                End If
                                 ' Failures near the top of the file, usually title or header
                                 ' lines, are not reported.
                                 If tfp.LineNumber > 2 Then
@@ -306,13 +303,13 @@ gT:
             End If
             If retTable.Rows.Count > 0 Then
                 Try
-                    Dim tmpStr As String = New IO.FileInfo(fpath).Name
-                    If tmpStr.Contains("_") Then
+                    Dim fileName As String = New IO.FileInfo(fpath).Name
+                    If fileName.Contains("_") Then
                         ' The account number is the text between the first two underscores:
                         ' "export_12345_x.csv" gives "AC:xxxxx12345". With no match, a non-numeric
                         ' value or any error, Tag is left unchanged.
                         Dim pattern As String = "_([^_]+)_"
-                        Dim accnum As String = Regex.Matches(tmpStr, pattern, RegexOptions.IgnoreCase)(0).Groups(1).Value.Trim
+                        Dim accnum As String = Regex.Matches(fileName, pattern, RegexOptions.IgnoreCase)(0).Groups(1).Value.Trim
                         If Not String.IsNullOrEmpty(accnum) AndAlso IsNumeric(accnum) Then
                             tBox.Tag = $"AC:{accnum.PadLeft(10, "x"c)}"
                         End If
@@ -363,12 +360,12 @@ gT:
         For Each stk As StockID In stockList
             Dim xKey As Integer = 0
             Try
-                Dim row As DataRow = stockTable.Rows.Cast(Of Object).Where(Function(x) DirectCast(x, DataRow).Item("Ticker").Equals(stk.xTicker)).Select(Function(x) DirectCast(x, DataRow)).FirstOrDefault
+                Dim row As DataRow = stockTable.Rows.Cast(Of DataRow).Where(Function(x) x.Item("Ticker").Equals(stk.xTicker)).FirstOrDefault
                 Try
                     ' The next generated key is one above the highest numeric suffix: after
                     ' iCreateOFX0007 comes iCreateOFX0008. It is recomputed per stock, so keys
                     ' rise within one call; a non-numeric suffix makes it 1.
-                    xKey = stockTable.Rows.Cast(Of Object).Where(Function(x) DirectCast(x, DataRow).Item("CUSIP").ToString.StartsWith("iCreateOFX")).Select(Function(x) CInt(DirectCast(x, DataRow).Item("CUSIP").ToString.Replace("iCreateOFX", Nothing))).DefaultIfEmpty(0).Max + 1
+                    xKey = stockTable.Rows.Cast(Of DataRow).Where(Function(x) x.Item("CUSIP").ToString.StartsWith("iCreateOFX")).Select(Function(x) CInt(x.Item("CUSIP").ToString.Replace("iCreateOFX", Nothing))).DefaultIfEmpty(0).Max + 1
                 Catch ex As Exception
                     xKey = 1
                 End Try
