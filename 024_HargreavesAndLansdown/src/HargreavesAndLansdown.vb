@@ -89,7 +89,7 @@ Public Class HargreavesAndLansdown
             csvReader.HasFieldsEnclosedInQuotes = True
             Dim stockList As New List(Of StockID)
             Dim CurrentRow As DataRow = Nothing
-            Dim tmpT As Decimal = New Decimal
+            Dim feeDiff As Decimal = New Decimal
             ' Default column positions, used unless the header row carries all seven expected
             ' names. "Action" holds the reference code, which decides the transaction kind.
             Dim ColumnIndexes As New Dictionary(Of String, Integer) From {
@@ -103,7 +103,7 @@ Public Class HargreavesAndLansdown
             Dim errStr As New System.Text.StringBuilder
             Dim tOwner As String = Nothing
             Dim sTime As Date = Nothing
-            Dim lBal As String = Nothing
+            Dim createdStamp As String = Nothing
 
             While Not (csvReader.EndOfData)
                 Dim Fields() As String = csvReader.ReadFields()
@@ -119,7 +119,7 @@ Public Class HargreavesAndLansdown
                 ' Keeps the creation stamp text; a holdings file uses it as the position date when
                 ' it parses.
                 If Fields(0).ToLower.Contains("spreadsheet created at") Then
-                    lBal = Fields(1).Trim
+                    createdStamp = Fields(1).Trim
                 End If
                 ' Only lines with at least seven fields and non-empty first two fields are checked
                 ' for a header. The first header found starts an inner loop that reads to the end
@@ -150,7 +150,7 @@ Public Class HargreavesAndLansdown
                         ' adds to stockTable appear only after the whole file is read.
                         Dim stockAry As String() = stockTable.Rows.Cast(Of DataRow).Select(Function(o) CStr(o("Name"))).ToArray
                         'Investments start here...
-                        Dim unhandledTrans As New Dictionary(Of String, Integer)
+                        Dim fitidCounts As New Dictionary(Of String, Integer)
                         While Not (csvReader.EndOfData)
                             Fields = csvReader.ReadFields()
                             'New Company/Fund
@@ -172,12 +172,12 @@ Public Class HargreavesAndLansdown
                                                 Try
                                                     Select Case Fields(tItem.Value).Trim
                                                         Case "Card Web", "INTEREST" 'No TRansfer
-                                                            CurrentRow("Option") = If(CStr(Fields(tItem.Value).Trim).Equals("INTEREST"), "INTEREST", Nothing)
+                                                            CurrentRow("Option") = If(Fields(tItem.Value).Trim.Equals("INTEREST"), "INTEREST", Nothing)
                                                             ' The sign is read from the raw Total field because
                                                             ' the row's Total is stored without sign. A positive
                                                             ' amount is a deposit and zero or negative is a
                                                             ' withdrawal. "Card Web" is always a deposit.
-                                                            CurrentRow(tItem.Key) = If(CStr(Fields(tItem.Value).Trim).Equals("Card Web"), "Cash Deposit", If(CDec(Fields(ColumnIndexes("Total"))) > 0, "Cash Deposit", "Cash Withdrawal"))
+                                                            CurrentRow(tItem.Key) = If(Fields(tItem.Value).Trim.Equals("Card Web"), "Cash Deposit", If(CDec(Fields(ColumnIndexes("Total"))) > 0, "Cash Deposit", "Cash Withdrawal"))
                                                         Case "MANAGE FEE" 'No Transfer
                                                             CurrentRow(tItem.Key) = "Cash Withdrawal"
                                                         Case "TRANSFER", "Transfer", "Payment OUT", "Payment IN"
@@ -186,8 +186,8 @@ Public Class HargreavesAndLansdown
                                                         ' except "TAX CR", which is recorded as
                                                         ' miscellaneous income.
                                                         Case "UTI CR", "UAG CR", "UTG CR", "UTA CR", "UTC CR", "INT CR", "TAX CR"
-                                                            CurrentRow("Option") = If(CStr(Fields(tItem.Value).Trim).Equals("TAX CR"), "MISC", "INTEREST")
-                                                            CurrentRow(tItem.Key) = $"Mutual Fund - {If(CStr(Fields(tItem.Value).Trim).Equals("TAX CR"), "MISC", "INT")} Income"
+                                                            CurrentRow("Option") = If(Fields(tItem.Value).Trim.Equals("TAX CR"), "MISC", "INTEREST")
+                                                            CurrentRow(tItem.Key) = $"Mutual Fund - {If(Fields(tItem.Value).Trim.Equals("TAX CR"), "MISC", "INT")} Income"
                                                             ' The ticker is the description up to its last
                                                             ' hyphen, so "Alpha Income Fund - Acc" gives "Alpha
                                                             ' Income Fund". A description without a hyphen
@@ -232,16 +232,16 @@ Public Class HargreavesAndLansdown
                                                             ' Growth Fund". A trailing word that also appears
                                                             ' earlier is kept, since IndexOf finds its first
                                                             ' position.
-                                                            FundName = String.Join(" ", Fields(ColumnIndexes("Memo")).Trim.Split(" "c).Where(Function(x) Array.IndexOf(Fields(ColumnIndexes("Memo")).Trim.Split(" "c), x) <= Fields(ColumnIndexes("Memo")).Trim.Split(" "c).Count - 5).Select(Function(x) x).ToArray)
+                                                            FundName = String.Join(" ", Fields(ColumnIndexes("Memo")).Trim.Split(" "c).Where(Function(x) Array.IndexOf(Fields(ColumnIndexes("Memo")).Trim.Split(" "c), x) <= Fields(ColumnIndexes("Memo")).Trim.Split(" "c).Count - 5).ToArray)
                                                             CurrentRow(tItem.Key) = "Mutual Fund - DIV Income"
                                                             CurrentRow("Option") = "DIV"
                                                             'Is the memo in the stock list?
                                                             If stockAry.Contains(FundName) OrElse
-                                                               stockAry.Where(Function(x) x.StartsWith(FundName)).Select(Function(x) x).ToArray.Count > 0 Then
+                                                               stockAry.Where(Function(x) x.StartsWith(FundName)).ToArray.Count > 0 Then
                                                                 ' Takes the first stock row whose name equals
                                                                 ' FundName or starts with it, so a short name can
                                                                 ' match a longer fund name.
-                                                                Dim stockDataRow As DataRow = stockTable.Rows.Cast(Of DataRow).Where(Function(x) CStr(x("Name")).Equals(FundName) OrElse CStr(x("Name")).StartsWith(FundName)).Select(Function(x) x).FirstOrDefault
+                                                                Dim stockDataRow As DataRow = stockTable.Rows.Cast(Of DataRow).Where(Function(x) CStr(x("Name")).Equals(FundName) OrElse CStr(x("Name")).StartsWith(FundName)).FirstOrDefault
                                                                 CurrentRow("Ticker") = CStr(stockDataRow("Ticker"))
                                                                 stockList.Add(New StockID With {.xCUSIP = Nothing, .xName = FundName, .xTicker = CStr(stockDataRow("Ticker")), .xPriceDate = CDate(CurrentRow("sDate")), .xPrice = If(Fields(ColumnIndexes("Price")).Trim.Equals("n/a"), 0, CDec(Fields(ColumnIndexes("Price")).Trim) / 100)})
                                                             Else
@@ -253,7 +253,6 @@ Public Class HargreavesAndLansdown
                                                                 End If
                                                             End If
                                                         Case Else
-                                                            Fields(tItem.Value).Trim.Substring(1)
                                                             CurrentRow("Ticker") = Fields(3).Trim
                                                             ' The first letter of the reference decides the
                                                             ' kind: "B" is a buy, "S" a sell, "D" a dividend or
@@ -274,10 +273,10 @@ Public Class HargreavesAndLansdown
                                                                     FundName = Fields(ColumnIndexes("Memo")).Substring(0, Fields(ColumnIndexes("Memo")).IndexOf("@"c)).Trim.Replace(CStr(CDbl(Fields(ColumnIndexes("Units")))), String.Empty).Trim
                                                                     CurrentRow(tItem.Key) = "Mutual Fund - Buy"
                                                                     'Trim off extra fees like (buy)(sell) fee
-                                                                    tmpT = ((CDec(Fields(ColumnIndexes("Units"))) * CDec(Fields(ColumnIndexes("Price")))) - (Math.Abs(CDec(Fields(ColumnIndexes("Total")))) * 100)) / 100
+                                                                    feeDiff = ((CDec(Fields(ColumnIndexes("Units"))) * CDec(Fields(ColumnIndexes("Price")))) - (Math.Abs(CDec(Fields(ColumnIndexes("Total")))) * 100)) / 100
                                                                     ' Differences of 0.05 or less are treated as
                                                                     ' rounding and leave Fees unchanged.
-                                                                    CurrentRow("Fees") = If(CDbl(Math.Abs(tmpT)) > 0.05, FormatNumber(Math.Abs(tmpT), 2), CurrentRow("Fees"))
+                                                                    CurrentRow("Fees") = If(CDbl(Math.Abs(feeDiff)) > 0.05, FormatNumber(Math.Abs(feeDiff), 2), CurrentRow("Fees"))
                                                                     CurrentRow("FITID") = Fields(ColumnIndexes("Action"))
                                                                     ' Keeps the last buy Total per fund name in this
                                                                     ' section. Reinvest lines use it to pick the fund by
@@ -288,8 +287,8 @@ Public Class HargreavesAndLansdown
                                                                         FundAmounts.Add(FundName, Math.Abs(CDbl(Fields(ColumnIndexes("Total")))))
                                                                     End If
                                                                     If stockAry.Contains(FundName) OrElse
-                                                                        stockAry.Where(Function(x) x.StartsWith(FundName)).Select(Function(x) x).ToArray.Count > 0 Then
-                                                                        Dim stockDataRow As DataRow = stockTable.Rows.Cast(Of DataRow).Where(Function(x) CStr(x("Name")).Equals(FundName) OrElse CStr(x("Name")).StartsWith(FundName)).Select(Function(x) x).FirstOrDefault
+                                                                        stockAry.Where(Function(x) x.StartsWith(FundName)).ToArray.Count > 0 Then
+                                                                        Dim stockDataRow As DataRow = stockTable.Rows.Cast(Of DataRow).Where(Function(x) CStr(x("Name")).Equals(FundName) OrElse CStr(x("Name")).StartsWith(FundName)).FirstOrDefault
                                                                         CurrentRow("Ticker") = stockDataRow("Ticker")
                                                                         stockList.Add(New StockID With {.xCUSIP = Nothing, .xName = CStr(CurrentRow("Ticker")), .xTicker = CStr(stockDataRow("Ticker")), .xPriceDate = CDate(CurrentRow("sDate")), .xPrice = If(Fields(ColumnIndexes("Price")).Trim.Equals("n/a"), 0, CDec(Fields(ColumnIndexes("Price")).Trim) / 100)})
                                                                     Else
@@ -310,8 +309,8 @@ Public Class HargreavesAndLansdown
                                                                     ' description without "@" throws and is logged.
                                                                     CurrentRow("Ticker") = Fields(3).Substring(0, Fields(3).IndexOf("@"c)).Trim.Replace(CStr(CDbl(Fields(ColumnIndexes("Units")))), String.Empty).Trim
                                                                     'Trim off extra fees like (buy)(sell) fee
-                                                                    tmpT = ((CDec(Fields(ColumnIndexes("Units"))) * CDec(Fields(ColumnIndexes("Price")))) - (Math.Abs(CDec(Fields(ColumnIndexes("Total")))) * 100)) / 100
-                                                                    CurrentRow("Fees") = If(CDbl(Math.Abs(tmpT)) > 0.05, FormatNumber(Math.Abs(tmpT), 2), CurrentRow("Fees"))
+                                                                    feeDiff = ((CDec(Fields(ColumnIndexes("Units"))) * CDec(Fields(ColumnIndexes("Price")))) - (Math.Abs(CDec(Fields(ColumnIndexes("Total")))) * 100)) / 100
+                                                                    CurrentRow("Fees") = If(CDbl(Math.Abs(feeDiff)) > 0.05, FormatNumber(Math.Abs(feeDiff), 2), CurrentRow("Fees"))
                                                                     CurrentRow("FITID") = Fields(ColumnIndexes("Action"))
                                                                     If stockAry.Contains(CStr(CurrentRow("Ticker"))) Then
                                                                         CurrentRow("Ticker") = stockTable.Rows.Cast(Of DataRow).Where(Function(x) CStr(x("Name")).Equals(CStr(CurrentRow("Ticker")))).Select(Function(x) CStr(x("Ticker"))).FirstOrDefault
@@ -328,7 +327,7 @@ Public Class HargreavesAndLansdown
                                                                 CurrentRow("Option") = "DIV"
                                                                 CurrentRow("FITID") = Fields(ColumnIndexes("Action"))
                                                                 If stockAry.Contains(ReinvestName) OrElse
-                                                                   stockAry.Where(Function(x) x.StartsWith(ReinvestName)).Select(Function(x) x).ToArray.Count > 0 Then
+                                                                   stockAry.Where(Function(x) x.StartsWith(ReinvestName)).ToArray.Count > 0 Then
                                                                     CurrentRow("Ticker") = stockTable.Rows.Cast(Of DataRow).Where(Function(x) CStr(x("Name")).Equals(ReinvestName) OrElse CStr(x("Name")).StartsWith(ReinvestName)).Select(Function(x) CStr(x("Ticker"))).FirstOrDefault
                                                                     'This is a cash in investment so a Last Refinance date must be created.
                                                                     stockList.Add(New StockID With {.xCUSIP = Nothing, .xName = CStr(CurrentRow("Ticker")), .xTicker = CStr(CurrentRow("Ticker")), .xPriceDate = If(Fields(ColumnIndexes("Price")).Trim.Equals("n/a"), Nothing, CDate(CurrentRow("sDate"))), .xPrice = Nothing})
@@ -340,7 +339,7 @@ Public Class HargreavesAndLansdown
                                                                     ' line's absolute Total. If none matches, the cell
                                                                     ' reads back as DBNull and the reinvest name itself
                                                                     ' is used.
-                                                                    CurrentRow("Ticker") = FundAmounts.Keys.Where(Function(x) x.StartsWith(ReinvestName) AndAlso FundAmounts(x).Equals(Math.Abs(CDbl(Fields(ColumnIndexes("Total")))))).Select(Function(x) x).FirstOrDefault
+                                                                    CurrentRow("Ticker") = FundAmounts.Keys.Where(Function(x) x.StartsWith(ReinvestName) AndAlso FundAmounts(x).Equals(Math.Abs(CDbl(Fields(ColumnIndexes("Total")))))).FirstOrDefault
                                                                     If IsDBNull(CurrentRow("Ticker")) Then CurrentRow("Ticker") = ReinvestName
                                                                     If Not floating.Contains(CStr(CurrentRow("Ticker"))) Then floating.Add(CStr(CurrentRow("Ticker")))
                                                                 End If
@@ -396,11 +395,11 @@ Public Class HargreavesAndLansdown
                                             ' first keeps its plain ID, the second becomes
                                             ' "B123_001", the third "B123_002". Lines with an
                                             ' empty Total are never added.
-                                            If unhandledTrans.ContainsKey(CStr(CurrentRow("FITID"))) Then
-                                                unhandledTrans(CStr(CurrentRow("FITID"))) += 1
-                                                CurrentRow("FITID") = $"{CStr(CurrentRow("FITID"))}_{unhandledTrans(CStr(CurrentRow("FITID"))):D3}"
+                                            If fitidCounts.ContainsKey(CStr(CurrentRow("FITID"))) Then
+                                                fitidCounts(CStr(CurrentRow("FITID"))) += 1
+                                                CurrentRow("FITID") = $"{CStr(CurrentRow("FITID"))}_{fitidCounts(CStr(CurrentRow("FITID"))):D3}"
                                             Else
-                                                unhandledTrans.Add(CStr(CurrentRow("FITID")), 0)
+                                                fitidCounts.Add(CStr(CurrentRow("FITID")), 0)
                                             End If
                                             retTable.Rows.Add(CurrentRow)
                                         Else
@@ -457,7 +456,7 @@ Public Class HargreavesAndLansdown
                         ' used instead.
                         If sTime = noDate Then sTime = Date.Now
                         Dim created As Date
-                        If lBal IsNot Nothing AndAlso Date.TryParseExact(lBal, "dd-M-yyyy HH:mm", Nothing, Globalization.DateTimeStyles.None, created) Then sTime = created
+                        If createdStamp IsNot Nothing AndAlso Date.TryParseExact(createdStamp, "dd-M-yyyy HH:mm", Nothing, Globalization.DateTimeStyles.None, created) Then sTime = created
                         Dim floating As New List(Of String)
                         Dim stockAry As String() = stockTable.Rows.Cast(Of DataRow).Select(Function(o) CStr(o("Name"))).ToArray
                         While Not (csvReader.EndOfData)
@@ -559,14 +558,13 @@ Public Class HargreavesAndLansdown
         Dim retTicker As String
         Dim stock As DataRow = stockTable.Rows.Cast(Of DataRow) _
                                           .Where(Function(o) o("Name").ToString.Equals(SecurityName)) _
-                                          .Select(Function(x) x) _
                                           .FirstOrDefault()
         If IsNothing(stock) OrElse (stock("Ticker").ToString.Trim.Length > 32) Then
             Dim Words As String() = If(SecurityName.Contains("-"),
                                        SecurityName.Substring(0, Array.LastIndexOf(SecurityName.ToCharArray, "-"c)).Trim,
                                        SecurityName).Split(" "c)
             retTicker = String.Join(Nothing,
-                                    {New String(Words.Where(Function(x) Array.IndexOf(Words, x) <> Words.Length - 1 AndAlso Char.IsUpper(CChar(x(0)))).Select(Function(x) x(0)).ToArray)}) & If(Words.Last.Trim.Length = 3,
+                                    {New String(Words.Where(Function(x) Array.IndexOf(Words, x) <> Words.Length - 1 AndAlso Char.IsUpper(x(0))).Select(Function(x) x(0)).ToArray)}) & If(Words.Last.Trim.Length = 3,
                                                                                                                                                                                               Words.Last.Trim,
                                                                                                                                                                                               If(Words.Last.Trim.Length > 3,
                                                                                                                                                                                                  Words.Last.Trim.Substring(0, 3),
@@ -585,7 +583,7 @@ Public Class HargreavesAndLansdown
     Private Sub UpdateStockTable(ByVal stockTable As DataTable, ByVal stockList As List(Of StockID))
         For Each Security As StockID In stockList
             Try
-                Dim stockRow As DataRow = stockTable.Rows.Cast(Of DataRow).Where(Function(x) x("Ticker").Equals(Security.xTicker)).Select(Function(x) x).FirstOrDefault()
+                Dim stockRow As DataRow = stockTable.Rows.Cast(Of DataRow).Where(Function(x) x("Ticker").Equals(Security.xTicker)).FirstOrDefault()
 
                 If stockRow Is Nothing Then
                     Dim iSeed As Integer
