@@ -5,7 +5,6 @@ using System.Data;
 using System.Drawing;
 using System.IO;
 using System.Linq;
-using System.Runtime.CompilerServices;
 using System.Text;
 using System.Windows.Forms;
 using Microsoft.VisualBasic.CompilerServices;
@@ -85,7 +84,6 @@ namespace  LightSpeed
         public bool Gettrans(string fpath, DataTable retTable, DataTable stockTable, TextBox tBox)
         {
             tBox.Clear();
-            bool Gettrans;
             var stockItems = new List<StockID>();
             var errorMsgs = new StringBuilder();
 
@@ -107,8 +105,7 @@ namespace  LightSpeed
                 }
                 else
                 {
-                    Gettrans = false;
-                    return Gettrans;
+                    return false;
                 }
 
                 string[] fields = null;
@@ -123,12 +120,9 @@ namespace  LightSpeed
                     "YieldToCall", "Mutual Fund Sales Charge Rate", "Mutual Fund Load Indicator", "Transtype"
                 };
                 var tp = new TextFieldParser(fpath);
-                {
-                    var withBlock = tp;
-                    withBlock.TextFieldType = FieldType.Delimited;
-                    withBlock.Delimiters = new[] { "," };
-                    withBlock.HasFieldsEnclosedInQuotes = true;
-                }
+                tp.TextFieldType = FieldType.Delimited;
+                tp.Delimiters = new[] { "," };
+                tp.HasFieldsEnclosedInQuotes = true;
 
                 using (tp)
                 {
@@ -147,14 +141,14 @@ namespace  LightSpeed
 
                                 // Rows whose trade date (column 7) is not in M/d/yyyy form are
                                 // skipped silently, not logged as errors.
-                                if (DateTime.TryParseExact(fields[7].Trim(), "M/d/yyyy", null, System.Globalization.DateTimeStyles.None, out tDate) == true)
+                                if (DateTime.TryParseExact(fields[7].Trim(), "M/d/yyyy", null, System.Globalization.DateTimeStyles.None, out tDate))
                                 {
                                     DataRow rw;
                                     rw = retTable.NewRow();
                                     rw["tDate"] = tDate;
                                     // Settlement date falls back to the trade date when column 8
                                     // is missing or unparsable.
-                                    rw["sDate"] = RuntimeHelpers.GetObjectValue(DateTime.TryParseExact(fields[8].Trim(), "M/d/yyyy", null, System.Globalization.DateTimeStyles.None, out sDate) == true ? sDate : rw["tDate"]);
+                                    rw["sDate"] = DateTime.TryParseExact(fields[8].Trim(), "M/d/yyyy", null, System.Globalization.DateTimeStyles.None, out sDate) ? sDate : rw["tDate"];
                                     rw["FITID"] = fields[12].Trim();
 
                                     if (!string.IsNullOrWhiteSpace(fields[2].Trim()))
@@ -254,7 +248,7 @@ namespace  LightSpeed
 
                                 if (errorLog[errorEx.Message] == 1)
                                 {
-                                    errorMsgs.Append(string.Format("Add row: {0} => {1}{2}", errorEx.Message, string.Join(", ", fields), "\r\n").ToString());
+                                    errorMsgs.Append(string.Format("Add row: {0} => {1}{2}", errorEx.Message, string.Join(", ", fields), "\r\n"));
                                 }
 
                                 ProjectData.ClearProjectError();
@@ -263,7 +257,7 @@ namespace  LightSpeed
                     }
                     else
                     {
-                        errorMsgs.Append(string.Format("File header does not match expected Lightspeed CSV file{0}In File: => {1} fields.{0}Expected: => {2} fields", "\r\n", fields.Count(), header.Count()).ToString());
+                        errorMsgs.Append(string.Format("File header does not match expected Lightspeed CSV file{0}In File: => {1} fields.{0}Expected: => {2} fields", "\r\n", fields.Count(), header.Count()));
                     }
                 }
             }
@@ -281,8 +275,7 @@ namespace  LightSpeed
             }
             tBox.AppendText(errorMsgs.ToString());
 
-            Gettrans = false;
-            return Gettrans;
+            return false;
         }
 
 
@@ -317,11 +310,11 @@ namespace  LightSpeed
                 try
                 {
                     // Tickers are matched by exact object equality against the securities table.
-                    var xRow = stockTable.Rows.Cast<object>().Where(x => ((DataRow)x)["Ticker"].Equals(item.xTicker)).Select(x => (DataRow)x).FirstOrDefault();
+                    var xRow = stockTable.Rows.Cast<DataRow>().Where(x => x["Ticker"].Equals(item.xTicker)).FirstOrDefault();
                     try
                     {
                         // last 'iCreateOFX' in range
-                        iNum = checked(stockTable.Rows.Cast<object>().Where(x => ((DataRow)x)["CUSIP"].ToString().StartsWith("iCreateOFX")).Select(x => Conversions.ToInteger(((DataRow)x)["CUSIP"].ToString().Replace("iCreateOFX", null))).DefaultIfEmpty(0).Max() + 1);
+                        iNum = checked(stockTable.Rows.Cast<DataRow>().Where(x => x["CUSIP"].ToString().StartsWith("iCreateOFX")).Select(x => Conversions.ToInteger(x["CUSIP"].ToString().Replace("iCreateOFX", null))).DefaultIfEmpty(0).Max() + 1);
                     }
                     catch (Exception ex)
                     {
@@ -342,8 +335,8 @@ namespace  LightSpeed
                     {
                         // update row, price only if one is given
                         xRow.BeginEdit();
-                        xRow["Name"] = RuntimeHelpers.GetObjectValue((item.xName is null) ? xRow["Name"] : item.xName);
-                        xRow["CUSIP"] = RuntimeHelpers.GetObjectValue((item.xCUSIP is null) ? xRow["CUSIP"] : item.xCUSIP);
+                        xRow["Name"] = (item.xName is null) ? xRow["Name"] : item.xName;
+                        xRow["CUSIP"] = (item.xCUSIP is null) ? xRow["CUSIP"] : item.xCUSIP;
                         // A zero price leaves the stored price and price date unchanged.
                         if (decimal.Compare(item.xPrice, 0M) != 0)
                         {
@@ -357,10 +350,9 @@ namespace  LightSpeed
                 catch (Exception ex)
                 {
                     ProjectData.SetProjectError(ex);
-                    var xex = ex;
                     // Failures are reported per security in the text box and do not stop the
                     // remaining items.
-                    xBox.AppendText("updStock: " + xex.Message + "\r\n" + string.Join(", ", new[] { item.xName, item.xTicker, item.xCUSIP }) + "\r\n\r\n");
+                    xBox.AppendText("updStock: " + ex.Message + "\r\n" + string.Join(", ", new[] { item.xName, item.xTicker, item.xCUSIP }) + "\r\n\r\n");
 
                     ProjectData.ClearProjectError();
                 }
