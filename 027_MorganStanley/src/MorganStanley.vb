@@ -30,10 +30,6 @@ Public Class MorganStanley
     tBox.Clear()
     Dim stockList As New List(Of StockID)
     Dim errList As New StringBuilder
-    Dim mapCols As String() = {
-      "Activity Date", "Transaction Date", "Activity", "Check Number", "Card Number",
-      "Description", "Symbol", "Cusip", "Memo", "Tags", "Quantity", "Price($)", "Amount($)"
-    }
     ' The key is the header's position in the row list. Rows are matched by array reference, so
     ' identical rows elsewhere do not interfere.
     Dim header = xRet.Item2 _
@@ -138,8 +134,7 @@ Public Class MorganStanley
           MessageBoxButtons.OK, MessageBoxIcon.Information)
       End If
       If stockList.Count > 0 Then
-        Dim dStocks = stockList.Distinct.ToList
-        UpdateStockTable(stockTable, dStocks, tBox)
+        UpdateStockTable(stockTable, stockList.Distinct.ToList, tBox)
       End If
     End If
     errList.Clear()
@@ -288,10 +283,6 @@ Public Class MorganStanley
     tBox.Clear()
     Dim stockList As New List(Of StockID)
     Dim errList As New StringBuilder
-    Dim minDate As Date
-    Dim maxDate As Date
-    Dim transList = New List(Of String())
-    Dim headers As New Dictionary(Of String, Integer)
     Dim payload As New DataTable
 
     Using xDialog As New OpenFileDialog
@@ -319,20 +310,16 @@ Public Class MorganStanley
       MessageBox.Show($"Error loading Morgan Stanley Excel file: {ex.Message}", "Error loading file.", MessageBoxButtons.OK, MessageBoxIcon.Error)
       Return False
     End Try
-    Dim mapCols As String() = {
-      "Activity Date", "Transaction Date", "Activity", "Check Number", "Card Number",
-      "Description", "Symbol", "Cusip", "Memo", "Tags", "Quantity", "Price($)", "Amount($)"
-    }
     ' With HDR=YES the first sheet row becomes column names, so the header row is found by value
     ' among the data rows.
-    Dim header = payload.Rows.Cast(Of Object).Select(Function(x) CType(x, DataRow)).Where(Function(x) x.ItemArray.Contains("Activity Date")).Select(Function(s) New KeyValuePair(Of Integer, DataRow)(payload.Rows.IndexOf(s), s)).FirstOrDefault
+    Dim header = payload.Rows.Cast(Of DataRow).Where(Function(x) x.ItemArray.Contains("Activity Date")).Select(Function(s) New KeyValuePair(Of Integer, DataRow)(payload.Rows.IndexOf(s), s)).FirstOrDefault
     If IsNothing(header.Value) Then
       MessageBox.Show("No Morgan Stanley header found in selected Excel file.", "Unable to load file.",
         MessageBoxButtons.OK, MessageBoxIcon.Error)
       Return False
     End If
     Dim acNumber As String = "0123456789"
-    Dim accountInfo = payload.Rows.Cast(Of Object).Select(Function(x) CType(x, DataRow)).Where(Function(x) Not IsDBNull(x(0)) AndAlso x(0).ToString.StartsWith("Account Activity for")).Select(Function(y) y(0).ToString.Trim).FirstOrDefault
+    Dim accountInfo = payload.Rows.Cast(Of DataRow).Where(Function(x) Not IsDBNull(x(0)) AndAlso x(0).ToString.StartsWith("Account Activity for")).Select(Function(y) y(0).ToString.Trim).FirstOrDefault
     If Not String.IsNullOrWhiteSpace(accountInfo) Then
       accountInfo = accountInfo.Substring(accountInfo.IndexOf("-") + 1).Trim.Split(" ").First.Trim
       acNumber = If(String.IsNullOrEmpty(accountInfo), acNumber, accountInfo).PadLeft(10, "*")
@@ -344,7 +331,7 @@ Public Class MorganStanley
     Dim stBond = String.Empty
     ' Rows are walked bottom to top, so per-day FITID numbers here count from the last row of the
     ' sheet.
-    For Each rw As DataRow In CType(payload.Rows, IEnumerable).Cast(Of DataRow).Reverse
+    For Each rw As DataRow In payload.Rows.Cast(Of DataRow).Reverse
       Dim tDate As Date
       If payload.Rows.IndexOf(rw) <= header.Key OrElse IsDBNull(rw(0)) OrElse
         Not Date.TryParseExact(CStr(rw(0)), "M/d/yyyy", Nothing, Globalization.DateTimeStyles.None, tDate) Then Continue For
@@ -395,8 +382,7 @@ Public Class MorganStanley
       Return False
     End If
     If stockList.Count > 0 Then
-      Dim dStocks = stockList.Distinct.ToList
-      UpdateStockTable(stockTable, dStocks, tBox)
+      UpdateStockTable(stockTable, stockList.Distinct.ToList, tBox)
     End If
 
     Return True
@@ -525,18 +511,17 @@ Public Class MorganStanley
   ''' loop goes on.
   ''' </summary>
   Private Sub UpdateStockTable(stockTable As DataTable, stockList As List(Of StockID), xBox As TextBox)
-    For Each stRow In stockList
+    For Each stock In stockList
       Try
         Dim iNum As Integer = 0
-        Dim stockFound As DataRow = CType(stockTable.Rows, IEnumerable).Cast(Of Object).
-              Where(Function(x) CType(x, DataRow)("Ticker").Equals(stRow.xTicker)).
-              Select(Function(x) CType(x, DataRow)).FirstOrDefault
+        Dim stockFound As DataRow = stockTable.Rows.Cast(Of DataRow).
+              Where(Function(x) x("Ticker").Equals(stock.xTicker)).FirstOrDefault
         Try
           ' The next placeholder number follows the highest existing "iCreateOFX" suffix, so
           ' "iCreateOFX0007" gives 8. A non-numeric suffix makes this throw and restart at 1.
-          iNum = CType(stockTable.Rows, IEnumerable).Cast(Of Object).
-            Where(Function(x) CType(x, DataRow)("CUSIP").ToString.StartsWith("iCreateOFX")).
-            Select(Function(x) CInt(CType(x, DataRow)("CUSIP").ToString.Replace("iCreateOFX", Nothing))).DefaultIfEmpty(0).Max + 1
+          iNum = stockTable.Rows.Cast(Of DataRow).
+            Where(Function(x) x("CUSIP").ToString.StartsWith("iCreateOFX")).
+            Select(Function(x) CInt(x("CUSIP").ToString.Replace("iCreateOFX", Nothing))).DefaultIfEmpty(0).Max + 1
         Catch ex As Exception
           iNum = 1
         End Try
@@ -545,24 +530,24 @@ Public Class MorganStanley
           ' The values must follow the stock table's column order: Ticker, Name, CUSIP, Price,
           ' PriceDate. A placeholder CUSIP is used only when xCUSIP is Nothing, not when it is
           ' empty.
-          newStockRow.ItemArray = New Object() {stRow.xTicker, stRow.xName,
-            If(IsNothing(stRow.xCUSIP), "iCreateOFX" & iNum.ToString("0000"), stRow.xCUSIP),
-            stRow.xPrice, stRow.xPriceDate}
+          newStockRow.ItemArray = New Object() {stock.xTicker, stock.xName,
+            If(IsNothing(stock.xCUSIP), "iCreateOFX" & iNum.ToString("0000"), stock.xCUSIP),
+            stock.xPrice, stock.xPriceDate}
           stockTable.Rows.Add(newStockRow)
         Else
           stockFound.BeginEdit()
           ' Existing name and CUSIP are replaced only by non-Nothing values. Price and its date
           ' change only for a non-zero price.
-          stockFound("Name") = If(IsNothing(stRow.xName), stockFound("Name"), stRow.xName)
-          stockFound("CUSIP") = If(IsNothing(stRow.xCUSIP), stockFound("CUSIP"), stRow.xCUSIP)
-          If stRow.xPrice <> 0 Then
-            stockFound("Price") = stRow.xPrice
-            stockFound("PriceDate") = stRow.xPriceDate
+          stockFound("Name") = If(IsNothing(stock.xName), stockFound("Name"), stock.xName)
+          stockFound("CUSIP") = If(IsNothing(stock.xCUSIP), stockFound("CUSIP"), stock.xCUSIP)
+          If stock.xPrice <> 0 Then
+            stockFound("Price") = stock.xPrice
+            stockFound("PriceDate") = stock.xPriceDate
           End If
           stockFound.EndEdit()
         End If
       Catch ex As Exception
-        xBox.AppendText($"updStock: {ex.Message}{vbCrLf}{String.Join(", ", {stRow.xName, stRow.xTicker, stRow.xCUSIP})}{vbCrLf}{vbCrLf}")
+        xBox.AppendText($"updStock: {ex.Message}{vbCrLf}{String.Join(", ", {stock.xName, stock.xTicker, stock.xCUSIP})}{vbCrLf}{vbCrLf}")
       End Try
     Next
   End Sub
