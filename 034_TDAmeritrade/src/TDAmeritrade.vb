@@ -36,7 +36,7 @@ Public Class TDAmeritrade : Implements IDynamic
         Dim errString As New Text.StringBuilder
 
         Dim myDates As New Dictionary(Of Date, Integer),
-            lFile As List(Of DataRow) = Nothing,
+            incomeRows As List(Of DataRow) = Nothing,
             dateFmts As String() = {"MM/dd/yyyy", "M/d/yyyy"},
             defDate As Date = Nothing
 
@@ -57,11 +57,10 @@ Public Class TDAmeritrade : Implements IDynamic
             Dim rowData As String() = dParser.ReadFields
             Try
                 ' Note: File has 10 fields, the FITID field is set but is empty
-                Dim rowCount As Integer = rowData.Count
 
                 ' Rows with under 9 fields are skipped silently, so every index used below (up to
                 ' 7) is in range.
-                If rowCount < 9 OrElse String.IsNullOrEmpty(rowData(0)) Then Continue Do
+                If rowData.Count < 9 OrElse String.IsNullOrEmpty(rowData(0)) Then Continue Do
                 ' File end identified by text that check headers will usually skip over
                 If rowData(0).Contains("***END OF FILE***") Then Exit Do
 
@@ -143,13 +142,13 @@ Public Class TDAmeritrade : Implements IDynamic
                                     ' The share line completes an income line added earlier for
                                     ' the same ticker, so the income line must come first in the
                                     ' file. If there is no match, the share line is lost.
-                                    lFile = (From x As DataRow In retTable.Rows
+                                    incomeRows = (From x As DataRow In retTable.Rows
                                              Where Not IsDBNull(x.Item("Ticker")) AndAlso
                                                  x.Item("Ticker").Equals(rRow("Ticker")) AndAlso
                                                  (x.Item("Action").Equals("Stock - DIV Income") OrElse
                                                   x.Item("Action").Equals("Stock - CG Long"))).ToList
 
-                                    For Each dRow In lFile
+                                    For Each dRow In incomeRows
                                         If CDec(dRow("Units")) <= 0 Then
                                             dRow.BeginEdit()
                                             dRow("Units") = rRow("Units")
@@ -301,15 +300,14 @@ Public Class TDAmeritrade : Implements IDynamic
         ' updates the row instead of adding another.
         For Each x In stockList
             Dim xRow As DataRow = stockTable.Rows.Cast(Of DataRow).
-                Where(Function(y) y.Item("Ticker").ToString = x.xTicker).
-                Select(Function(y) y).FirstOrDefault
+                Where(Function(y) y.Item("Ticker").ToString = x.xTicker).FirstOrDefault
             If xRow Is Nothing Then
 
                 Dim iVal As Integer = 0
                 Try
                     ' This takes the next number after the highest iCreateOFX suffix. Any failure,
                     ' including an empty table, starts at 1, giving iCreateOFX0001.
-                    iVal = (From y As DataRow In stockTable.Rows.Cast(Of DataRow)
+                    iVal = (From y As DataRow In stockTable.Rows
                                    Where y.Item("CUSIP").ToString.StartsWith("iCreateOFX")
                                    Select CInt(y.Item("CUSIP").ToString.Replace("iCreateOFX", ""))).Max + 1
                 Catch ex As Exception

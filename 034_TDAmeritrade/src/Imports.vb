@@ -1,1 +1,0 @@
-Imports Microsoft.VisualBasic.FileIO
