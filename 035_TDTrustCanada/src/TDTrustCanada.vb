@@ -87,7 +87,7 @@ Public Class TDTrustCanada
         Dim stkNamesDB = (From x As DataRow In stockTable.Rows Select CStr(x("Name"))).ToList
 
         Dim stockList2Add As New List(Of StockID)
-        Dim stockout As String = String.Empty
+        Dim description As String = String.Empty
         Dim msg As New Text.StringBuilder
 
 
@@ -110,9 +110,9 @@ Public Class TDTrustCanada
                         headers.Add(item.Trim, Array.IndexOf(currentline, item))
                     Next
 
-                    Dim priceDate As New Dictionary(Of Date, Integer)
+                    Dim dayCount As New Dictionary(Of Date, Integer)
                     Dim tDay As Date
-                    Dim tDay2 As Date
+                    Dim settleDay As Date
                     Dim drNew As DataRow
                     While Not csvParser.EndOfData
                         currentline = csvParser.ReadFields
@@ -123,10 +123,10 @@ Public Class TDTrustCanada
                                                                    "dd MMM yyyy"},
                                                   Globalization.CultureInfo.InvariantCulture, Globalization.DateTimeStyles.None,
                                                   tDay) Then
-                            If priceDate.ContainsKey(tDay) Then
-                                priceDate(tDay) = priceDate(tDay) + 1
+                            If dayCount.ContainsKey(tDay) Then
+                                dayCount(tDay) = dayCount(tDay) + 1
                             Else
-                                priceDate.Add(tDay, 1)
+                                dayCount.Add(tDay, 1)
                             End If
 
                             drNew = retTable.NewRow
@@ -136,8 +136,8 @@ Public Class TDTrustCanada
                                 If headers.ContainsKey("Settle Date") AndAlso Not String.IsNullOrEmpty(currentline(headers("Settle Date")).Trim) AndAlso Date.TryParseExact(currentline(headers("Settle Date")), {"d MMM yyyy",
                                                                    "dd MMM yyyy"},
                                                   Globalization.CultureInfo.InvariantCulture, Globalization.DateTimeStyles.None,
-                                                  tDay2) Then
-                                    drNew("sDate") = tDay2.ToShortDateString
+                                                  settleDay) Then
+                                    drNew("sDate") = settleDay.ToShortDateString
                                 Else
                                     ' If the settle date is missing or unreadable, the trade date
                                     ' is used.
@@ -145,11 +145,11 @@ Public Class TDTrustCanada
                                 End If
 
 
-                                drNew("Currency") = (dbcurr)
+                                drNew("Currency") = dbcurr
                                 ' The per-day counter keeps IDs unique within a trade date. For
                                 ' example, the third row on a day ends in its yyyyMMdd followed by
                                 ' 003.
-                                drNew("FITID") = $"FITID{CDate(drNew("tDate")):yyyyMMdd}{priceDate((tDay)):000}"
+                                drNew("FITID") = $"FITID{CDate(drNew("tDate")):yyyyMMdd}{dayCount(tDay):000}"
 
                                 drNew("Action") = currentline(headers("Action")).Trim()
                                 ' OAction keeps the action text as read.
@@ -161,27 +161,27 @@ Public Class TDTrustCanada
                                 If Not String.IsNullOrEmpty(currentline(headers("Price")).Trim) Then drNew("Price") = Math.Abs(Double.Parse(currentline(headers("Price")).Trim(), Globalization.CultureInfo.InvariantCulture))
                                 If Not String.IsNullOrEmpty(currentline(headers("Commission")).Trim) Then drNew("Fees") = Math.Abs(Double.Parse(currentline(headers("Commission")).Trim(), Globalization.CultureInfo.InvariantCulture))
                                 If Not String.IsNullOrEmpty(currentline(headers("Net Amount")).Trim) Then drNew("Total") = Math.Abs(Double.Parse(currentline(headers("Net Amount")).Trim(), Globalization.CultureInfo.InvariantCulture))
-                                stockout = currentline(headers("Description"))
+                                description = currentline(headers("Description"))
 
                                 ' A security is matched by exact name first, then by a stored name
                                 ' that the description starts with. Otherwise a new security is
                                 ' queued, but only for rows with non-zero quantity.
                                 If Not stkNamesDB.Contains(currentline(headers("Description"))) Then
-                                    If stkNamesDB.Where(Function(x) stockout.StartsWith(x)).Any Then
+                                    If stkNamesDB.Where(Function(x) description.StartsWith(x)).Any Then
                                         drNew("Ticker") = (From x As DataRow In stockTable.Rows
                                                            Where Not IsDBNull(x("Name")) AndAlso
                                                            Not IsDBNull(x("Ticker")) AndAlso
-                                                           stockout.StartsWith(x("Name"))
+                                                           description.StartsWith(x("Name"))
                                                            Select CStr(x("Ticker"))).FirstOrDefault
                                     Else
                                         If Not String.IsNullOrEmpty(currentline(headers("Quantity")).Trim) AndAlso Double.Parse(currentline(headers("Quantity")).Trim(), Globalization.CultureInfo.InvariantCulture) <> 0 Then
-                                            stockList2Add.Add(New StockID With {.xTicker = GetTicker(stockout), .xName = stockout})
+                                            stockList2Add.Add(New StockID With {.xTicker = GetTicker(description), .xName = description})
                                             drNew("Ticker") = stockList2Add.Last.xTicker
                                         End If
                                     End If
                                 Else
                                     drNew("Ticker") = (From x As DataRow In stockTable.Rows
-                                                       Where x("Name") = stockout
+                                                       Where x("Name") = description
                                                        Select CStr(x("Ticker"))).FirstOrDefault
                                 End If
 
