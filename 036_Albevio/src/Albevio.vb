@@ -53,9 +53,9 @@ Public Class Albevio
             Dim recordDate As DateTime = CDate(Nothing)
             Dim newRecord As DataRow = Nothing
             Dim dCount As New Dictionary(Of String, Integer)
-            Dim secOrd As New List(Of String)
+            Dim unknownFunds As New List(Of String)
             ' Snapshot taken before any new stock rows are added below.
-            Dim allSecurities = stockTable.Rows.Cast(Of Object).Select(Function(x) CType(x, DataRow)).Select(Function(x) CType(x("Name"), String)).ToList
+            Dim allSecurities = stockTable.Rows.Cast(Of DataRow).Select(Function(x) CType(x("Name"), String)).ToList
             Dim prices As New Dictionary(Of String, Double)
             Dim pricedates As New Dictionary(Of String, Date)
             ' Cleared only after a file is chosen, so cancelling leaves existing rows untouched.
@@ -137,9 +137,9 @@ Public Class Albevio
 
                             ' Collects each fund name that has no matching Name in the stock
                             ' table, once, in first-seen order. These names are looked up online.
-                            If Not allSecurities.Contains(currentRecord(Array.IndexOf(headers, "Fund Name")).Trim) AndAlso Not secOrd.Contains(currentRecord(Array.IndexOf(headers, "Fund Name")).Trim) Then
+                            If Not allSecurities.Contains(currentRecord(Array.IndexOf(headers, "Fund Name")).Trim) AndAlso Not unknownFunds.Contains(currentRecord(Array.IndexOf(headers, "Fund Name")).Trim) Then
 
-                                secOrd.Add(currentRecord(Array.IndexOf(headers, "Fund Name")).Trim)
+                                unknownFunds.Add(currentRecord(Array.IndexOf(headers, "Fund Name")).Trim)
                             End If
 
                             If Not String.IsNullOrEmpty(newRecord("Total").ToString) Then
@@ -165,14 +165,14 @@ Public Class Albevio
 
             End Using
 
-            If secOrd.Count > 0 Then
+            If unknownFunds.Count > 0 Then
 
-                Dim securitiesObj = GetSecurities(secOrd.ToArray, stockTable)
+                Dim securitiesObj = GetSecurities(unknownFunds.ToArray, stockTable)
 
                 Dim taStock As DataRow = Nothing
                 If securitiesObj IsNot Nothing Then
                     For Each sname In securitiesObj.Keys
-                        taStock = stockTable.Rows.Cast(Of Object).Select(Function(a) CType(a, DataRow)).Where(Function(a) a("Name").Equals(sname)).Select(Function(a) a).FirstOrDefault
+                        taStock = stockTable.Rows.Cast(Of DataRow).Where(Function(a) a("Name").Equals(sname)).FirstOrDefault
                         If IsNothing(taStock) Then
                             Dim newStock As DataRow = stockTable.NewRow
                             newStock("Name") = sname
@@ -212,15 +212,15 @@ Public Class Albevio
             ' with the ticker stored for that Name.
             If retTable.Rows.Count > 0 Then
                 'Get possible tickers
-                Dim possTicks = stockTable.Rows.Cast(Of Object).Select(Function(x) CType(x, DataRow)).Select(Function(x) CType(x("Name"), String)).Distinct.ToArray
-                Dim availTicks = possTicks.Intersect(stockTable.Rows.Cast(Of Object).Select(Function(x) CType(x, DataRow)).Select(Function(x) CType(x("Name"), String)).Distinct.ToArray).ToArray
+                Dim possTicks = stockTable.Rows.Cast(Of DataRow).Select(Function(x) CType(x("Name"), String)).Distinct.ToArray
+                Dim availTicks = possTicks.Intersect(stockTable.Rows.Cast(Of DataRow).Select(Function(x) CType(x("Name"), String)).Distinct.ToArray).ToArray
                 'Parse transaction table verify tickers
                 For Each t As DataRow In retTable.Rows
                     If availTicks.Contains(CStr(t("Ticker"))) Then
 
 
                         t.BeginEdit()
-                        t("Ticker") = stockTable.Rows.Cast(Of Object).Select(Function(a) CType(a, DataRow)).Where(Function(a) CStr(a("Name")).Equals(CStr(t("Ticker")))).Select(Function(a) CStr(a("Ticker"))).FirstOrDefault
+                        t("Ticker") = stockTable.Rows.Cast(Of DataRow).Where(Function(a) CStr(a("Name")).Equals(CStr(t("Ticker")))).Select(Function(a) CStr(a("Ticker"))).FirstOrDefault
                         t.EndEdit()
                     End If
 
@@ -245,7 +245,7 @@ Public Class Albevio
 
             'Find highest seed id
 
-            Dim seed As Integer = stocks.Rows.Cast(Of Object).Select(Function(x) CType(x, DataRow)).Where(Function(x) x("CUSIP").startswith("iCreateOFX")).Select(Function(x) CInt(x("CUSIP").ToString.Replace("iCreateOFX", String.Empty))).DefaultIfEmpty(1).Max
+            Dim seed As Integer = stocks.Rows.Cast(Of DataRow).Where(Function(x) x("CUSIP").startswith("iCreateOFX")).Select(Function(x) CInt(x("CUSIP").ToString.Replace("iCreateOFX", String.Empty))).DefaultIfEmpty(1).Max
 
             Dim ret As New Dictionary(Of String, OpenFIGIResponse)
             Dim serial As New DataContractJsonSerializer(GetType(OpenFIGIResponse))
@@ -283,7 +283,7 @@ Public Class Albevio
                 Using sReader As New StreamReader(req.GetResponse.GetResponseStream)
 
 
-                    ' One POST per fund. Args come from secOrd, which has no duplicates, so Add
+                    ' One POST per fund. Args come from unknownFunds, which has no duplicates, so Add
                     ' does not collide.
                     ret.Add(arg, CType(serial.ReadObject(New System.IO.MemoryStream(Unicode.GetBytes(sReader.ReadToEnd))), OpenFIGIResponse))
 
@@ -297,7 +297,7 @@ Public Class Albevio
                     ' A search with no hits gets a generated placeholder security in place of the
                     ' empty data list.
                     seed = seed + 1
-                    ret.Item(ret.Keys.Last).data = _generateSec(arg, stocks, seed)
+                    ret.Item(ret.Keys.Last).data = GenerateSecurity(arg, stocks, seed)
                 End If
 
 
@@ -315,7 +315,7 @@ Public Class Albevio
     ''' Builds a single placeholder security for a fund the search did not find. Any failure yields
     ''' an empty list.
     ''' </summary>
-    Private Function _generateSec(name As String, stocks As DataTable, seed As Integer) As List(Of SecurityDatum)
+    Private Function GenerateSecurity(name As String, stocks As DataTable, seed As Integer) As List(Of SecurityDatum)
         Try
 
             Dim taRet As New List(Of SecurityDatum)
