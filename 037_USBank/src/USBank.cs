@@ -26,7 +26,7 @@ namespace USBank
                 csv.Delimiters = new string[] { "," };
                 csv.HasFieldsEnclosedInQuotes = true;
                 List<StockID> stockList = new List<StockID>();
-                DateTime date1;
+                DateTime tradeDate;
                 DateTime settleDate;
                 DataRow xRow = null;
                 decimal xAmount;     // Amount of transaction
@@ -48,29 +48,29 @@ namespace USBank
                     // A row is imported only if it has at least seven fields, an M/d/yyyy date in
                     // column 0, and a non-zero currency Total; header and blank lines fail these
                     // tests and are skipped silently.
-                    if (fields.Count() >= 7 && DateTime.TryParseExact(fields[0].Trim(), "M/d/yyyy", CultureInfo.InvariantCulture, DateTimeStyles.None, out date1) && decimal.TryParse(fields[fieldDict["Total"]], NumberStyles.Currency, new CultureInfo("en-US"), out xAmount) && Convert.ToDouble(xAmount) != 0)
+                    if (fields.Count() >= 7 && DateTime.TryParseExact(fields[0].Trim(), "M/d/yyyy", CultureInfo.InvariantCulture, DateTimeStyles.None, out tradeDate) && decimal.TryParse(fields[fieldDict["Total"]], NumberStyles.Currency, new CultureInfo("en-US"), out xAmount) && xAmount != 0)
                     {
                         try
                         {
                             // Counts rows per trade date so each one gets a distinct sequence
                             // number in its FITID.
-                            if (seq.ContainsKey(date1))
+                            if (seq.ContainsKey(tradeDate))
                             {
-                                seq[date1] += 1;
+                                seq[tradeDate] += 1;
                             }
                             else
                             {
-                                seq.Add(date1, 1);
+                                seq.Add(tradeDate, 1);
                             }
                             xRow = retTable.NewRow();
-                            xRow["tDate"] = date1.ToShortDateString();
+                            xRow["tDate"] = tradeDate.ToShortDateString();
                             // A row with exactly seven fields has no settlement date and takes
                             // the trade date.
-                            xRow["sDate"] = (fields.Length > 7 && DateTime.TryParseExact(fields[7].Trim(), "M/d/yyyy", CultureInfo.InvariantCulture, DateTimeStyles.None, out settleDate) ? settleDate : date1).ToShortDateString();
+                            xRow["sDate"] = (fields.Length > 7 && DateTime.TryParseExact(fields[7].Trim(), "M/d/yyyy", CultureInfo.InvariantCulture, DateTimeStyles.None, out settleDate) ? settleDate : tradeDate).ToShortDateString();
                             // FITID is the trade date plus a per-date counter, e.g. the third row
                             // dated 3/5/2024 gets FITID20240305003. IDs depend on row order in the
                             // file.
-                            xRow["FITID"] = "FITID" + date1.ToString("yyyyMMdd") + seq[date1].ToString("D3");
+                            xRow["FITID"] = "FITID" + tradeDate.ToString("yyyyMMdd") + seq[tradeDate].ToString("D3");
                             xRow["Total"] = xAmount;
                             // With no ticker, the row is treated as cash: price 1 and units equal
                             // to the total.
@@ -118,7 +118,7 @@ namespace USBank
                                     xRow["Action"] = "Cash Deposit";
                                     break;
                                 default:
-                                    if (fields[1].Contains("DIVIDEND"))
+                                    if (fields[fieldDict["Action"]].Contains("DIVIDEND"))
                                     {
                                         xRow["Option"] = "DIV";
                                     }
@@ -157,7 +157,7 @@ namespace USBank
                                     xCUSIP = null,
                                     xName = fields[fieldDict["Memo"]],
                                     xTicker = fields[fieldDict["Ticker"]],
-                                    xPriceDate = date1,
+                                    xPriceDate = tradeDate,
                                     xPrice = xunitprice
                                 };
                                 stockList.Add(xStock);
@@ -198,7 +198,7 @@ namespace USBank
             {
                 try
                 {
-                    DataRow stockSearch = stockTable.Rows.Cast<object>().Where(x => ((DataRow)x)["Ticker"].Equals(stock.xTicker)).Select(x => (DataRow)x).FirstOrDefault();
+                    DataRow stockSearch = stockTable.Rows.Cast<DataRow>().Where(x => x["Ticker"].Equals(stock.xTicker)).FirstOrDefault();
                     if (stockSearch == null)
                     {
                         int iMax = 0;
@@ -207,7 +207,7 @@ namespace USBank
                             // The next generated CUSIP follows the highest existing "iCreateOFX"
                             // number. If none exist, or a suffix is not numeric, the exception
                             // path starts numbering at 1.
-                            iMax = stockTable.Rows.Cast<object>().Where(x => ((DataRow)x)["CUSIP"].ToString().StartsWith("iCreateOFX")).Select(x => Convert.ToInt32(((DataRow)x)["CUSIP"].ToString().Replace("iCreateOFX", ""))).Max() + 1;
+                            iMax = stockTable.Rows.Cast<DataRow>().Where(x => x["CUSIP"].ToString().StartsWith("iCreateOFX")).Select(x => Convert.ToInt32(x["CUSIP"].ToString().Replace("iCreateOFX", ""))).Max() + 1;
                         }
                         catch (Exception)
                         {
