@@ -52,7 +52,7 @@ Public Class Vanguard
             Dim stockName As String()
             Dim dupDict As New Dictionary(Of Date, Integer)
             ' This is a snapshot of the security names as they were before the import started.
-            stockName = stockTable.Rows.Cast(Of Object)().Select(Function(x) CType(CType(x, DataRow)("Name"), String)).ToArray()
+            stockName = stockTable.Rows.Cast(Of DataRow)().Select(Function(x) CType(x("Name"), String)).ToArray()
             Dim dDate As Date
             Dim symArray As New List(Of String)
             Dim invstTable As String() = {"Date", "Transaction", "InvestmentName", "Ticker", "Amount", "Price", "Shares", "Memo"}
@@ -140,10 +140,10 @@ Public Class Vanguard
                             Dim nRow As DataRow = ftable.NewRow
                             nRow("tDate") = dDate.ToShortDateString
 
-                            Dim tDate As Date
-                            If Date.TryParseExact(If(CurrentFields.Length > 2, CurrentFields(2).Trim, String.Empty), {"M/d/yyyy", "yyyy-M-d", "yyyy-M-dd"}, Nothing, DateTimeStyles.None, tDate) Then
+                            Dim settleDate As Date
+                            If Date.TryParseExact(If(CurrentFields.Length > 2, CurrentFields(2).Trim, String.Empty), {"M/d/yyyy", "yyyy-M-d", "yyyy-M-dd"}, Nothing, DateTimeStyles.None, settleDate) Then
 
-                                nRow("sDate") = (tDate.ToShortDateString)
+                                nRow("sDate") = (settleDate.ToShortDateString)
                             Else
                                 nRow("sDate") = (dDate.ToShortDateString)
                             End If
@@ -153,11 +153,11 @@ Public Class Vanguard
                             ' day gives four digits.
                             nRow("FITID") = $"FITID{dDate:yyyyMMdd}{dupDict(dDate):D3}"
 
-                            Dim stkID As String = If(CurrentFields.Length > 5, CurrentFields(5).Trim, String.Empty)
-                            Dim tnact As String = If(CurrentFields.Length > 4, CurrentFields(4).Trim, String.Empty)
+                            Dim fundName As String = If(CurrentFields.Length > 5, CurrentFields(5).Trim, String.Empty)
+                            Dim description As String = If(CurrentFields.Length > 4, CurrentFields(4).Trim, String.Empty)
                             ' Empty parts drop out of the memo. An empty name gives " - Buy",
                             ' which the trims reduce to "Buy".
-                            nRow("Memo") = $"{stkID} - {tnact}".Trim.Trim("-"c).Trim
+                            nRow("Memo") = $"{fundName} - {description}".Trim.Trim("-"c).Trim
                             nRow("Ticker") = If(CurrentFields.Length > 6, CurrentFields(6).Trim, String.Empty) 'ticker
                             Dim xUnits As Decimal = 0.0
                             ' Only a sign and a decimal point are allowed here. A value with a
@@ -222,7 +222,7 @@ othertable:
                 If mTable2.Intersect(CurrentFields).Count = mTable2.Count Then
                     retTable.Rows.Clear()
                     Dim symList As New List(Of String)()
-                    Dim DatesByTicker As New Dictionary(Of String, DateTime)
+                    Dim DatesByFund As New Dictionary(Of String, DateTime)
                     While Not MyReader.EndOfData
                         CurrentFields = MyReader.ReadFields()
                         ' The holdings block ends at a blank first field or at the next "Account
@@ -236,7 +236,7 @@ othertable:
                             tBox.Tag = $"AC:{CurrentFields(0).Trim}"
                         End If
 
-                        Dim ddrv As DataRow = stockTable.Rows.Cast(Of Object).Select(Function(x) CType(x, DataRow)).Where(Function(x) x("Name").Equals(CurrentFields(1).Trim)).Select(Function(x) x).FirstOrDefault
+                        Dim ddrv As DataRow = stockTable.Rows.Cast(Of DataRow).Where(Function(x) x("Name").Equals(CurrentFields(1).Trim)).FirstOrDefault
 
                         If IsNothing(ddrv) Then
                             symList.Add(CurrentFields(1).Trim)
@@ -261,8 +261,8 @@ othertable:
                                 End If
                                 ' The first date seen for each investment name is kept and later
                                 ' used as that fund's price date.
-                                If Not DatesByTicker.ContainsKey(CurrentFields(5).Trim) Then
-                                    DatesByTicker.Add(CurrentFields(5).Trim, dDate)
+                                If Not DatesByFund.ContainsKey(CurrentFields(5).Trim) Then
+                                    DatesByFund.Add(CurrentFields(5).Trim, dDate)
                                 End If
                                 drow = retTable.NewRow
                                 drow("tDate") = dDate.ToShortDateString
@@ -309,8 +309,7 @@ othertable:
                         ' after it closes. The text after the comma is taken as the ticker. If it
                         ' is empty, the name's initials are used instead.
                         Dim symValues As String() = symList.Select(Function(s) $"{s},").ToArray
-                        Dim frm As New Ticker With {.ShowIcon = False, .dsource = symValues, .StartPosition = FormStartPosition.CenterParent}
-                        Using ifrm As Ticker = frm
+                        Using ifrm As New Ticker With {.ShowIcon = False, .dsource = symValues, .StartPosition = FormStartPosition.CenterParent}
                             ifrm.ShowDialog()
                             Dim MemoParts() As String
                             Dim tList As New List(Of StockID)
@@ -324,13 +323,13 @@ othertable:
                                         CurrentStock.xTicker = If(String.IsNullOrEmpty(MemoParts.Last.Trim), Abbr(MemoParts.First.Trim, " "), MemoParts.Last.Trim)
                                         ' The price date is the fund's first transaction date, or
                                         ' the current time if it had none.
-                                        CurrentStock.xPriceDate = DatesByTicker.Keys.Where(Function(x) CurrentStock.xName = x).Select(Function(x) DatesByTicker(x)).DefaultIfEmpty(DateTime.Now).FirstOrDefault
+                                        CurrentStock.xPriceDate = DatesByFund.Keys.Where(Function(x) CurrentStock.xName = x).Select(Function(x) DatesByFund(x)).DefaultIfEmpty(DateTime.Now).FirstOrDefault
                                         tList.Add(CurrentStock)
                                         Try
                                             ' A row gets the ticker when the memo text before its
                                             ' first '-' equals the fund name. A name that itself
                                             ' contains '-' never matches.
-                                            For Each dr As DataRow In retTable.Rows.Cast(Of Object).Select(Function(x) CType(x, DataRow)).Where(Function(x) CStr(x("Memo")).Split("-"c).First.Trim.Equals(MemoParts.First.Trim)).Select(Function(x) x).ToArray
+                                            For Each dr As DataRow In retTable.Rows.Cast(Of DataRow).Where(Function(x) CStr(x("Memo")).Split("-"c).First.Trim.Equals(MemoParts.First.Trim)).ToArray
                                                 dr("Ticker") = CurrentStock.xTicker
                                             Next
                                         Catch ex As Exception
@@ -357,7 +356,7 @@ othertable:
                         If String.IsNullOrEmpty(CurrentFields(0).Trim) Then
                             Exit While
                         End If
-                        stkRow = stockTable.Rows.Cast(Of Object).Select(Function(x) CType(x, DataRow)).Where(Function(x) x("Name").Equals(CurrentFields(1).Trim)).Select(Function(x) x).FirstOrDefault
+                        stkRow = stockTable.Rows.Cast(Of DataRow).Where(Function(x) x("Name").Equals(CurrentFields(1).Trim)).FirstOrDefault
                         If IsNothing(stkRow) Then
                             newFunds.Add(CurrentFields(1).Trim)
                             tickers.Add(New StockID With {.xName = CurrentFields(1).Trim, .xPrice = Double.Parse(CurrentFields(2).Trim, ci)})
@@ -368,9 +367,9 @@ othertable:
                     End While
                     Dim table2() As String = {"Account Number", "Trade Date", "Process Date", "Transaction Type", "Transaction Description", "Investment Name", "Share Price", "Shares", "Gross Amount", "Net Amount"}
                     ColumnMap = New Dictionary(Of String, Integer) From {{"tDate", 1}, {"sDate", 2}, {"Action", 4}, {"Memo", 5}, {"Price", 6}, {"Units", 7}, {"Total", 8}}
-                    Dim ActionText As String
+                    Dim fundText As String
                     Dim DatesByName As New Dictionary(Of String, DateTime)
-                    Dim cDict As New List(Of String())
+                    Dim heldRows As New List(Of String())
                     While Not MyReader.EndOfData
                         CurrentFields = MyReader.ReadFields()
                         ' Rows are skipped until the transaction header with every table2 column
@@ -393,19 +392,19 @@ othertable:
                                 ' Abbreviations in the investment name are expanded so it can be
                                 ' found as a substring of the full fund names from the holdings
                                 ' block.
-                                ActionText = CurrentFields(5).Replace("Mkts", "Markets").Replace("Stk", "Stock").Replace("Idx", "Index Fund").Replace("Val", "Value").Trim
+                                fundText = CurrentFields(5).Replace("Mkts", "Markets").Replace("Stk", "Stock").Replace("Idx", "Index Fund").Replace("Val", "Value").Trim
                                 ' The match is tried against new funds first, then known funds.
                                 ' Each list is tried with the full text and then without its last
                                 ' word. The matched full name overwrites column 3, which the memo
                                 ' and fallback ticker use later.
-                                Dim xEx As String = newFunds.ToArray.Where(Function(x) x.Contains(ActionText)).Select(Function(x) x).FirstOrDefault
+                                Dim xEx As String = newFunds.ToArray.Where(Function(x) x.Contains(fundText)).FirstOrDefault
                                 If IsNothing(xEx) Then
-                                    xEx = newFunds.ToArray.Where(Function(x) x.Contains(String.Join(" ", ActionText.Split(" "c).Take(ActionText.Split(" "c).Length - 1)))).Select(Function(x) x).FirstOrDefault
+                                    xEx = newFunds.ToArray.Where(Function(x) x.Contains(String.Join(" ", fundText.Split(" "c).Take(fundText.Split(" "c).Length - 1)))).FirstOrDefault
                                 End If
                                 If IsNothing(xEx) Then
-                                    xEx = knownFunds.ToArray.Where(Function(x) x.Contains(ActionText)).Select(Function(x) x).FirstOrDefault
+                                    xEx = knownFunds.ToArray.Where(Function(x) x.Contains(fundText)).FirstOrDefault
                                     If IsNothing(xEx) Then
-                                        xEx = knownFunds.ToArray.Where(Function(x) x.Contains(String.Join(" ", ActionText.Split(" "c).Take(ActionText.Split(" "c).Length - 1)))).Select(Function(x) x).FirstOrDefault
+                                        xEx = knownFunds.ToArray.Where(Function(x) x.Contains(String.Join(" ", fundText.Split(" "c).Take(fundText.Split(" "c).Length - 1)))).FirstOrDefault
                                     End If
                                     If Not IsNothing(xEx) Then
                                         CurrentFields(3) = xEx
@@ -416,7 +415,7 @@ othertable:
                                 ' These rows are held back until the tickers for new funds are
                                 ' known. UpdateStock runs first, and the row-building loop below
                                 ' then looks each ticker up in stockTable by fund name.
-                                cDict.Add(CurrentFields)
+                                heldRows.Add(CurrentFields)
 
                             End If
                         End While
@@ -425,8 +424,7 @@ othertable:
                     If newFunds.Count > 0 Then
 
                         Dim eValues As String() = newFunds.Select(Function(s) $"{s},").ToArray
-                        Dim frm As New Ticker With {.ShowIcon = False, .dsource = eValues, .StartPosition = FormStartPosition.CenterParent}
-                        Using ifrm As Ticker = frm
+                        Using ifrm As New Ticker With {.ShowIcon = False, .dsource = eValues, .StartPosition = FormStartPosition.CenterParent}
                             ifrm.ShowDialog()
                             Dim esplit() As String
                             Dim tList As New List(Of StockID)
@@ -453,7 +451,7 @@ othertable:
 
                     UpdateStock(stockTable, tickers)
 
-                    For Each RowValues As String() In cDict
+                    For Each RowValues As String() In heldRows
                         Try
                             If Date.TryParseExact(RowValues(ColumnMap("tDate")).Trim, "M/d/yyyy", Nothing, DateTimeStyles.None, dDate) Then
                                 If dupDict.ContainsKey(dDate) Then
@@ -463,7 +461,7 @@ othertable:
                                 End If
                                 ' UpdateStock has already run, so new funds are found here. If the
                                 ' name is still missing, the ticker falls back to initials.
-                                foundID = stockTable.Rows.Cast(Of Object).Select(Function(x) CType(x, DataRow)).Where(Function(x) x("Name").Equals(RowValues(5).Trim)).Select(Function(x) x("Ticker")).FirstOrDefault
+                                foundID = stockTable.Rows.Cast(Of DataRow).Where(Function(x) x("Name").Equals(RowValues(5).Trim)).Select(Function(x) x("Ticker")).FirstOrDefault
                                 drow = retTable.NewRow
                                 drow("tDate") = dDate.ToShortDateString
                                 drow("sDate") = (Date.ParseExact(RowValues(ColumnMap("sDate")), "M/d/yyyy", Nothing, DateTimeStyles.None)).ToShortDateString
@@ -560,9 +558,9 @@ othertable:
                             retTable.Rows.Add(drow)
                             If symArray.Contains(CurrentFields(ColumnMap("Ticker")).Trim) OrElse
                                 stockName.Contains(CurrentFields(ColumnMap("Ticker")).Trim) Then
-                                sec = tickers.Where(Function(x) x.xTicker = CurrentFields(ColumnMap("Ticker")).Trim).Select(Function(x) x).FirstOrDefault
+                                sec = tickers.Where(Function(x) x.xTicker = CurrentFields(ColumnMap("Ticker")).Trim).FirstOrDefault
                                 If IsNothing(sec.xTicker) Then
-                                    Dim stkRow As DataRow = stockTable.Rows.Cast(Of Object).Select(Function(x) CType(x, DataRow)).Where(Function(x) x("Ticker").Equals(CurrentFields(ColumnMap("Ticker")).Trim)).Select(Function(x) x).FirstOrDefault
+                                    Dim stkRow As DataRow = stockTable.Rows.Cast(Of DataRow).Where(Function(x) x("Ticker").Equals(CurrentFields(ColumnMap("Ticker")).Trim)).FirstOrDefault
                                     stkRow("Price") = Decimal.Parse(CurrentFields(ColumnMap("Price")).Trim, ci)
                                     stkRow("PriceDate") = dDate.ToShortDateString
 
@@ -575,7 +573,7 @@ othertable:
                                 ' The next generated CUSIP number is the highest existing
                                 ' "iCreateOFX" suffix plus 1. For example, if 0007 exists the next
                                 ' is 0008, and if none exist it is 0001.
-                                CountID = stockTable.Rows.Cast(Of Object).Where(Function(x) CType(x, DataRow)("CUSIP").ToString.StartsWith("iCreateOFX")).Select(Function(y) CInt(CType(y, DataRow)("CUSIP").ToString.Replace("iCreateOFX", Nothing))).DefaultIfEmpty(0).Max + 1
+                                CountID = stockTable.Rows.Cast(Of DataRow).Where(Function(x) x("CUSIP").ToString.StartsWith("iCreateOFX")).Select(Function(y) CInt(y("CUSIP").ToString.Replace("iCreateOFX", Nothing))).DefaultIfEmpty(0).Max + 1
                                 tickers.Add(New StockID With {.xName = CurrentFields(2).Trim, .xTicker = CurrentFields(ColumnMap("Ticker")).Trim,
                                                     .xPrice = CDec(CurrentFields(ColumnMap("Price")).Trim), .xPriceDate = CDate(dDate.ToShortDateString),
                                                     .xCUSIP = $"iCreateOFX{CountID:0000}"})
@@ -615,7 +613,7 @@ cont:
     ''' letters adds nothing.
     ''' </summary>
     Public Function GetTicker(ByVal stockTable As DataTable, ByVal security As String) As String
-        Dim foundRow As DataRow = stockTable.Rows.Cast(Of Object).Where(Function(x) CType(x, DataRow)("Name").ToString.Equals(security)).Select(Function(y) CType(y, DataRow)).FirstOrDefault
+        Dim foundRow As DataRow = stockTable.Rows.Cast(Of DataRow).Where(Function(x) x("Name").ToString.Equals(security)).FirstOrDefault
         If IsNothing(foundRow) Then
             Dim Words As String() = security.Split(" ")
             ' Array.IndexOf finds the first occurrence, so a word equal to the last word is left
@@ -635,14 +633,14 @@ cont:
     Public Function UpdateStock(ByVal stockTable As DataTable, ByVal stockDes As List(Of StockID)) As Boolean
 
         For Each CurrentStock As StockID In stockDes
-            Dim stockRow As DataRow = stockTable.Rows.Cast(Of Object).Where(Function(x) CType(x, DataRow)("Ticker").ToString = CurrentStock.xTicker).Select(Function(y) CType(y, DataRow)).FirstOrDefault
+            Dim stockRow As DataRow = stockTable.Rows.Cast(Of DataRow).Where(Function(x) x("Ticker").ToString = CurrentStock.xTicker).FirstOrDefault
             If IsNothing(stockRow) Then
                 ' CInt throws if a generated CUSIP has a suffix that is not numeric.
-                Dim vTicker As Integer = stockTable.Rows.Cast(Of Object).Where(Function(x) CType(x, DataRow)("CUSIP").ToString.StartsWith("iCreateOFX")).Select(Function(y) CInt(CType(y, DataRow)("CUSIP").ToString.Replace("iCreateOFX", Nothing))).DefaultIfEmpty(0).Max + 1
+                Dim nextId As Integer = stockTable.Rows.Cast(Of DataRow).Where(Function(x) x("CUSIP").ToString.StartsWith("iCreateOFX")).Select(Function(y) CInt(y("CUSIP").ToString.Replace("iCreateOFX", Nothing))).DefaultIfEmpty(0).Max + 1
                 Dim stk As DataRow = stockTable.NewRow
                 ' The values are placed by position, so stockTable's columns must be in the order
                 ' Ticker, Name, CUSIP, Price, PriceDate.
-                stk.ItemArray = {CurrentStock.xTicker, CurrentStock.xName, "iCreateOFX" & vTicker.ToString("0000"), CurrentStock.xPrice,
+                stk.ItemArray = {CurrentStock.xTicker, CurrentStock.xName, "iCreateOFX" & nextId.ToString("0000"), CurrentStock.xPrice,
                                  CurrentStock.xPriceDate}
                 stockTable.Rows.Add(stk)
             Else
