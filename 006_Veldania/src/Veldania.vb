@@ -25,9 +25,6 @@ Public Class Veldania
         Dim rList As New List(Of StockID)
 
         Dim elist As New StringBuilder
-        Dim firstDate = Date.MinValue
-        Dim lastDate = Date.MinValue
-        Dim nDict As New Dictionary(Of String, Integer)
 
         ' The fpath argument is always replaced by the file picked here. Cancelling returns False
         ' before retTable is cleared, so earlier results stay.
@@ -76,17 +73,15 @@ Public Class Veldania
         ' One unmatched security stops the whole import. retTable has already been cleared, so it
         ' stays empty.
         If skipList.Count > 0 Then
-            Dim strTitle As String = String.Join(", ", skipList)
-            MessageBox.Show($"Unable to complete requested action as the following securities do not have symbols.:{vbCrLf}{vbCrLf}{strTitle}{vbCrLf}{vbCrLf}Please add symbols to template CSV and import via Securities dialog.", "Securities lacking symbols", MessageBoxButtons.OK, MessageBoxIcon.Error)
+            MessageBox.Show($"Unable to complete requested action as the following securities do not have symbols.:{vbCrLf}{vbCrLf}{String.Join(", ", skipList)}{vbCrLf}{vbCrLf}Please add symbols to template CSV and import via Securities dialog.", "Securities lacking symbols", MessageBoxButtons.OK, MessageBoxIcon.Error)
 
             Try
-                Dim saveStock As New SaveFileDialog With {
+                Using sdlg As New SaveFileDialog With {
                     .Filter = "Stocks' CSV File (*.csv)|*.csv",
                     .Title = "iCreateOFX - Export Stocks' CSV File",
                     .AddExtension = True,
                     .CheckFileExists = False
                 }
-                Using sdlg = saveStock
                     If sdlg.ShowDialog = DialogResult.OK Then
                         Dim sHeader As String = String.Join(",", {"Ticker", "Name", "CUSIP", "Price", "PriceDate", "Index", "Alias"})
                         ' Each name fills the Name column of the seven-column header. Union also
@@ -120,7 +115,7 @@ Public Class Veldania
 
         ' The sort is stable. Rows on the same date keep their file order, so the per-day FITID
         ' counters follow the file. A later Ending Balance also overwrites an earlier price.
-        tList = tList.OrderBy(Function(x) Date.ParseExact(x(2), "M/d/yyyy", System.Globalization.CultureInfo.InvariantCulture)).ToList
+        tList = tList.OrderBy(Function(x) Date.ParseExact(x(2), "M/d/yyyy", CultureInfo.InvariantCulture)).ToList
 
 
         For Each line In tList
@@ -129,7 +124,7 @@ Public Class Veldania
                     ' An Ending Balance row makes no transaction. It only sets the security's
                     ' price and price date.
                     If line(3).Trim.Equals("Ending Balance") Then
-                        hRow = (From psid As DataRow In stockTable.Rows Where psid.Item("Name").Equals(line(1).Trim)).FirstOrDefault
+                        hRow = (From stockRow As DataRow In stockTable.Rows Where stockRow.Item("Name").Equals(line(1).Trim)).FirstOrDefault
 
                         If Not IsNothing(hRow) Then
                             hRow.BeginEdit()
@@ -152,7 +147,7 @@ Public Class Veldania
                         rRow.Item("sDate") = dDate
                         rRow.Item("FITID") = $"FITID{Format(CDate(rRow.Item("tDate").ToString), "yyyyMMdd")}{dateDict.Item(dDate.ToShortDateString):000}"
 
-                        rRow.Item("Ticker") = (From psid As DataRow In stockTable.Rows Where psid.Item("Name").Equals(line(1).Trim) Select psid.Item("Ticker")).FirstOrDefault
+                        rRow.Item("Ticker") = (From stockRow As DataRow In stockTable.Rows Where stockRow.Item("Name").Equals(line(1).Trim) Select stockRow.Item("Ticker")).FirstOrDefault
                         rRow.Item("OAction") = line(3).Trim
                         rRow.Item("Action") = GetAction(line(3).Trim)
                         rRow.Item("Units") = Math.Abs(Decimal.Parse(line(6).Trim, nProvider))
@@ -183,7 +178,7 @@ Public Class Veldania
                         ElseIf line(3).Trim.Equals("Dividend") Then
                             ' This fee keeps its sign. Gaps under 0.02 are treated as rounding.
                             ' For example, 50.00 - 4.1 × 12.19 = 0.021, so it is recorded.
-                            feeAmount = Decimal.Parse(line(4).Trim, nStyle, nProvider) - Decimal.Parse(line.ElementAt(6).Trim, nProvider) * Decimal.Parse(line(5).Trim, nStyle, nProvider)
+                            feeAmount = Decimal.Parse(line(4).Trim, nStyle, nProvider) - Decimal.Parse(line(6).Trim, nProvider) * Decimal.Parse(line(5).Trim, nStyle, nProvider)
                             If Math.Abs(feeAmount) >= 0.02 Then
                                 rRow.Item("Fees") = feeAmount
                             End If
@@ -191,8 +186,8 @@ Public Class Veldania
                         ElseIf line(3).Trim.Equals("Beginning Balance") Then
                             ' Opening units come from column 7. Total is those units times the
                             ' price, booked as a transfer in.
-                            rRow.Item("Units") = Math.Abs((Decimal.Parse(line(7).Trim, nStyle, nProvider)))
-                            rRow.Item("Total") = (Math.Abs((Decimal.Parse(line(7).Trim, nStyle, nProvider))) * Decimal.Parse(line(5).Trim, nStyle, nProvider))
+                            rRow.Item("Units") = Math.Abs(Decimal.Parse(line(7).Trim, nStyle, nProvider))
+                            rRow.Item("Total") = Math.Abs(Decimal.Parse(line(7).Trim, nStyle, nProvider)) * Decimal.Parse(line(5).Trim, nStyle, nProvider)
                             rRow.Item("SecAcc") = "CASH"
                             rRow.Item("FundAcc") = "IN"
                             rRow.Item("Option") = "LONG"
@@ -220,7 +215,7 @@ Public Class Veldania
                             rRow.Item("FITID") = $"FITID{Format(CDate(rRow.Item("tDate").ToString), "yyyyMMdd")}{dateDict.Item(dDate.ToShortDateString):000}"
 
 
-                            rRow.Item("Ticker") = (From psid As DataRow In stockTable.Rows Where psid.Item("Name").Equals(line(1).Trim) Select psid.Item("Ticker")).FirstOrDefault
+                            rRow.Item("Ticker") = (From stockRow As DataRow In stockTable.Rows Where stockRow.Item("Name").Equals(line(1).Trim) Select stockRow.Item("Ticker")).FirstOrDefault
                             rRow.Item("OAction") = $"{line(3).Trim}_FEE"
                             rRow.Item("Action") = GetAction(line(3).Trim, True)
                             rRow.Item("Units") = Math.Abs(Decimal.Parse(line(4).Trim, nStyle, nProvider))
@@ -229,7 +224,7 @@ Public Class Veldania
                             rRow.Item("Memo") = line(3).Trim
 
 
-                            feeAmount = Decimal.Parse(line(4).Trim, nStyle, nProvider) - Decimal.Parse(line.ElementAt(6).Trim, nProvider) * Decimal.Parse(line(5).Trim, nStyle, nProvider)
+                            feeAmount = Decimal.Parse(line(4).Trim, nStyle, nProvider) - Decimal.Parse(line(6).Trim, nProvider) * Decimal.Parse(line(5).Trim, nStyle, nProvider)
                             If Math.Abs(feeAmount) >= 0.02 Then
                                 rRow.Item("Fees") = feeAmount
                             End If
