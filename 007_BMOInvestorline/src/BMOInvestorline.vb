@@ -29,7 +29,7 @@ Public Class BMOInvestorline
     Public Function Gettrans(fpath As String, retTable As DataTable, stockTable As DataTable, tBox As TextBox) As Boolean Implements IDynamic.Gettrans
         tBox.Clear()
 
-        Dim csvXls As TextFieldParser = New TextFieldParser(fpath) With {
+        Dim csvParser As TextFieldParser = New TextFieldParser(fpath) With {
             .TextFieldType = FieldType.Delimited,
             .Delimiters = {","},
             .HasFieldsEnclosedInQuotes = True
@@ -45,8 +45,8 @@ Public Class BMOInvestorline
         ' These are zero-based CSV column indexes. Only non-empty fields are copied, so absent
         ' values stay DBNull.
         Dim colPosition As New Dictionary(Of String, Integer) From {{"Action", 2}, {"Units", 5}, {"Ticker", 4}, {"Price", 6}, {"Memo", 3}, {"Total", 8}, {"Currency", 9}}
-        Do While csvXls.EndOfData = False
-            Dim bmoline As String() = csvXls.ReadFields()
+        Do While csvParser.EndOfData = False
+            Dim bmoline As String() = csvParser.ReadFields()
 
             ' Rows with fewer than 9 fields or an empty first field are skipped without any
             ' report.
@@ -120,16 +120,16 @@ Public Class BMOInvestorline
                         End If
 
 
-                        Dim d As Date = (From x In stockList Where Not String.IsNullOrEmpty(bmoline(4)) AndAlso x.xTicker.Equals(bmoline(4))).Select(Function(x) x.xPriceDate).FirstOrDefault
+                        Dim knownDate As Date = (From x In stockList Where Not String.IsNullOrEmpty(bmoline(colPosition("Ticker"))) AndAlso x.xTicker.Equals(bmoline(colPosition("Ticker")))).Select(Function(x) x.xPriceDate).FirstOrDefault
                         ' A ticker seen for the first time is added with this row's price and
                         ' date.
-                        If d = #12:00:00 AM# AndAlso Not String.IsNullOrEmpty(bmoline(4)) Then
-                            stockList.Add(New StockID With {.xTicker = bmoline(4), .xName = bmoline(3), .xPriceDate = tDate, .xPrice = CDec(row("Price"))})
-                        ElseIf d <> #12:00:00 AM# AndAlso d.ToOADate < tDate.ToOADate AndAlso CDec(row("Price")) <> 0 Then
-                            Dim asx As StockID = (From x In stockList Where x.xTicker.Equals(bmoline(4))).Select(Function(x) x).FirstOrDefault
-                            asx.xPrice = CDec(row("Price"))
-                            asx.xPriceDate = tDate
-                            stockList(stockList.FindIndex(Function(x) x.xTicker.Equals(bmoline(4)))) = asx
+                        If knownDate = #12:00:00 AM# AndAlso Not String.IsNullOrEmpty(bmoline(colPosition("Ticker"))) Then
+                            stockList.Add(New StockID With {.xTicker = bmoline(colPosition("Ticker")), .xName = bmoline(colPosition("Memo")), .xPriceDate = tDate, .xPrice = CDec(row("Price"))})
+                        ElseIf knownDate <> #12:00:00 AM# AndAlso knownDate.ToOADate < tDate.ToOADate AndAlso CDec(row("Price")) <> 0 Then
+                            Dim stock As StockID = (From x In stockList Where x.xTicker.Equals(bmoline(colPosition("Ticker")))).FirstOrDefault
+                            stock.xPrice = CDec(row("Price"))
+                            stock.xPriceDate = tDate
+                            stockList(stockList.FindIndex(Function(x) x.xTicker.Equals(bmoline(colPosition("Ticker"))))) = stock
                         End If
                         If Not String.IsNullOrEmpty(row("Total").ToString) Then
                             Try
@@ -163,11 +163,11 @@ Public Class BMOInvestorline
         If retTable.Rows.Count = 0 Then
             MessageBox.Show("No transactions found." + vbCrLf + "Make sure you have selected a BMO Investorline CSV file.", "File empty error.", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
         Else
-            Dim rowDel = (From x In retTable.Rows
-                          Where {"Mutual Fund - Exchange (Buy)", "Mutual Fund - Exchange (Sell)"}.Contains(x("Action").ToString) AndAlso IsDBNull(x("Ticker"))).Select(Function(x) x).ToList
-            For Each z As DataRow In rowDel
+            Dim exchangeRows = (From x In retTable.Rows
+                                Where {"Mutual Fund - Exchange (Buy)", "Mutual Fund - Exchange (Sell)"}.Contains(x("Action").ToString) AndAlso IsDBNull(x("Ticker"))).ToList
+            For Each exchangeRow As DataRow In exchangeRows
                 Try
-                    z("Ticker") = (From q In retTable.Rows Where z("tDate").Equals(q("tDate")) AndAlso Not z("Action").Equals(q("Action"))).Select(Function(q) q("Ticker")).FirstOrDefault
+                    exchangeRow("Ticker") = (From q In retTable.Rows Where exchangeRow("tDate").Equals(q("tDate")) AndAlso Not exchangeRow("Action").Equals(q("Action"))).Select(Function(q) q("Ticker")).FirstOrDefault
                 Catch ex As Exception
 
                 End Try
@@ -187,7 +187,7 @@ Public Class BMOInvestorline
     Public Sub UpdateStockTable(stockTable As DataTable, stockList As List(Of StockID))
         For Each x In stockList
             Dim currStockRow As DataRow = (From y In stockTable.Rows
-                                           Where CStr(y("Ticker").ToString) = x.xTicker).Select(Function(y) CType(y, DataRow)).FirstOrDefault
+                                           Where y("Ticker").ToString = x.xTicker).Select(Function(y) CType(y, DataRow)).FirstOrDefault
             If currStockRow Is Nothing Then
                 Dim iLast As Integer = 0
                 Try
