@@ -120,12 +120,11 @@ namespace BNYMellon
 
         private string GetTicker(string description)
         {
-            var xTicker = string.Empty;
-            var xwords = description.Split(' ');
+            var words = description.Split(' ');
 
             // The ticker is the first character of each word that starts with a letter or digit,
             // joined with no separator, e.g. "Global Equity Fund" gives "GEF".
-            return string.Join(xTicker, xwords.Where(x => char.IsLetter(Conversions.ToChar(x)) || char.IsNumber(Conversions.ToChar(x))).Select(x => x[0]));
+            return string.Join(string.Empty, words.Where(x => char.IsLetter(Conversions.ToChar(x)) || char.IsNumber(Conversions.ToChar(x))).Select(x => x[0]));
         }
 
         private void UpdateStockTable(DataTable stockTable, List<StockID> stockList, TextBox xBox)
@@ -136,11 +135,11 @@ namespace BNYMellon
                 {
                     var xID = 0;
 
-                    var drTest = stockTable.Rows.Cast<object>().Where(x => ((DataRow)x)["Ticker"].Equals(xStock.xTicker)).Select(x => (DataRow)x).FirstOrDefault();
+                    var drTest = stockTable.Rows.Cast<DataRow>().Where(x => x["Ticker"].Equals(xStock.xTicker)).FirstOrDefault();
                     try
                     {
                         // looking for the ID portion of the iCreateOFX#### CUSIP
-                        xID = checked(stockTable.Rows.Cast<object>().Where(x => ((DataRow)x)["CUSIP"].ToString().StartsWith("iCreateOFX")).Select(x => Conversions.ToInteger(((DataRow)x)["CUSIP"].ToString().Replace("iCreateOFX", null))).DefaultIfEmpty(0).Max() + 1);
+                        xID = checked(stockTable.Rows.Cast<DataRow>().Where(x => x["CUSIP"].ToString().StartsWith("iCreateOFX")).Select(x => Conversions.ToInteger(x["CUSIP"].ToString().Replace("iCreateOFX", null))).DefaultIfEmpty(0).Max() + 1);
                     }
                     catch (Exception)
                     {
@@ -169,11 +168,11 @@ namespace BNYMellon
                         drTest.EndEdit();
                     }
                 }
-                catch (Exception ex2)
+                catch (Exception ex)
                 {
                     // A failure on one security is reported and the remaining securities are still
                     // processed.
-                    xBox.AppendText("updStock: " + ex2.Message + "\r\n" + string.Join(", ", new string[] { xStock.xName, xStock.xTicker, xStock.xCUSIP }) + "\r\n\r\n");
+                    xBox.AppendText("updStock: " + ex.Message + "\r\n" + string.Join(", ", new string[] { xStock.xName, xStock.xTicker, xStock.xCUSIP }) + "\r\n\r\n");
                 }
             }
         }
