@@ -95,18 +95,18 @@ Public Class CharlesSchwabb
             {"Total", 5}
         }
         Dim ci As CultureInfo = CultureInfo.CurrentUICulture
-        Dim sep() As String = New String() {"Date", "Status", "Type", "CheckNumber", "Description", "Withdrawal", "Deposit", "RunningBalance"}
+        Dim checkingHeader() As String = New String() {"Date", "Status", "Type", "CheckNumber", "Description", "Withdrawal", "Deposit", "RunningBalance"}
         Do While Not fileReader.EndOfData
             Dim line As String() = fileReader.ReadFields()
             ' Checking layout: all eight header names must appear, in any order.
-            If line.Intersect(sep).Count = sep.Count Then
+            If line.Intersect(checkingHeader).Count = checkingHeader.Count Then
                 Do While Not fileReader.EndOfData
                     line = fileReader.ReadFields()
-                    Dim rowTye As DateTime
-                    If DateTime.TryParseExact(line(0).Trim(), dateformats, Nothing, DateTimeStyles.None, rowTye) Then
+                    Dim rowDate As DateTime
+                    If DateTime.TryParseExact(line(0).Trim(), dateformats, Nothing, DateTimeStyles.None, rowDate) Then
                         Dim newrow As DataRow = retTable.NewRow()
-                        newrow("tDate") = rowTye
-                        newrow("sDate") = rowTye
+                        newrow("tDate") = rowDate
+                        newrow("sDate") = rowDate
                         newrow("Action") = line(2).Trim()
                         newrow("OAction") = line(2).Trim()
                         newrow("Memo") = line(4).Trim()
@@ -123,15 +123,15 @@ Public Class CharlesSchwabb
                             tBox.AppendText($"Line:{fileReader.LineNumber}, Error src: {ex.Source}, msg: {ex.Message}{vbCrLf}{String.Join(", ", line)}{vbCrLf}")
                         End Try
 
-                        If dtDist.ContainsKey(rowTye) Then
-                            dtDist(rowTye) += 1
+                        If dtDist.ContainsKey(rowDate) Then
+                            dtDist(rowDate) += 1
                         Else
-                            dtDist.Add(rowTye, 1)
+                            dtDist.Add(rowDate, 1)
                         End If
 
                         ' The "CK" prefix keeps these ids apart from trade ids. For example, the
                         ' second row on a date gets "FITIDCK", then yyyyMMdd, then "002".
-                        newrow("FITID") = "FITIDCK" & Format(CDate(newrow("tDate").ToString), "yyyyMMdd") & dtDist(rowTye).ToString("000")
+                        newrow("FITID") = "FITIDCK" & Format(CDate(newrow("tDate").ToString), "yyyyMMdd") & dtDist(rowDate).ToString("000")
 
                         retTable.Rows.Add(newrow)
 
@@ -169,21 +169,21 @@ Public Class CharlesSchwabb
                         Next
                     End If
 
-                    Dim dStamp As String() = {}
+                    Dim optionParts As String() = {}
                     Dim newrow As DataRow
                     Do
                         line = fileReader.ReadFields
-                        Dim rowTye As DateTime
+                        Dim rowDate As DateTime
 
                         ' Also accepts a first field with extra text after the date, such as an
                         ' "as of" suffix, by parsing only the first token.
-                        If DateTime.TryParseExact(line(0).Trim(), dateformats, Nothing, DateTimeStyles.None, rowTye) OrElse
-                             DateTime.TryParseExact(line(0).Split(" ").First, dateformats, Nothing, DateTimeStyles.None, rowTye) Then
+                        If DateTime.TryParseExact(line(0).Trim(), dateformats, Nothing, DateTimeStyles.None, rowDate) OrElse
+                             DateTime.TryParseExact(line(0).Split(" ").First, dateformats, Nothing, DateTimeStyles.None, rowDate) Then
                             newrow = retTable.NewRow
                             For Each ord As String In dictOrderDailyHoldings.Keys
                                 If ord = "Date" Then
-                                    newrow("tDate") = rowTye
-                                    newrow("sDate") = rowTye
+                                    newrow("tDate") = rowDate
+                                    newrow("sDate") = rowDate
                                 Else
                                     If (New String() {"Price", "Fees", "Total"}).Contains(ord) Then
                                         Try
@@ -218,17 +218,17 @@ Public Class CharlesSchwabb
                             If (New String() {"Sell to Open", "Sell to Close", "Buy to Open", "Buy to Close"}).Contains(CStr(newrow("Action"))) Then
                                 ' The option ticker is split on spaces: underlying, expiry
                                 ' (M/d/yyyy), strike, and an optional C or P.
-                                dStamp = CStr(newrow("Ticker")).Split(" ")
+                                optionParts = CStr(newrow("Ticker")).Split(" ")
 
                                 newrow("Option") = CStr(newrow("Action")).Replace(" ", String.Empty).Trim().ToUpper
                                 newrow("Option1") = 100
-                                newrow("Option2") = dStamp(2).Trim()
+                                newrow("Option2") = optionParts(2).Trim()
                                 ' With four parts, "C" gives CALL and anything else PUT. Otherwise
                                 ' PUT or CALL is taken from the first Memo word, or left empty.
-                                newrow("Option3") = If(dStamp.Count() = 4, If(dStamp(3) = "C", "CALL", "PUT"),
+                                newrow("Option3") = If(optionParts.Count() = 4, If(optionParts(3) = "C", "CALL", "PUT"),
                                     If(Not IsDBNull(newrow("Memo")) AndAlso {"PUT", "CALL"}.Contains(CStr(newrow("Memo")).Split(" ").First.Trim),
                                     CStr(newrow("Memo")).Split(" ").First.Trim, String.Empty))
-                                newrow("dtExpire") = DateTime.ParseExact(dStamp(1).Trim(), "M/d/yyyy", ci)
+                                newrow("dtExpire") = DateTime.ParseExact(optionParts(1).Trim(), "M/d/yyyy", ci)
 
                                 Dim StckName As String
                                 Try
@@ -243,7 +243,7 @@ Public Class CharlesSchwabb
 
                                 ' The underlying is recorded with no price, so it can create a
                                 ' stock entry without overriding a known price.
-                                lstStocks.Add(New StockID() With {.xTicker = dStamp(0).Trim, .xName = StckName, .xPriceDate = CDate(newrow("tDate"))})
+                                lstStocks.Add(New StockID() With {.xTicker = optionParts(0).Trim, .xName = StckName, .xPriceDate = CDate(newrow("tDate"))})
 
                                 lstStocks.Add(New StockID() With {.xTicker = CStr(newrow("Ticker")).Trim, .xName = CStr(newrow("Memo")),
                                                                   .xPrice = CDec(newrow("Price")), .xPriceDate = CDate(newrow("tDate"))})
@@ -252,20 +252,20 @@ Public Class CharlesSchwabb
                                 ' missing Price becomes zero.
                                 If Not IsDBNull(newrow("Ticker")) AndAlso Not IsDBNull(newrow("Total")) Then
                                     lstStocks.Add(New StockID() With {.xTicker = newrow("Ticker").ToString, .xName = newrow("Memo").ToString,
-                                                  .xPriceDate = rowTye, .xPrice = CDec(If(IsDBNull(newrow("Price")), Nothing, newrow("Price")))})
+                                                  .xPriceDate = rowDate, .xPrice = CDec(If(IsDBNull(newrow("Price")), Nothing, newrow("Price")))})
                                 End If
                             End If
 
-                            If dtDist.ContainsKey(rowTye) Then
-                                dtDist(rowTye) += 1
+                            If dtDist.ContainsKey(rowDate) Then
+                                dtDist(rowDate) += 1
                             Else
-                                dtDist.Add(rowTye, 1)
+                                dtDist.Add(rowDate, 1)
                             End If
 
                             ' Example: the third row dated on a day gets "FITID", then yyyyMMdd,
                             ' then "003". After 999 rows on one date the suffix grows to four
                             ' digits.
-                            newrow("FITID") = "FITID" & Format(CDate(newrow("tDate").ToString), "yyyyMMdd") & dtDist(rowTye).ToString("000")
+                            newrow("FITID") = "FITID" & Format(CDate(newrow("tDate").ToString), "yyyyMMdd") & dtDist(rowDate).ToString("000")
                             retTable.Rows.Add(newrow)
                         End If
                     Loop Until fileReader.EndOfData
@@ -404,12 +404,12 @@ Public Class CharlesSchwabb
     ''' </summary>
     Public Sub UpdateStockTable(stockTable As DataTable, stockList As List(Of StockID))
         For Each stock As StockID In stockList
-            Dim existingRow As DataRow = stockTable.Rows.Cast(Of Object).Where(Function(x) CType(x, DataRow)("Ticker").ToString = stock.xTicker).Select(Function(x) CType(x, DataRow)).FirstOrDefault
+            Dim existingRow As DataRow = stockTable.Rows.Cast(Of DataRow).Where(Function(x) x("Ticker").ToString = stock.xTicker).FirstOrDefault
             If existingRow Is Nothing Then
                 Dim newSection As Integer
                 Dim existingSections As String()
                 Try
-                    existingSections = stockTable.Rows.Cast(Of Object).Where(Function(x) CType(x, DataRow)("CUSIP").ToString.StartsWith("iCreateOFX")).Select(Function(x) CStr(CType(x, DataRow)("CUSIP"))).ToArray()
+                    existingSections = stockTable.Rows.Cast(Of DataRow).Where(Function(x) x("CUSIP").ToString.StartsWith("iCreateOFX")).Select(Function(x) CStr(x("CUSIP"))).ToArray()
                     ' The number is one above the highest existing one. For example,
                     ' iCreateOFX0007 gives iCreateOFX0008. A suffix that is not a number throws,
                     ' and numbering restarts at 1.
