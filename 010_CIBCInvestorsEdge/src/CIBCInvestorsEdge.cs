@@ -19,14 +19,14 @@ namespace CIBCInvestorsEdge
 
     public class CIBCInvestorsEdge : IDynamic
     {
-        public CIBCInvestorsEdge() : base()
+        public CIBCInvestorsEdge()
         {
         }
 
 
-        public ToolStripButton GetButton(string qName)
+        public ToolStripButton GetButton(string btName)
         {
-            return new ToolStripButton() { AutoSize = false, Size = new Size(140, 40), Name = "CIBCInvestorsEdge", Text = qName, ToolTipText = string.Empty, AutoToolTip = false, DisplayStyle = ToolStripItemDisplayStyle.Image, Image = global::CIBCInvestorsEdge.My.Resources.Resources.CIBCInvestorsEdge, ImageScaling = ToolStripItemImageScaling.None, Tag = "CIBCInvestorsEdge" };
+            return new ToolStripButton() { AutoSize = false, Size = new Size(140, 40), Name = "CIBCInvestorsEdge", Text = btName, ToolTipText = string.Empty, AutoToolTip = false, DisplayStyle = ToolStripItemDisplayStyle.Image, Image = global::CIBCInvestorsEdge.My.Resources.Resources.CIBCInvestorsEdge, ImageScaling = ToolStripItemImageScaling.None, Tag = "CIBCInvestorsEdge" };
         }
 
         public bool Gettrans(string fpath, DataTable retTable, DataTable stockTable, TextBox tBox)
@@ -206,17 +206,16 @@ namespace CIBCInvestorsEdge
 
         public void UpdateStockTable(DataTable stockTable, List<StockID> stockList, TextBox xBox)
         {
-            foreach (var q in stockList)
+            foreach (var stock in stockList)
             {
                 try
                 {
-                    if (string.IsNullOrEmpty(q.xTicker))
+                    if (string.IsNullOrEmpty(stock.xTicker))
                         continue;
                     // Ticker matching is exact and case-sensitive. Only the first matching row is
                     // updated.
-                    var items = stockTable.Rows.Cast<object>().Where(x => ((DataRow)x)["Ticker"].Equals(q.xTicker)).Select(x => (DataRow)x);
-                    var itemq = items.FirstOrDefault();
-                    if (itemq is null)
+                    var stockRow = stockTable.Rows.Cast<DataRow>().Where(x => x["Ticker"].Equals(stock.xTicker)).FirstOrDefault();
+                    if (stockRow is null)
                     {
                         int _max;
                         try
@@ -225,10 +224,10 @@ namespace CIBCInvestorsEdge
                             // digits. If iCreateOFX0007 is the highest, the next is
                             // iCreateOFX0008. If any existing suffix is not numeric, numbering
                             // falls back to 1.
-                            if (stockTable.Rows.Cast<object>().Where(x => ((DataRow)x)["CUSIP"].ToString().StartsWith("iCreateOFX")).Select(x => x).Count() == 0)
+                            if (stockTable.Rows.Cast<DataRow>().Where(x => x["CUSIP"].ToString().StartsWith("iCreateOFX")).Count() == 0)
                                 _max = 1;
                             else
-                                _max = stockTable.Rows.Cast<object>().Where(x => ((DataRow)x)["CUSIP"].ToString().StartsWith("iCreateOFX")).Select(x => Conversions.ToInteger(((DataRow)x)["CUSIP"].ToString().Replace("iCreateOFX", null))).Max() + 1;
+                                _max = stockTable.Rows.Cast<DataRow>().Where(x => x["CUSIP"].ToString().StartsWith("iCreateOFX")).Select(x => Conversions.ToInteger(x["CUSIP"].ToString().Replace("iCreateOFX", null))).Max() + 1;
                         }
                         catch (Exception)
                         {
@@ -237,26 +236,26 @@ namespace CIBCInvestorsEdge
                         var newRow = stockTable.NewRow();
                         // Values are assigned by position, so the stock table's columns must be in
                         // the order Ticker, Name, CUSIP, Price, PriceDate.
-                        newRow.ItemArray = new object[] { q.xTicker, q.xName, "iCreateOFX" + _max.ToString("0000"), q.xPrice, q.xPriceDate };
+                        newRow.ItemArray = new object[] { stock.xTicker, stock.xName, "iCreateOFX" + _max.ToString("0000"), stock.xPrice, stock.xPriceDate };
                         stockTable.Rows.Add(newRow);
                     }
                     else
                     {
-                        itemq.BeginEdit();
+                        stockRow.BeginEdit();
                         // Price must be updated before PriceDate. The comparison reads the stored
                         // PriceDate, so if the date were written first the new price would never
                         // win. A newer row replaces both values; an older one leaves them as they
                         // are.
-                        itemq["Price"] = Information.IsDBNull(itemq["Price"]) ? q.xPrice : q.xPriceDate.ToOADate() > Conversions.ToDate(itemq["PriceDate"]).ToOADate() ? q.xPrice : itemq["Price"];
-                        itemq["PriceDate"] = Information.IsDBNull(itemq["PriceDate"]) ? q.xPriceDate : q.xPriceDate.ToOADate() > Conversions.ToDate(itemq["PriceDate"]).ToOADate() ? q.xPriceDate : itemq["PriceDate"];
-                        itemq.EndEdit();
+                        stockRow["Price"] = Information.IsDBNull(stockRow["Price"]) ? stock.xPrice : stock.xPriceDate.ToOADate() > Conversions.ToDate(stockRow["PriceDate"]).ToOADate() ? stock.xPrice : stockRow["Price"];
+                        stockRow["PriceDate"] = Information.IsDBNull(stockRow["PriceDate"]) ? stock.xPriceDate : stock.xPriceDate.ToOADate() > Conversions.ToDate(stockRow["PriceDate"]).ToOADate() ? stock.xPriceDate : stockRow["PriceDate"];
+                        stockRow.EndEdit();
                     }
                 }
                 catch (Exception ex)
                 {
                     // Errors for one holding are logged to the text box, and the remaining
                     // holdings are still processed.
-                    xBox.AppendText("updStock: " + ex.Message + "\r\n" + string.Join(", ", new[] { q.xName, q.xTicker, q.xCUSIP }) + "\r\n\r\n");
+                    xBox.AppendText("updStock: " + ex.Message + "\r\n" + string.Join(", ", new[] { stock.xName, stock.xTicker, stock.xCUSIP }) + "\r\n\r\n");
                 }
             }
         }
