@@ -26,7 +26,7 @@ namespace CityNationalBank
         /// </summary>
         public ToolStripButton GetButton(string btName)
         {
-            ToolStripButton tstripbt = new ToolStripButton
+            return new ToolStripButton
             {
                 AutoSize = false,
                 Size = new System.Drawing.Size(140, 40),
@@ -35,11 +35,10 @@ namespace CityNationalBank
                 ToolTipText = string.Empty,
                 AutoToolTip = false,
                 DisplayStyle = ToolStripItemDisplayStyle.Image,
-                Image = (System.Drawing.Image)global::CityNationalBank.My.Resources.Resources.city_national_bank_logo,
+                Image = global::CityNationalBank.My.Resources.Resources.city_national_bank_logo,
                 ImageScaling = ToolStripItemImageScaling.None,
                 Tag = "City National Bank"
             };
-            return tstripbt;
         }
 
         /// <summary>
@@ -75,8 +74,6 @@ namespace CityNationalBank
             List<string[]> rowList = new List<string[]>();
             List<string> errDetails = new List<string>();
 
-            string errMe;
-
             // The true argument lets the parser detect the encoding from a byte-order mark,
             // falling back to UTF-8.
             using (TextFieldParser MyReader = new TextFieldParser(fpath, System.Text.Encoding.GetEncoding("utf-8"), true))
@@ -107,7 +104,7 @@ namespace CityNationalBank
 
                             // This is the highest column index among named headers, not the column
                             // count. Rows with fewer fields than this are dropped below.
-                            maxFieldCount = (from value in headers.Values select value).Max();                             //   find the maximum number of fields seen.  We'll skip short fields
+                            maxFieldCount = headers.Values.Max();                             //   find the maximum number of fields seen.  We'll skip short fields
 
                             while (!MyReader.EndOfData)                                                        //   if we really found a transactions file header line...
                             {
@@ -230,9 +227,9 @@ namespace CityNationalBank
             int iOff;             //   quantity column index
 
             int p_col = 0;        //   price column
-            string symCol = string.Empty;     //   symbol column
+            string symbol = string.Empty;     //   the row's identifier
 
-            decimal q = 0;                //   computed price
+            decimal unitPrice = 0;        //   computed price
 
             foreach (string[] row in rowList)
             {
@@ -274,23 +271,23 @@ namespace CityNationalBank
 
                         // The identifier is taken from the first non-blank of TICKER, CUSIP, ISIN
                         // and SEDOL, in that order.
-                        symCol = headers.TryGetValue("TICKER", out iCol) && !string.IsNullOrEmpty(row[iCol].Trim()) ? row[iCol].Trim() : string.Empty;
-                        if (string.IsNullOrEmpty(symCol))
+                        symbol = headers.TryGetValue("TICKER", out iCol) && !string.IsNullOrEmpty(row[iCol].Trim()) ? row[iCol].Trim() : string.Empty;
+                        if (string.IsNullOrEmpty(symbol))
                         {
-                            symCol = headers.TryGetValue("CUSIP", out iCol) && !string.IsNullOrEmpty(row[iCol].Trim()) ? row[iCol].Trim() : string.Empty;
+                            symbol = headers.TryGetValue("CUSIP", out iCol) && !string.IsNullOrEmpty(row[iCol].Trim()) ? row[iCol].Trim() : string.Empty;
                         }
-                        if (string.IsNullOrEmpty(symCol))
+                        if (string.IsNullOrEmpty(symbol))
                         {
-                            symCol = headers.TryGetValue("ISIN", out iCol) && !string.IsNullOrEmpty(row[iCol].Trim()) ? row[iCol].Trim() : string.Empty;
+                            symbol = headers.TryGetValue("ISIN", out iCol) && !string.IsNullOrEmpty(row[iCol].Trim()) ? row[iCol].Trim() : string.Empty;
                         }
-                        if (string.IsNullOrEmpty(symCol))
+                        if (string.IsNullOrEmpty(symbol))
                         {
-                            symCol = headers.TryGetValue("SEDOL", out iCol) && !string.IsNullOrEmpty(row[iCol].Trim()) ? row[iCol].Trim() : string.Empty;
+                            symbol = headers.TryGetValue("SEDOL", out iCol) && !string.IsNullOrEmpty(row[iCol].Trim()) ? row[iCol].Trim() : string.Empty;
                         }
 
-                        if (!string.IsNullOrEmpty(symCol))
+                        if (!string.IsNullOrEmpty(symbol))
                         {
-                            drh["Ticker"] = symCol;
+                            drh["Ticker"] = symbol;
                         }
 
                         // FITID is "ID" + yyyyMMdd + a three-digit per-date sequence. For example,
@@ -319,7 +316,7 @@ namespace CityNationalBank
                         // OAction keeps the imported action even if Action is later edited.
                         drh["OAction"] = Conversions.ToString(drh["Action"]);               //   save a copy of action that's protected after edits
 
-                        q = Conversions.ToDecimal(drh["Price"]);                           //   the file's price, unless derived below
+                        unitPrice = Conversions.ToDecimal(drh["Price"]);                           //   the file's price, unless derived below
                         // A unit price is derived only when the file gives no price, and Amount
                         // and Quantity are both positive.
                         if (decimal.Compare(Conversions.ToDecimal(drh["Price"]), decimal.Zero) == 0 && headers.TryGetValue("Amount", out iCol) && Information.IsNumeric(row[iCol].Trim()) && decimal.Compare(Conversions.ToDecimal(row[iCol]), decimal.Zero) > 0 && headers.TryGetValue("Quantity", out iOff) && Information.IsNumeric(row[iOff].Trim()) && decimal.Compare(Conversions.ToDecimal(row[iOff]), decimal.Zero) > 0)
@@ -327,23 +324,23 @@ namespace CityNationalBank
                             try
                             {
                                 // For example, Amount 1500 and Quantity 10 give a price of 150.
-                                q = (decimal)(Conversions.ToDouble(row[iCol]) / Conversions.ToDouble(row[iOff]));
+                                unitPrice = (decimal)(Conversions.ToDouble(row[iCol]) / Conversions.ToDouble(row[iOff]));
                             }
                             catch (Exception)
                             {
-                                q = 0;
+                                unitPrice = 0;
                             }
                         }
 
-                        if (!string.IsNullOrEmpty(symCol))
+                        if (!string.IsNullOrEmpty(symbol))
                         {
                             // The stock entry is keyed by the chosen identifier. CUSIP is stored
                             // when present, otherwise the identifier is stored again.
                             UpdateStock(stockTable, new object[] {
                                         Conversions.ToString(drh["Ticker"]),
                                         row[headers["Asset Name"]].Trim(),
-                                        headers.TryGetValue("CUSIP", out iCol) && !string.IsNullOrEmpty(row[iCol]) ? row[headers["CUSIP"]] : symCol,
-                                        q,
+                                        headers.TryGetValue("CUSIP", out iCol) && !string.IsNullOrEmpty(row[iCol]) ? row[headers["CUSIP"]] : symbol,
+                                        unitPrice,
                                         transDate});
                         }
                         retTable.Rows.Add(drh);                                        //   add the forTable row.
@@ -351,10 +348,9 @@ namespace CityNationalBank
                 }
                 catch (Exception ex)
                 {
-                    errMe = ex.Message;
                     // A failing row is recorded with its fields and skipped, and the remaining
                     // rows still load.
-                    errDetails.Add(errMe + " => " + string.Join(",", row));
+                    errDetails.Add(ex.Message + " => " + string.Join(",", row));
                 }
             }
 
@@ -378,7 +374,7 @@ namespace CityNationalBank
         {
             // The match is an exact, case-sensitive comparison of the Ticker text, so "abc" and
             // "ABC" become separate securities.
-            DataRow drr = (from x in stockTable.Rows.Cast<object>() where ((DataRow)x)["Ticker"].ToString() == Conversions.ToString(stockDes[0]) select (DataRow)x).FirstOrDefault();
+            DataRow drr = (from x in stockTable.Rows.Cast<DataRow>() where x["Ticker"].ToString() == Conversions.ToString(stockDes[0]) select x).FirstOrDefault();
 
             if (drr == null)
             {
