@@ -35,13 +35,13 @@ Public Class CryptoCom
     End Structure
 
     Public Function DeserializeCryptos() As CryptoDictionary
-        Dim d = New DataContractJsonSerializer(GetType(Dictionary(Of String, String)), New DataContractJsonSerializerSettings With {.UseSimpleDictionaryFormat = True})
-        Dim o As New CryptoDictionary
+        Dim serializer = New DataContractJsonSerializer(GetType(Dictionary(Of String, String)), New DataContractJsonSerializerSettings With {.UseSimpleDictionaryFormat = True})
+        Dim cryptos As New CryptoDictionary
         ' The assets setting holds the asset list as JSON text, read as UTF-8.
         Using ms As New MemoryStream(Encoding.UTF8.GetBytes(My.Settings.assets))
-            o.dict = d.ReadObject(ms)
+            cryptos.dict = serializer.ReadObject(ms)
         End Using
-        Return o
+        Return cryptos
     End Function
 
     Public Function Gettrans(ByVal fpath As String, ByVal retTable As DataTable, ByVal stockTable As DataTable, ByVal tBox As TextBox) As Boolean Implements IDynamic.Gettrans
@@ -102,15 +102,14 @@ Public Class CryptoCom
             ' minus sign. Only if every row yields the same one is it used, e.g. "12,50" and "3,1"
             ' give ','. Any mix, including a whole number that yields no character, falls back to
             ' '.'.
-            Dim sep = csvData.Select(Function(x) x(7).Trim.ToCharArray.Where(Function(c) Not IsNumeric(c) AndAlso Not c.Equals("-"c)).Select(Function(c) c).FirstOrDefault).Distinct.ToArray
+            Dim sep = csvData.Select(Function(x) x(tcols("Total")).Trim.ToCharArray.Where(Function(c) Not IsNumeric(c) AndAlso Not c.Equals("-"c)).FirstOrDefault).Distinct.ToArray
             Dim formatProvider As New NumberFormatInfo With {.NumberDecimalSeparator = If(sep.Count = 1, sep.First, "."c)}
 
             'Loop thru each item in the csvData
-            For Each str As String() In csvData
+            For Each fields As String() In csvData
                 ' Rows whose timestamp does not match this pattern are skipped without an entry in
                 ' the error text.
-                If Date.TryParseExact(str(0).Trim, "yyyy-M-d H:m:s", Nothing, DateTimeStyles.None, d) Then
-                Else
+                If Not Date.TryParseExact(fields(0).Trim, "yyyy-M-d H:m:s", Nothing, DateTimeStyles.None, d) Then
                     Continue For
                 End If
                 Try
@@ -128,28 +127,28 @@ Public Class CryptoCom
                     ' Example: the third row dated 2021-03-05 gets FITID20210305003. Numbers
                     ' follow file order within the day.
                     tbRow("FITID") = String.Format("FITID{0:yyyyMMdd}{1:000}", d, dTransList(CDate(d.ToShortDateString)))
-                    tbRow("Action") = str(9).Trim
-                    tbRow("OAction") = str(9).Trim
-                    tbRow("Currency") = str(6).Trim
-                    tbRow("Memo") = str(1).Trim
-                    tbRow("Total") = Double.Parse(str(7).Trim, formatProvider)
+                    tbRow("Action") = fields(tcols("Action")).Trim
+                    tbRow("OAction") = fields(tcols("Action")).Trim
+                    tbRow("Currency") = fields(tcols("Currency")).Trim
+                    tbRow("Memo") = fields(tcols("Memo")).Trim
+                    tbRow("Total") = Double.Parse(fields(tcols("Total")).Trim, formatProvider)
                     ' A non-fiat code in column 2 is the coin itself, so units come from column 3.
                     ' Otherwise ticker and units come from columns 4 and 5.
-                    If Not String.IsNullOrEmpty(str(2)?.Trim) Then
+                    If Not String.IsNullOrEmpty(fields(tcols("Ticker"))?.Trim) Then
                         'Ticker is in position 2 in the list
-                        If Not Currencies.Contains(str(2)?.Trim) Then
-                            tbRow("Ticker") = str(2).Trim
-                            tbRow("Units") = Double.Parse(str(3).Trim, formatProvider)
+                        If Not Currencies.Contains(fields(tcols("Ticker"))?.Trim) Then
+                            tbRow("Ticker") = fields(tcols("Ticker")).Trim
+                            tbRow("Units") = Double.Parse(fields(tcols("Units")).Trim, formatProvider)
                             GoTo Ea
                         End If
                     End If
-                    If Not String.IsNullOrEmpty(str(4)?.Trim) Then
+                    If Not String.IsNullOrEmpty(fields(4)?.Trim) Then
                         'Ticker is in position 4 in the list
-                        tbRow("Ticker") = str(4).Trim
+                        tbRow("Ticker") = fields(4).Trim
                     End If
-                    If Not String.IsNullOrEmpty(str(5)?.Trim) Then
+                    If Not String.IsNullOrEmpty(fields(5)?.Trim) Then
                         'Units are in position 5 in the list
-                        tbRow("Units") = Double.Parse(str(5).Trim, formatProvider)
+                        tbRow("Units") = Double.Parse(fields(5).Trim, formatProvider)
                     End If
 Ea:
                     ' Price per unit, e.g. total 100 for 0.5 units gives 200. If no units were set
@@ -168,7 +167,7 @@ Ea:
                     retTable.Rows.Add(tbRow)
                 Catch ex As Exception
                     'Append error message
-                    messHold.Append(ex.Message & vbCrLf & String.Join(", ", str) & vbCrLf + vbCrLf)
+                    messHold.Append(ex.Message & vbCrLf & String.Join(", ", fields) & vbCrLf + vbCrLf)
                 End Try
             Next
             'Write out all the error messages
