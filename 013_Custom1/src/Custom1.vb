@@ -324,24 +324,24 @@ Public Class Custom1
         For Each item In stockList
             'Stock may have been split. Find the stock with the right ticker..if not create a new row.
 
-            Dim row1 = (From x In stockTable.Rows Where CType(x, DataRow).Item("Ticker").ToString() = item.xTicker Select CType(x, DataRow)).FirstOrDefault()
+            Dim row1 = (From x As DataRow In stockTable.Rows Where x.Item("Ticker").ToString() = item.xTicker).FirstOrDefault()
             ' Tickers repeat within stockList. The first occurrence adds the row and later
             ' ones find it and only update the price.
             If row1 Is Nothing Then
-                Dim x1 As Integer
+                Dim cusipNumber As Integer
                 Try
                     ' The next generated CUSIP is the highest existing numeric suffix plus
                     ' one. For example, iCreateOFX0007 leads to iCreateOFX0008.
-                    x1 = (From x In stockTable.Rows Where CType(x, DataRow).Item("CUSIP").ToString().StartsWith("iCreateOFX") Select CInt(CType(x, DataRow).Item("CUSIP").ToString().Replace("iCreateOFX", Nothing))).Max() + 1
+                    cusipNumber = (From x As DataRow In stockTable.Rows Where x.Item("CUSIP").ToString().StartsWith("iCreateOFX") Select CInt(x.Item("CUSIP").ToString().Replace("iCreateOFX", Nothing))).Max() + 1
                 Catch ex As Exception
                     ' When no generated CUSIP exists yet, Max throws on the empty sequence, so
                     ' numbering starts at 1.
-                    x1 = 1
+                    cusipNumber = 1
                 End Try
                 row1 = stockTable.NewRow()
                 ' ItemArray is positional, so stockTable's columns must be in the order
                 ' Ticker, Name, CUSIP, Price, PriceDate.
-                row1.ItemArray = New Object() {item.xTicker, item.xName, "iCreateOFX" & x1.ToString("0000"), item.xPrice, item.xPriceDate}
+                row1.ItemArray = New Object() {item.xTicker, item.xName, "iCreateOFX" & cusipNumber.ToString("0000"), item.xPrice, item.xPriceDate}
                 stockTable.Rows.Add(row1)
             Else
                 row1.BeginEdit()
