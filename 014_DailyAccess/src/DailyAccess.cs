@@ -43,7 +43,7 @@ namespace DailyAccess
                 MyReader.TextFieldType = FieldType.Delimited;
                 MyReader.Delimiters = new string[] { "," };
                 MyReader.HasFieldsEnclosedInQuotes = true;
-                List<StockID> sr = new List<StockID>();
+                List<StockID> stockList = new List<StockID>();
                 DataRow dRow = null;
                 // Fallback column positions, overwritten when a header row is met. "Date" and
                 // "flag" exist only after a header, so earlier rows fail lookup and only their
@@ -116,7 +116,7 @@ namespace DailyAccess
 
                                 // A price entry is queued for every dated row, even one that is
                                 // not added below.
-                                sr.Add(new StockID { xTicker = currentRow[myHeads["Ticker"]], xName = currentRow[myHeads["Memo"]], xCUSIP = currentRow[myHeads["CUSIP"]], xPriceDate = txD, xPrice = Conversions.ToDecimal(dRow["Price"]) });
+                                stockList.Add(new StockID { xTicker = currentRow[myHeads["Ticker"]], xName = currentRow[myHeads["Memo"]], xCUSIP = currentRow[myHeads["CUSIP"]], xPriceDate = txD, xPrice = Conversions.ToDecimal(dRow["Price"]) });
                                 // Only rows with a non-empty Total are added to resTable.
                                 if (!string.IsNullOrEmpty(dRow["Total"].ToString())) resTable.Rows.Add(dRow); else dRow.Delete();
                             }
@@ -133,11 +133,11 @@ namespace DailyAccess
                 }
                 // Collected parse errors are shown together after the whole file is read.
                 if (ln.Length > 0) tBox.AppendText(ln.ToString());
-                if (sr.Count > 0)
+                if (stockList.Count > 0)
                 {
                     // Entries are applied in file order; UpdateStockTable keeps the latest date
                     // per ticker.
-                    UpdateStockTable(stockTable, sr, tBox);
+                    UpdateStockTable(stockTable, stockList, tBox);
                 }
                 if (resTable.Rows.Count == 0)
                 {
@@ -152,21 +152,20 @@ namespace DailyAccess
         public void UpdateStockTable(DataTable stockTable, List<StockID> stockList, TextBox xBox)
         {
             // Each entry is handled on its own, so one failing ticker does not stop the others.
-            foreach (StockID _st in stockList)
+            foreach (StockID stock in stockList)
             {
                 try
                 {
                     // The match uses object Equals on the Ticker cell. It is case-sensitive, and a
                     // DBNull ticker never matches.
-                    IEnumerable<object> a = stockTable.Rows.Cast<object>().Where(x => ((DataRow)x)["Ticker"].Equals(_st.xTicker));
-                    DataRow dRow = a.Select(x => (DataRow)x).FirstOrDefault();
+                    DataRow dRow = stockTable.Rows.Cast<DataRow>().Where(x => x["Ticker"].Equals(stock.xTicker)).FirstOrDefault();
 
                     if (dRow == null)
                     {
                         DataRow stRow = stockTable.NewRow();
                         // The array order must match stockTable's column order: Ticker, Name,
                         // CUSIP, Price, PriceDate.
-                        stRow.ItemArray = new object[] { _st.xTicker, _st.xName, _st.xCUSIP, _st.xPrice, _st.xPriceDate };
+                        stRow.ItemArray = new object[] { stock.xTicker, stock.xName, stock.xCUSIP, stock.xPrice, stock.xPriceDate };
                         stockTable.Rows.Add(stRow);
                     }
                     else
@@ -175,16 +174,16 @@ namespace DailyAccess
                         // Price is decided before PriceDate is overwritten, because it compares
                         // against the stored date. Swapping these two lines would leave the old
                         // price in place when a newer date arrives.
-                        dRow["Price"] = Information.IsDBNull(dRow["Price"]) ? (object)_st.xPrice : (_st.xPriceDate.ToOADate() > Conversions.ToDate(dRow["PriceDate"]).ToOADate() ? (object)_st.xPrice : dRow["Price"]);
+                        dRow["Price"] = Information.IsDBNull(dRow["Price"]) ? (object)stock.xPrice : (stock.xPriceDate.ToOADate() > Conversions.ToDate(dRow["PriceDate"]).ToOADate() ? (object)stock.xPrice : dRow["Price"]);
                         // Replaces the stored date only when it is null or strictly older, so an
                         // equal date keeps the first value seen.
-                        dRow["PriceDate"] = Information.IsDBNull(dRow["PriceDate"]) ? (object)_st.xPriceDate : (_st.xPriceDate.ToOADate() > Conversions.ToDate(dRow["PriceDate"]).ToOADate() ? (object)_st.xPriceDate : dRow["PriceDate"]);
+                        dRow["PriceDate"] = Information.IsDBNull(dRow["PriceDate"]) ? (object)stock.xPriceDate : (stock.xPriceDate.ToOADate() > Conversions.ToDate(dRow["PriceDate"]).ToOADate() ? (object)stock.xPriceDate : dRow["PriceDate"]);
                         dRow.EndEdit();
                     }
                 }
                 catch (Exception exc)
                 {
-                    xBox.AppendText("updStock: " + exc.Message + "\r\n" + string.Join(", ", new string[] { _st.xName, _st.xTicker, _st.xCUSIP }) + "\r\n\r\n");
+                    xBox.AppendText("updStock: " + exc.Message + "\r\n" + string.Join(", ", new string[] { stock.xName, stock.xTicker, stock.xCUSIP }) + "\r\n\r\n");
                 }
             }
         }
