@@ -68,12 +68,12 @@ namespace DodgeAndCox
                     {
                         try
                         {
-                            DateTime d = DateTime.ParseExact(fields[7].Trim(), "M/d/yyyy", CultureInfo.InvariantCulture);
-                            if (Information.IsDate(d))
+                            DateTime settleDate = DateTime.ParseExact(fields[7].Trim(), "M/d/yyyy", CultureInfo.InvariantCulture);
+                            if (Information.IsDate(settleDate))
                             {
                                 dr = retTable.NewRow();
                                 dr["tDate"] = DateTime.ParseExact(fields[0].Trim(), "M/d/yyyy", CultureInfo.InvariantCulture);
-                                dr["sDate"] = d;
+                                dr["sDate"] = settleDate;
                                 dr["Memo"] = fields[2];
                                 // Substring(1) drops the first character before parsing. An empty
                                 // or malformed amount throws, and the inner catch skips the whole
@@ -109,7 +109,7 @@ namespace DodgeAndCox
                                         // StockID is a struct, so q is a copy. The changed copy
                                         // has to be written back into the list by index, or the
                                         // update is lost.
-                                        StockID q = stockList.Where(x => x.xTicker.Equals(Tick)).Select(x => x).FirstOrDefault();
+                                        StockID q = stockList.Where(x => x.xTicker.Equals(Tick)).FirstOrDefault();
                                         if (q.xPriceDate.ToOADate() < Conversions.ToDate(dr["tDate"]).ToOADate())
                                         {
                                             int qIndex = stockList.FindIndex(x => x.xTicker.Equals(Tick));
@@ -159,26 +159,26 @@ namespace DodgeAndCox
             foreach (StockID x in stockList)
             {
                 // Existing security rows are matched on an exact Ticker value.
-                DataRow drow = stockTable.Rows.Cast<object>().Where(i => ((DataRow)i)["Ticker"].Equals(x.xTicker)).Select(i => (DataRow)i).FirstOrDefault();
+                DataRow drow = stockTable.Rows.Cast<DataRow>().Where(i => i["Ticker"].Equals(x.xTicker)).FirstOrDefault();
 
                 if (drow == null)
                 {
-                    int x1;
+                    int cusipNumber;
                     try
                     {
                         // The new CUSIP number is one more than the highest existing iCreateOFX
                         // suffix, so a highest suffix of 12 gives iCreateOFX0013. Max throws when
                         // no row matches, and the catch then starts at 1.
-                        x1 = stockTable.Rows.Cast<object>().Where(i => ((DataRow)i)["CUSIP"].ToString().StartsWith("iCreateOFX")).Select(i => Conversions.ToInteger(((DataRow)i)["CUSIP"].ToString().Replace("iCreateOFX", null))).Max() + 1;
+                        cusipNumber = stockTable.Rows.Cast<DataRow>().Where(i => i["CUSIP"].ToString().StartsWith("iCreateOFX")).Select(i => Conversions.ToInteger(i["CUSIP"].ToString().Replace("iCreateOFX", null))).Max() + 1;
                     }
                     catch (Exception)
                     {
-                        x1 = 1;
+                        cusipNumber = 1;
                     }
                     DataRow dr = stockTable.NewRow();
                     // The values are matched to stockTable columns by position: ticker, name,
                     // CUSIP, price, price date.
-                    dr.ItemArray = new object[] { x.xTicker, x.xName, "iCreateOFX" + x1.ToString("0000"), x.xPrice, x.xPriceDate };
+                    dr.ItemArray = new object[] { x.xTicker, x.xName, "iCreateOFX" + cusipNumber.ToString("0000"), x.xPrice, x.xPriceDate };
                     stockTable.Rows.Add(dr);
                 }
                 else
