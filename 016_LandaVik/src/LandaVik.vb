@@ -54,7 +54,6 @@ Public Class LandaVik
     ''' </summary>
     Public Function Gettrans(fpath As String, retTable As DataTable, stockTable As DataTable, tBox As TextBox) As Boolean Implements IDynamic.Gettrans
         tBox.Clear()
-        Dim theStockIDs As New List(Of StockID)
         With tBox
             .Visible = True
             .SelectionStart = 0
@@ -66,7 +65,6 @@ Public Class LandaVik
         Dim tDate As Date = Date.MinValue
         Dim sDate As Date = Date.MinValue
         Dim r As Integer
-        Dim xDict As New Dictionary(Of String, Integer)
         Using ofdFile = New OpenFileDialog With {.FileName = Nothing, .Filter = "LandaVik XLS Files|*.xls;*.XLS", .Title = "Select LandaVik XLS File"}
             If ofdFile.ShowDialog() = DialogResult.OK Then
                 fpath = ofdFile.FileName
@@ -99,8 +97,7 @@ Public Class LandaVik
                         sdepAdapter.Fill(xTable)
                         ' Only the first sheet with at least four columns is used. Narrower sheets
                         ' are emptied and the next sheet is tried.
-                        If (From x In xTable.Columns
-                            Let xColumn = CType(x, DataColumn)
+                        If (From xColumn As DataColumn In xTable.Columns
                             Select xColumn.ColumnName).Count < 4 Then '# of columns
                             xTable.Clear()
                         Else
@@ -157,13 +154,7 @@ Public Class LandaVik
                     hdict.Add("TransactionReference", 11)
                 End If
                 Dim tAction As String = String.Empty
-                Dim transList As New List(Of String())
-                Dim orderList As New List(Of String)
-                Dim secCur As String = String.Empty
                 Dim tDictP As New Dictionary(Of Date, Integer)
-                If (From x As DataColumn In xTable.Columns
-                    Where x.ColumnName.Equals(hdict("TransactionReference"))).Any Then
-                End If
                 Dim sTicker As String = String.Empty
                 For Each iRow As DataRow In xTable.Rows
                     Try
@@ -183,17 +174,16 @@ Public Class LandaVik
                             ' tDate keeps the value TryParseExact wrote above.
                             tDate = If(IsDate(iRow(hdict("Trade Date"))), CDate(iRow(hdict("Trade Date"))), tDate)
                             'find StockID to add to DB
-                            Dim testRow = (From x In stockTable.Rows
-                                           Let xRow = CType(x, DataRow)
+                            Dim testRow = (From xRow As DataRow In stockTable.Rows
                                            Where xRow("Name").Equals(iRow(hdict("Security Name")))
                                            Select xRow).FirstOrDefault
                             If IsNothing(testRow) Then
-                                Dim lBrak As String = iRow(hdict("Security Name")).ToString
+                                Dim securityName As String = iRow(hdict("Security Name")).ToString
                                 Dim nRow As DataRow = stockTable.NewRow
                                 ' The ticker is the text after the last "(" with ")" trimmed, so
                                 ' "Example Fund (EXF)" gives "EXF". With no "(" the whole name is
                                 ' used. The same value also fills CUSIP.
-                                sTicker = lBrak.Substring(lBrak.LastIndexOf("("c) + 1).Trim.Trim(")"c)
+                                sTicker = securityName.Substring(securityName.LastIndexOf("("c) + 1).Trim.Trim(")"c)
                                 nRow("Ticker") = sTicker
                                 nRow("Name") = iRow(hdict("Security Name"))
                                 nRow("CUSIP") = sTicker
@@ -221,8 +211,7 @@ Public Class LandaVik
                             ' The FITID is "FITID", then yyyyMMdd, then the day counter padded to
                             ' three digits, so the third row of a day ends in "003".
                             newTRow("FITID") = String.Format("FITID{0}{1:000}", Format(tDate, "yyyyMMdd"), tDictP(CDate(tDate.ToShortDateString)))
-                            newTRow("Ticker") = (From p In stockTable.Rows
-                                                 Let nRow = CType(p, DataRow)
+                            newTRow("Ticker") = (From nRow As DataRow In stockTable.Rows
                                                  Where nRow("Name").Equals(iRow(hdict("Security Name")))
                                                  Select nRow("Ticker")).FirstOrDefault
                             newTRow("OAction") = tAction
@@ -297,8 +286,7 @@ Public Class LandaVik
                                 newTRow = retTable.NewRow
                                 newTRow("tDate") = tDate
                                 newTRow("sDate") = tDate
-                                newTRow("Ticker") = (From p In stockTable.Rows
-                                                     Let nRow = CType(p, DataRow)
+                                newTRow("Ticker") = (From nRow As DataRow In stockTable.Rows
                                                      Where nRow("Name").Equals(iRow(hdict("Security Name")))
                                                      Select nRow("Ticker")).FirstOrDefault
                                 newTRow("FITID") = String.Format("FITID{0}{1:000}", Format(tDate, "yyyyMMdd"), tDictP(CDate(tDate.ToShortDateString)))
@@ -377,7 +365,7 @@ Public Class LandaVik
         Try
             Dim fInfo As New IO.FileInfo(filePath)
             Dim dt As DataTable = New OleDb.OleDbEnumerator().GetElements()
-            Dim sProviders As List(Of String) = (From x In dt.Rows Let y = CStr(CType(x, DataRow)(0)) Select y).ToList
+            Dim sProviders As List(Of String) = (From x As DataRow In dt.Rows Select CStr(x(0))).ToList
             If sProviders.Contains("Microsoft.ACE.OLEDB.12.0") Then
                 ' HDR=No makes the header text arrive as data row 0, which the header dictionary
                 ' in Gettrans is built from.
