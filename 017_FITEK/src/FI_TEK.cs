@@ -168,11 +168,11 @@ namespace FI_TEK
 						dataRow["Memo"] = source[1].Trim();
 						// The name is the text before the first occurrence of the entry type
 						// inside the memo.
-						string impact = source[1].Trim().Replace(fields[2], "|").Split('|')[0].Trim();
+						string name = source[1].Trim().Replace(fields[2], "|").Split('|')[0].Trim();
 						StockID item = new StockID
 						{
 							xTicker = source[0].Trim(),
-							xName = impact,
+							xName = name,
 							xCUSIP = fields[1].Trim(),
 							xPriceDate = DateTime.MinValue,
 							xPrice = 0m
@@ -185,12 +185,9 @@ namespace FI_TEK
 					}
 					dTable.Rows.Add(dataRow);
 				}
-				catch (Exception obj)
+				catch (Exception ex)
 				{
-					ProjectData.SetProjectError(obj);
-					Exception ex = obj;
 					stringBuilder.Append(ex.Message + "\r\n\r\n");
-					ProjectData.ClearProjectError();
 				}
 			}
 			// Errors are collected so the text box gets one append per file.
@@ -206,16 +203,14 @@ namespace FI_TEK
 
 		public void UpdateStockTable(DataTable stockTable, List<StockID> stockList, TextBox xBox)
 		{
-			foreach (StockID current in stockList)
+			foreach (StockID stock in stockList)
 			{
 				try
 				{
-					StockID stock = current;
 					// A row matches on either ticker or CUSIP, so the first row sharing just one
 					// of them is updated instead of adding a new one.
-					DataRow dataRow = stockTable.Rows.Cast<object>()
-						.Where(x => ((DataRow)x)["Ticker"].Equals(stock.xTicker) || ((DataRow)x)["CUSIP"].Equals(stock.xCUSIP))
-						.Select(x => (DataRow)x)
+					DataRow dataRow = stockTable.Rows.Cast<DataRow>()
+						.Where(x => x["Ticker"].Equals(stock.xTicker) || x["CUSIP"].Equals(stock.xCUSIP))
 						.FirstOrDefault();
 					if (dataRow == null)
 					{
@@ -240,12 +235,9 @@ namespace FI_TEK
 					dataRow["PriceDate"] = (Information.IsDBNull(dataRow["PriceDate"]) || (stock.xPriceDate.ToOADate() > Conversions.ToDate(dataRow["PriceDate"]).ToOADate())) ? (object)stock.xPriceDate : dataRow["PriceDate"];
 					dataRow.EndEdit();
 				}
-				catch (Exception obj)
+				catch (Exception ex)
 				{
-					ProjectData.SetProjectError(obj);
-					Exception ex = obj;
-					xBox.AppendText("updStock: " + ex.Message + "\r\n" + string.Join(", ", current.xName, current.xTicker, current.xCUSIP) + "\r\n\r\n");
-					ProjectData.ClearProjectError();
+					xBox.AppendText("updStock: " + ex.Message + "\r\n" + string.Join(", ", stock.xName, stock.xTicker, stock.xCUSIP) + "\r\n\r\n");
 				}
 			}
 		}
