@@ -30,7 +30,7 @@ namespace Fidelity_Investments
         {
         }
         #endregion
-        #region Add to Custpm Button List
+        #region Add to Custom Button List
         public ToolStripButton GetButton(string btName)
         {
             return new ToolStripButton()
@@ -220,14 +220,11 @@ namespace Fidelity_Investments
                                     tRow.Delete();
                                 }
                             }
-                            catch (Exception inner)
+                            catch (Exception ex)
                             {
                                 // A failing row only appends its message; parsing continues with
                                 // the next record.
-                                ProjectData.SetProjectError(inner);
-                                Exception ex = inner;
                                 ErrString.Append(ex.Message + "\r\n");
-                                ProjectData.ClearProjectError();
                             }
                         }
                         else
@@ -265,7 +262,7 @@ namespace Fidelity_Investments
             {
                 try
                 {
-                    var findRow = stockTable.Rows.Cast<object>().Where(x => ((DataRow)x)["Ticker"].Equals(xStock.xTicker)).Select(x => (DataRow)x).FirstOrDefault();
+                    var findRow = stockTable.Rows.Cast<DataRow>().Where(x => x["Ticker"].Equals(xStock.xTicker)).FirstOrDefault();
                     if (findRow == null)
                     {
                         int iNum;
@@ -274,14 +271,11 @@ namespace Fidelity_Investments
                             // The next generated id is one above the highest existing "iCreateOFX"
                             // number; with none, Max throws on the empty sequence and numbering
                             // starts at 1.
-                            iNum = stockTable.Rows.Cast<object>().Where(x => ((DataRow)x)["CUSIP"].ToString().StartsWith("iCreateOFX")).Select(x => Conversions.ToInteger(((DataRow)x)["CUSIP"].ToString().Replace("iCreateOFX", null))).Max() + 1;
+                            iNum = stockTable.Rows.Cast<DataRow>().Where(x => x["CUSIP"].ToString().StartsWith("iCreateOFX")).Select(x => Conversions.ToInteger(x["CUSIP"].ToString().Replace("iCreateOFX", null))).Max() + 1;
                         }
-                        catch (Exception except)
+                        catch (Exception)
                         {
-                            ProjectData.SetProjectError(except);
-                            Exception x = except;
                             iNum = 1;
-                            ProjectData.ClearProjectError();
                         }
                         DataRow tRow = stockTable.NewRow();
                         // The item array assumes the column order Ticker, Name, CUSIP, Price,
@@ -299,14 +293,11 @@ namespace Fidelity_Investments
                         findRow.EndEdit();
                     }
                 }
-                catch (Exception except2)
+                catch (Exception ex)
                 {
-                    ProjectData.SetProjectError(except2);
-                    Exception x2 = except2;
                     // A failure for one security is reported and the rest of the list is still
                     // processed.
-                    xBox.AppendText("updStock: " + x2.Message + "\r\n\r\n");
-                    ProjectData.ClearProjectError();
+                    xBox.AppendText("updStock: " + ex.Message + "\r\n\r\n");
                 }
             }
         }
