@@ -4,7 +4,6 @@ using System.Data;
 using System.Drawing;
 using System.Globalization;
 using System.Linq;
-using System.Runtime.CompilerServices;
 using System.Text;
 using System.Windows.Forms;
 using Microsoft.VisualBasic.FileIO;
@@ -130,7 +129,7 @@ namespace FidelityUK
                                 {
                                     '-'
                                 });
-                                dataRow["OAction"] = RuntimeHelpers.GetObjectValue(dataRow["Action"]);
+                                dataRow["OAction"] = dataRow["Action"];
                                 // In this layout the security's name is the row's Investments
                                 // value.
                                 if (this.UpdateStock(stockTable, new object[]
@@ -150,11 +149,9 @@ namespace FidelityUK
                             }
                         }
                     }
-                    catch (Exception ex)
+                    catch (Exception)
                     {
-                        ProjectData.SetProjectError(ex);
                         errorCount = checked(errorCount + 1);
-                        ProjectData.ClearProjectError();
                     }
                 }
             }
@@ -178,7 +175,7 @@ namespace FidelityUK
                             Dictionary<string, int>.ValueCollection values = columns.Values;
                             // maxColumn is the largest column index, so a row needs at least
                             // maxColumn fields; rows shorter than that are skipped.
-                            maxColumn = values.Select((int x) => x).Max<int>();
+                            maxColumn = values.Max<int>();
                         }
                         else if (fields[0].Equals("Holding"))
                         {
@@ -210,7 +207,7 @@ namespace FidelityUK
                                 {
                                     '-'
                                 });
-                                dataRow["OAction"] = RuntimeHelpers.GetObjectValue(dataRow["Action"]);
+                                dataRow["OAction"] = dataRow["Action"];
                                 if (this.UpdateStock(stockTable, new object[]
                                 {
                                     Conversions.ToString(dataRow["Ticker"]),
@@ -226,19 +223,15 @@ namespace FidelityUK
                                     unresolved.Add(fields[columns["Reference"]].Trim());
                                 }
                             }
-                            catch (Exception ex)
+                            catch (Exception)
                             {
-                                ProjectData.SetProjectError(ex);
                                 errorCount = checked(errorCount + 1);
-                                ProjectData.ClearProjectError();
                             }
                         }
                     }
-                    catch (Exception ex)
+                    catch (Exception)
                     {
-                        ProjectData.SetProjectError(ex);
                         errorCount = checked(errorCount + 1);
-                        ProjectData.ClearProjectError();
                     }
                 }
             }
@@ -301,9 +294,9 @@ namespace FidelityUK
                 // New identifiers continue the highest existing "iCreateOFX" number, e.g.
                 // iCreateOFX0007 present gives iCreateOFX0008; with none present the first is
                 // 0001.
-                int val = checked((from x in stockTable.Rows.Cast<object>()
-                where ((DataRow)x)["CUSIP"].ToString().StartsWith("iCreateOFX")
-                select x).Select(x => Conversions.ToInteger(((DataRow)x)["CUSIP"].ToString().Replace("iCreateOFX", null))).DefaultIfEmpty(0).Max() + 1);
+                int val = checked((from x in stockTable.Rows.Cast<DataRow>()
+                where x["CUSIP"].ToString().StartsWith("iCreateOFX")
+                select x).Select(x => Conversions.ToInteger(x["CUSIP"].ToString().Replace("iCreateOFX", null))).DefaultIfEmpty(0).Max() + 1);
                 DataRow dataRow2 = stockTable.NewRow();
                 // ItemArray relies on stockTable's column order matching ticker, name, identifier,
                 // price, price date.
