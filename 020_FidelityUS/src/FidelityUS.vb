@@ -1,5 +1,4 @@
 Imports System.Globalization
-Imports System.Text
 Imports System.Text.RegularExpressions
 Imports Microsoft.VisualBasic.FileIO
 
@@ -30,7 +29,6 @@ Public Class FidelityUS
         Dim newTrade As DataRow = Nothing
         Dim err_count As Integer = 0
         Dim headerPositions As New Dictionary(Of String, Integer)
-        Dim sbl As New StringBuilder
         Dim dtransDate As Date = Nothing, dtTradeDate As Date = Nothing
         Dim headerLength As Integer = 0
         Dim cultureEnUS As New Globalization.CultureInfo("en-US")
@@ -39,7 +37,7 @@ Public Class FidelityUS
         Dim fields As String() = Nothing
         Dim listOfMissingStocks As New List(Of String)
         Dim dictDateCounter As New Dictionary(Of Date, Integer)
-        Dim dValue, dquantity, dprice, dFees, dComms, doptStr As Double
+        Dim dValue, dquantity, dprice, dFees, dComms, dStrike As Double
         Dim transactionList As New List(Of String())
         Dim missCols As New List(Of String)
         Dim optionDetails As String() = {}
@@ -79,7 +77,7 @@ Public Class FidelityUS
                         Next
                         ' This is the highest column index, not the column count. A row needs
                         ' at least this many fields to be processed.
-                        headerLength = headerPositions.Values.Max(Function(q) q)
+                        headerLength = headerPositions.Values.Max()
 
                         While csvReader.EndOfData = False
                             fields = csvReader.ReadFields
@@ -244,7 +242,7 @@ Public Class FidelityUS
                                     ' The strike is the text after the split letter, stored as
                                     ' a five-decimal string, so "150" becomes "150.00000".
                                     ' Unparsable text gives 0.0.
-                                    newTrade("Option2") = If(Double.TryParse(optionDetails.Last().Trim, numStyle, cultureEnUS, doptStr), doptStr.ToString("N5", cultureEnUS), 0.0)
+                                    newTrade("Option2") = If(Double.TryParse(optionDetails.Last().Trim, numStyle, cultureEnUS, dStrike), dStrike.ToString("N5", cultureEnUS), 0.0)
                                     newTrade("Option3") = If(line(headerPositions("Security Description")).StartsWith("PUT "), "PUT", "CALL")
                                 End If
 
@@ -314,25 +312,25 @@ Public Class FidelityUS
     Public Function GetTicker(stockTable As DataTable, security As String) As String
 
         ' Exact, case-sensitive match on Name.
-        Dim stockx = (From row As DataRow In stockTable.Rows
+        Dim stockRow = (From row As DataRow In stockTable.Rows
                       Where row.Item("Name").ToString.Equals(security)
                       ).FirstOrDefault
 
         Dim ticker As String
-        If IsNothing(stockx) Then
-            Dim ss As String() = security.Split(" "c)
+        If IsNothing(stockRow) Then
+            Dim words As String() = security.Split(" "c)
             ' "Acme Widget Holdings" gives "AW" plus "Hol", that is "AWHol". The last word
             ' adds itself when it has three characters, its first three when longer, and
             ' nothing when shorter. Array.IndexOf finds first occurrences, so any word equal
             ' to the last word is also left out.
             ticker = String.Join(Nothing, New String() {
-                                        New String(ss.Where(Function(x) Array.IndexOf(ss, x) <> ss.Length - 1 AndAlso Char.IsUpper(x.Chars(0))) _
-                                                   .Select(Function(x) x.Chars(0)).ToArray)}) & If(ss.Last.Trim.Length = 3, ss.Last.Trim, If(ss.Last.Trim.Length > 3, ss.Last.Trim.Substring(0, 3), Nothing))
+                                        New String(words.Where(Function(x) Array.IndexOf(words, x) <> words.Length - 1 AndAlso Char.IsUpper(x.Chars(0))) _
+                                                   .Select(Function(x) x.Chars(0)).ToArray)}) & If(words.Last.Trim.Length = 3, words.Last.Trim, If(words.Last.Trim.Length > 3, words.Last.Trim.Substring(0, 3), Nothing))
 
             'return first letter of each capitalised word and the start of the last word
         Else
             'stock finds
-            Return stockx.Item("Ticker").ToString
+            Return stockRow.Item("Ticker").ToString
 
         End If
         Return ticker
@@ -345,11 +343,11 @@ Public Class FidelityUS
     ''' <returns></returns>
     Public Function UpdateStock(stockTable As DataTable, stockDes() As Object) As Boolean
 
-        Dim stockx = (From row As DataRow In stockTable.Rows
+        Dim stockRow = (From row As DataRow In stockTable.Rows
                       Where row.Item("Ticker").ToString = CStr(stockDes(0))
                       ).FirstOrDefault
 
-        If IsNothing(stockx) Then
+        If IsNothing(stockRow) Then
             ' The new number is one above the highest "iCreateOFX" suffix, or 1 when none
             ' exists. For example, "iCreateOFX0012" leads to "iCreateOFX0013". A non-numeric
             ' suffix makes CInt throw.
@@ -364,15 +362,15 @@ Public Class FidelityUS
             newStock.ItemArray = New Object() {stockDes(0), stockDes(1), "iCreateOFX" & cusip.ToString("0000"), stockDes(2), stockDes(3)}
             stockTable.Rows.Add(newStock)
 
-        ElseIf (CType(stockDes(3), Date).ToOADate > CType(stockx("PriceDate"), Date).ToOADate AndAlso CType(stockDes(2), Double) > 0.0) OrElse
-                (CType(stockx("Price"), Double) <= 0.0 AndAlso CType(stockDes(2), Double) > 0.0) Then
+        ElseIf (CType(stockDes(3), Date).ToOADate > CType(stockRow("PriceDate"), Date).ToOADate AndAlso CType(stockDes(2), Double) > 0.0) OrElse
+                (CType(stockRow("Price"), Double) <= 0.0 AndAlso CType(stockDes(2), Double) > 0.0) Then
             ' The price is replaced when the new date is later and the new price positive, or
             ' when the stored price is zero or less and the new one positive. Otherwise the
             ' stored price stays.
-            stockx.BeginEdit()
-            stockx("Price") = CType(stockDes(2), String)
-            stockx("PriceDate") = CType(stockDes(3), Date)
-            stockx.EndEdit()
+            stockRow.BeginEdit()
+            stockRow("Price") = CType(stockDes(2), String)
+            stockRow("PriceDate") = CType(stockDes(3), Date)
+            stockRow.EndEdit()
         End If
 
         Return True
