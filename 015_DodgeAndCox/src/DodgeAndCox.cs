@@ -75,10 +75,10 @@ namespace DodgeAndCox
                                 dr["tDate"] = DateTime.ParseExact(fields[0].Trim(), "M/d/yyyy", CultureInfo.InvariantCulture);
                                 dr["sDate"] = settleDate;
                                 dr["Memo"] = fields[2];
-                                // Substring(1) drops the first character before parsing. An empty
-                                // or malformed amount throws, and the inner catch skips the whole
-                                // row.
-                                dr["Total"] = Strings.FormatNumber(decimal.Parse(fields[3].Trim().Substring(1), NumberStyles.Any, CultureInfo.InvariantCulture), 2, TriState.UseDefault, TriState.UseDefault, TriState.UseDefault);
+                                // Substring(1) drops the first character before parsing, and a "$"
+                                // left behind it ("-$1,020.00") goes too. An empty or malformed
+                                // amount throws, and the inner catch skips the whole row.
+                                dr["Total"] = Strings.FormatNumber(decimal.Parse(fields[3].Trim().Substring(1).TrimStart('$'), NumberStyles.Any, CultureInfo.InvariantCulture), 2, TriState.UseDefault, TriState.UseDefault, TriState.UseDefault);
                                 dr["Price"] = decimal.Parse(fields[4].Trim().Substring(1), NumberStyles.Any, CultureInfo.InvariantCulture);
                                 dr["Units"] = decimal.Parse(fields[5].Trim(), NumberStyles.Any, CultureInfo.InvariantCulture);
 

@@ -14,12 +14,13 @@ namespace Tests.CS
             var rows = BrokerCsv.Import("DodgeAndCox", Head,
                 "1/5/2024,1234,Purchase - DODGX,\"$1,000.00\",$250.00,4,4,1/8/2024",
                 "2/1/2024,1234,DIVIDEND REINVEST,$10.00,$250.00,0.04,4.04,2/1/2024",
-                "3/1/2024,1234,Purchase - DODFX,$500.00,$10.00,50,50,3/4/2024");
-            Assert.Equal(new[] { "Buy", "Re Invest", "Buy" }, rows.Col<string>("Action"));
-            Assert.Equal(new[] { "DODGX", "DODGX", "DODFX" }, rows.Col<string>("Ticker"));
-            Assert.Equal(new[] { 1000m, 10m, 500m }, rows.Col<decimal>("Total"));
-            Assert.Equal(new[] { "FITID20240105001", "FITID20240201001", "FITID20240301001" }, rows.Col<string>("FITID"));
-            Assert.Equal(new[] { "DODGX DODGX 250.00", "DODFX DODFX 10.00" }, BrokerCsv.Securities);
+                "3/1/2024,1234,Purchase - DODFX,$500.00,$10.00,50,50,3/4/2024",
+                "4/1/2024,1234,Redemption - DODFX,\"-$1,020.00\",$51.00,-20,30,4/3/2024");
+            Assert.Equal(new[] { "Buy", "Re Invest", "Buy", "Buy" }, rows.Col<string>("Action"));
+            Assert.Equal(new[] { "DODGX", "DODGX", "DODFX", "DODFX" }, rows.Col<string>("Ticker"));
+            Assert.Equal(new[] { 1000m, 10m, 500m, 1020m }, rows.Col<decimal>("Total"));
+            Assert.Equal(new[] { "FITID20240105001", "FITID20240201001", "FITID20240301001", "FITID20240401001" }, rows.Col<string>("FITID"));
+            Assert.Equal(new[] { "DODGX DODGX 250.00", "DODFX DODFX 51.00" }, BrokerCsv.Securities);
         }
 
         [Fact]
