@@ -125,7 +125,7 @@ Public Class BMOInvestorline
                         ' date.
                         If knownDate = #12:00:00 AM# AndAlso Not String.IsNullOrEmpty(bmoline(colPosition("Ticker"))) Then
                             stockList.Add(New StockID With {.xTicker = bmoline(colPosition("Ticker")), .xName = bmoline(colPosition("Memo")), .xPriceDate = tDate, .xPrice = CDec(row("Price"))})
-                        ElseIf knownDate <> #12:00:00 AM# AndAlso knownDate.ToOADate < tDate.ToOADate AndAlso CDec(row("Price")) <> 0 Then
+                        ElseIf knownDate <> #12:00:00 AM# AndAlso knownDate.ToOADate < tDate.ToOADate AndAlso Not String.IsNullOrEmpty(bmoline(colPosition("Price"))) AndAlso CDec(row("Price")) <> 0 Then
                             Dim stock As StockID = (From x In stockList Where x.xTicker.Equals(bmoline(colPosition("Ticker")))).FirstOrDefault
                             stock.xPrice = CDec(row("Price"))
                             stock.xPriceDate = tDate

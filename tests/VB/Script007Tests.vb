@@ -24,8 +24,9 @@ Public Class Script007Tests
         Import(LoadScript("BMOInvestorline"), TempFile("bmo.csv", "Transaction Date,Settlement Date,Activity,Description,Symbol,Quantity,Price,Commission,Amount,Currency",
                            "2024-01-03,2024-01-05,Buy,ACME FUND,ACM100,10,12.50,0,-125.00,CAD",
                            "2024-02-05,2024-02-07,Buy,ACME FUND,ACM100,10,13.00,0,-130.00,CAD",
-                           "2024-02-10,2024-02-12,Transfer in,ACME FUND,ACM100,5,,0,,CAD"))
-        Assert.Equal(3, Rows.Count)
+                           "2024-02-10,2024-02-12,Transfer in,ACME FUND,ACM100,5,,0,,CAD",
+                           "2024-02-15,2024-02-15,Dividend,ACME FUND CASH DIV,ACM100,25,,,5.00,CAD"))
+        Assert.Equal(4, Rows.Count)
         Assert.Equal({"ACM100|ACME FUND|iCreateOFX0001|13"}, Securities())
         Assert.Equal(#2/5/2024#, CDate(SerializedTables.StockTable.Rows(0)("PriceDate")))
     End Sub
